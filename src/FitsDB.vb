@@ -292,7 +292,7 @@ ErrHand:
         While Not lSR.EndOfStream
             vRead = lSR.ReadLine()
             If vRead = "" Then Continue While
-            vArr = Split(vRead, ",", , vbText)
+            vArr = Split(vRead, ",", , vbTextCompare)
             ' Lines with fewer than three comma-separated fields are ignored. Field 1 is the
             ' lookup key and field 2 holds four hex digits.
             If UBound(vArr) < 2 Then
