@@ -852,7 +852,7 @@ Err_Renamed:
         iOrder.OrderType = "U"
         iOrder.OrderNo = iObj("display_id").ToString() & "_U" & Format(Now(), "yyMMddHHmm")
         iOrder.Remark = ""
-        If iObj("cart").Contains("special_instructions") Then
+        If CType(iObj("cart"), JObject).ContainsKey("special_instructions") Then
             iOrder.Remark = iObj("cart")("special_instructions").ToString
         End If
 
