@@ -273,8 +273,8 @@ err_Login:
         ' Only the first page of at most 300 orders is requested. Orders beyond that are never
         ' fetched.
         Dim message As String = "page=1&count=300"
-        ' none sends no status filter. Any other value is sent as the enum's integer.
-        If Status <> NidinOrderStatusEnum.none Then
+        ' ALL sends no status filter. Any other value is sent as the enum's integer.
+        If Status <> NidinOrderStatusEnum.ALL Then
             message &= "&type=status"
             message &= "&status=" & CInt(Status)
         End If
@@ -1020,6 +1020,10 @@ err_Notify:
     End Function
 
     Public Const PayByNidin As String = "10"
+
+    Public Enum PayMethodEnum
+        Internet = 2
+    End Enum
 
     ''' <summary>
     ''' POSTs a JSON body and returns the response text. Returns "" when nothing could be read,
