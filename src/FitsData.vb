@@ -743,7 +743,7 @@ L1:
 
             _schema.Clear()
             For liLoop As Integer = 0 To pRecordset.FieldCount - 1
-                lsName = pRecordset.ColumnNames(liLoop)
+                lsName = pRecordset.FieldName(liLoop)
                 liDataTyp = pRecordset.DataType(liLoop)
                 _schema.Add(lsName.ToLower, liDataTyp)
             Next
@@ -805,7 +805,7 @@ L1:
         If Not pRecordset Is Nothing Then
             If Not pRecordset.EOF Then
                 For liLoop As Integer = 0 To pRecordset.FieldCount - 1
-                    lsName = pRecordset.ColumnNames(liLoop)
+                    lsName = pRecordset.FieldName(liLoop)
                     Dim lsValue As String = pRecordset.Item(liLoop)
 
                     If pRecordset.DataType(liLoop) = FitsDataType.DateTime Then

@@ -45,7 +45,7 @@ Public Class FitsRS
 
 #Region "Properties"
 
-    Public ReadOnly Property FieldName(ByVal piIndex As Integer) As String
+    Public ReadOnly Property FieldName(ByVal piIndex As Integer) As String Implements IRecordSetBase.FieldName
         Get
             If Me.IsNull() Then
                 Return ""

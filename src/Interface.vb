@@ -37,6 +37,7 @@ Public Interface IRecordSetBase
 
     ReadOnly Property Item(ByVal Index As Integer) As String
     ReadOnly Property Item(ByVal FieldName As String) As String
+    Default ReadOnly Property FieldName(ByVal Index As Integer) As String
 
     ReadOnly Property EOF() As Boolean
     Function MoveNext() As Boolean

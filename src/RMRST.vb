@@ -160,7 +160,7 @@ Public Class RMRST
             End If
         End Get
     End Property
-    Public ReadOnly Property FieldName(ByVal Index As Int32) As String
+    Public ReadOnly Property FieldName(ByVal Index As Int32) As String Implements IRecordSetBase.FieldName
         Get
             If Index < 0 OrElse Index > _fieldNames.Length - 1 Then FieldName = "" : Exit Property
             FieldName = _fieldNames(Index)

@@ -158,7 +158,7 @@ L1:
             GoTo L0
         End If
         Do Until rsTemp.EOF
-            Dim sMerchantID = "" & rsTemp.Value("MerchantID")
+            Dim sMerchantID = "" & rsTemp("MerchantID")
             If sMerchantID = "" Then
                 Continue Do
             End If
@@ -186,17 +186,17 @@ L1:
 
             Do While Not rs1.EOF
                 iCount += 1
-                Dim sTradeDate As String = "" & rs1.Value("TradeDate") '8
-                Dim sTradeTime As String = "" & rs1.Value("TradeTime") '6
-                Dim sStoreID As String = "" & rs1.Value("StoreID")        '32
-                Dim sPOSID As String = "" & rs1.Value("POSID")           '32
-                Dim sTradeType As String = "" & rs1.Value("TradeType")   '2
-                Dim sTxnNo As String = "" & rs1.Value("TxnNo") '60
-                Dim sRTxnNO As String = "" & rs1.Value("RTxnNO") '60
-                Dim iTradeAmt As Int32 = ValFS("" & rs1.Value("TradeAmt"))
-                Dim iDebitAmt As Int32 = ValFS("" & rs1.Value("DebitAmt"))
-                Dim iRedeemAmt As Int32 = ValFS("" & rs1.Value("RedeemAmt"))
-                Dim sRemark As String = ValFS("" & rs1.Value("Remark")) '60
+                Dim sTradeDate As String = "" & rs1("TradeDate") '8
+                Dim sTradeTime As String = "" & rs1("TradeTime") '6
+                Dim sStoreID As String = "" & rs1("StoreID")        '32
+                Dim sPOSID As String = "" & rs1("POSID")           '32
+                Dim sTradeType As String = "" & rs1("TradeType")   '2
+                Dim sTxnNo As String = "" & rs1("TxnNo") '60
+                Dim sRTxnNO As String = "" & rs1("RTxnNO") '60
+                Dim iTradeAmt As Int32 = ValFS("" & rs1("TradeAmt"))
+                Dim iDebitAmt As Int32 = ValFS("" & rs1("DebitAmt"))
+                Dim iRedeemAmt As Int32 = ValFS("" & rs1("RedeemAmt"))
+                Dim sRemark As String = ValFS("" & rs1("Remark")) '60
 
                 sText = "I"
                 sText = sText & FixLenLeft("JKOS", 20)
