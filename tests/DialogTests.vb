@@ -1,0 +1,128 @@
+Imports System.Windows.Forms
+
+<Collection("Screens")>
+Public Class DialogTests
+    <Fact>
+    Public Sub MsgAsksYesOrNoAndReturnsTheAnswer()
+        Dim f As New frmMsg
+        Dim shown As String = ""
+        UiDriver.Answer(Of frmMsg)(Sub(d)
+                                       shown = d.Text & "|" & d.lblMsg.Text & "|" & d.cmdOK.Visible
+                                       d.cmdYes.PerformClick()
+                                   End Sub)
+        Assert.True(f.ShowMsg("是否要離開本作業?", "AutoWB", True))
+        Assert.Equal("AutoWB|是否要離開本作業?|False", shown)
+        UiDriver.Answer(Of frmMsg)(Sub(d) d.cmdNo.PerformClick())
+        Assert.False(f.ShowMsg("是否要離開本作業?", "", True))
+    End Sub
+
+    <Fact>
+    Public Sub SureShowsItsNoticeFromAWorkerThread()
+        Dim answered As Boolean = False, onTop As Boolean = False
+        Dim worker As New Threading.Thread(
+            Sub()
+                UiDriver.Answer(Of frmSure)(Sub(d)
+                                                onTop = d.TopMost AndAlso d.cmdOK.Visible
+                                                d.cmdOK.PerformClick()
+                                            End Sub)
+                answered = AutoWB.My.MyProject.Forms.frmSure.ShowMsg("暫停轉入街口交易資訊服務", "AutoWB", False)
+            End Sub)
+        worker.Start()
+        Assert.True(worker.Join(20000))
+        Assert.True(answered)
+        Assert.True(onTop)
+    End Sub
+
+    Private Shared Function DayButton(d As frmDate, day As Integer) As Button
+        Return d.pnCalendar.Controls.OfType(Of Button)().Single(Function(b) b.Visible AndAlso b.Text = CStr(day))
+    End Function
+
+    <Fact>
+    Public Sub DatePickedIsTheClickedDayOfTheShownMonth()
+        Dim f As New frmDate
+        Dim month As String = "", days As Integer
+        UiDriver.Answer(Of frmDate)(Sub(d)
+                                        month = d.cboMonth.Text
+                                        days = d.pnCalendar.Controls.OfType(Of Button)().Count(Function(b) b.Visible)
+                                        DayButton(d, 15).PerformClick()
+                                    End Sub)
+        Assert.True(f.PickDate("2024/02/10"))
+        Assert.Equal("2024年02月|29", month & "|" & days)
+        Assert.Equal("2024/02/15", f.DatePicked)
+        ' With no default the next pick opens on the date last read.
+        UiDriver.Answer(Of frmDate)(Sub(d)
+                                        month = d.cboMonth.Text
+                                        d.cmdExit.PerformClick()
+                                    End Sub)
+        Assert.False(New frmDate().PickDate())
+        Assert.Equal("2024年02月", month)
+    End Sub
+
+    <Fact>
+    Public Sub DateNavigatesByMonthYearListAndToday()
+        Dim f As New frmDate
+        Dim seen As New List(Of String)
+        UiDriver.Answer(Of frmDate)(Sub(d)
+                                        d.cmdNext.PerformClick()
+                                        seen.Add(d.cboMonth.Text & " " & d.pnCalendar.Controls.OfType(Of Button)().Single(Function(b) b.ForeColor = Drawing.Color.Red).Text)
+                                        d.cmdNextYear.PerformClick()
+                                        seen.Add(d.cboMonth.Text)
+                                        d.btnPrevYear.PerformClick()
+                                        d.cmdPrev.PerformClick()
+                                        seen.Add(d.cboMonth.Text)
+                                        d.cboMonth.SelectedIndex = 14
+                                        seen.Add(d.cboMonth.Text)
+                                        d.cmdToday.PerformClick()
+                                        DayButton(d, 1).PerformClick()
+                                    End Sub)
+        Assert.True(f.PickDate("2024/01/31"))
+        Assert.Equal({"2024年02月 29", "2025年02月", "2024年01月", "2024年03月"}, seen)
+        Assert.Equal(Format(Date.Today, "yyyy/MM") & "/01", f.DatePicked)
+    End Sub
+
+    <Fact>
+    Public Sub NumKeyTypesBacksUpAndConfirms()
+        Dim f As New frmANumKey
+        Dim text As String = ""
+        UiDriver.Answer(Of frmANumKey)(Sub(d)
+                                           d.cmdNum3.PerformClick()
+                                           d.cmdKeyA.PerformClick()
+                                           d.cmdBack.PerformClick()
+                                           d.cmdNum4.PerformClick()
+                                           d.cmdOK.PerformClick()
+                                       End Sub)
+        Assert.True(f.ShowInput(text, "12"))
+        Assert.Equal("1234", text)
+        ' ShowInput2 shows its prompt; Enter confirms like OK.
+        Dim prompt As String = ""
+        UiDriver.Answer(Of frmANumKey)(Sub(d)
+                                           prompt = d.lblMsg.Text & "|" & d.Text
+                                           d.cmdClear.PerformClick()
+                                           d.cmdKey2.PerformClick()
+                                           UiDriver.KeyDown(d, Keys.Enter)
+                                       End Sub)
+        Assert.True(f.ShowInput2(text, "桌號", "99"))
+        Assert.Equal("桌號|桌號|/", prompt & "|" & text)
+    End Sub
+
+    <Fact>
+    Public Sub NumKeyPasswordIsMaskedAndExitReturnsFalse()
+        Dim f As New frmANumKey
+        Dim text As String = "", shown As String = ""
+        UiDriver.Answer(Of frmANumKey)(Sub(d)
+                                           shown = d.txtKey.Text & "|" & d.txtKey.PasswordChar
+                                           d.cmdKeyP.PerformClick()
+                                           d.cmdOK.PerformClick()
+                                       End Sub)
+        Assert.True(f.EnterPWD(text, "secret"))
+        Assert.Equal("|*|P", shown & "|" & text)
+        ' A plain entry after a password shows its text again; leaving still hands the text back.
+        UiDriver.Answer(Of frmANumKey)(Sub(d)
+                                           shown = d.txtKey.Text & "|" & (d.txtKey.PasswordChar = vbNullChar)
+                                           d.cmdNum7.PerformClick()
+                                           d.cmdExit.PerformClick()
+                                       End Sub)
+        Assert.False(f.ShowInput(text, "5"))
+        Assert.Equal("5|True|57", shown & "|" & text)
+    End Sub
+End Class

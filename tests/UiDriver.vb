@@ -1,0 +1,60 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+''' <summary>Drives the modal screens in the tests: answers a dialog from a timer once it shows, and
+''' clicks or presses keys on controls the way the mouse and keyboard do.</summary>
+Friend Module UiDriver
+    ''' <summary>Runs act on the first shown form of type T, from a timer on the calling thread, so
+    ''' it runs while that thread's dialog is open. A dialog still open after 10 s is hidden, so a
+    ''' test fails instead of hanging.</summary>
+    Public Sub Answer(Of T As Form)(act As Action(Of T))
+        Dim started = Date.Now
+        Dim tm As New Timer With {.Interval = 50}
+        AddHandler tm.Tick,
+            Sub()
+                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                If f IsNot Nothing Then
+                    tm.Stop()
+                    act(f)
+                ElseIf (Date.Now - started).TotalSeconds > 10 Then
+                    tm.Stop()
+                End If
+                If (Date.Now - started).TotalSeconds > 10 Then
+                    For Each x In Application.OpenForms.OfType(Of T)().ToList()
+                        x.Hide()
+                    Next
+                End If
+            End Sub
+        tm.Start()
+    End Sub
+
+    Private Sub Raise(ctl As Control, name As String, e As EventArgs)
+        ctl.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(ctl, {e})
+    End Sub
+
+    ''' <summary>A left click at a point of the control: mouse down, up, then Click.</summary>
+    Public Sub ClickAt(ctl As Control, x As Integer, y As Integer)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+        Raise(ctl, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, x, y, 0))
+        Raise(ctl, "OnMouseDown", e)
+        Raise(ctl, "OnMouseUp", e)
+        Raise(ctl, "OnClick", e)
+    End Sub
+
+    ''' <summary>Clicks the middle of a cell of a grid scrolled to the top.</summary>
+    Public Sub ClickCell(grid As C1.Win.C1FlexGrid.Classic.C1FlexGridClassic, row As Integer, col As Integer)
+        Dim y = grid.RowHeight(row) \ 2, x = grid.ColWidth(col) \ 2
+        For r = 0 To row - 1
+            If Not grid.RowHidden(r) Then y += grid.RowHeight(r)
+        Next
+        For c = 0 To col - 1
+            If Not grid.ColHidden(c) Then x += grid.ColWidth(c)
+        Next
+        ClickAt(grid, x, y)
+    End Sub
+
+    ''' <summary>A key press as the form's KeyDown sees it.</summary>
+    Public Sub KeyDown(ctl As Control, key As Keys)
+        Raise(ctl, "OnKeyDown", New KeyEventArgs(key))
+    End Sub
+End Module
