@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 <Collection("Screens")>
 Public Class DialogTests
     <Fact>
@@ -124,5 +122,45 @@ Public Class DialogTests
                                        End Sub)
         Assert.False(f.ShowInput(text, "5"))
         Assert.Equal("5|True|57", shown & "|" & text)
+    End Sub
+
+    <Fact>
+    Public Sub ComboPickRstReturnsTheClickedRow()
+        Dim f As New frmCombo
+        Dim code As String = "", dscp As String = "", head As String = ""
+        UiDriver.Answer(Of frmCombo)(Sub(d)
+                                         head = d.fgCode(0, 0) & "|" & d.fgCode(0, 1)
+                                         UiDriver.ClickCell(d.fgCode, 0, 0)
+                                         UiDriver.ClickCell(d.fgCode, 2, 1)
+                                     End Sub)
+        Assert.True(f.PickRST(New RMRST("code" & vbTab & "name;RECORD_2;A1" & vbTab & "咖啡;B2" & vbTab & "紅茶"), code, dscp, "代碼", "名稱"))
+        Assert.Equal("代碼|名稱|B2|紅茶", head & "|" & code & "|" & dscp)
+    End Sub
+
+    <Fact>
+    Public Sub ComboListsAddedItemsAndLeavesWithoutAPick()
+        Dim f As New frmCombo
+        f.AddItem("A01", "咖啡")
+        f.AddItem("A02")
+        Dim code As String = "", dscp As String = "-", hidden As Boolean
+        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 1, 0))
+        Assert.True(f.SelectItem(code, dscp))
+        Assert.Equal("A01|咖啡", code & "|" & dscp)
+        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 2, 0))
+        Assert.True(f.PickList(code, dscp, "品項"))
+        Assert.Equal("A02|", code & "|" & dscp)
+        ' PickF1 shows the code column only; 離開 and Esc return False and leave the arguments.
+        UiDriver.Answer(Of frmCombo)(Sub(d)
+                                         hidden = d.fgCode.ColHidden(1)
+                                         d.cmdExit.PerformClick()
+                                     End Sub)
+        Assert.False(f.PickF1(code))
+        Assert.True(hidden)
+        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Keys.Escape))
+        Assert.False(f.PickList(code, dscp))
+        Assert.Equal("A02", code)
+        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 1, 0))
+        Assert.True(f.PickF1(code))
+        Assert.Equal("A01", code)
     End Sub
 End Class

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-
 ''' <summary>Drives the modal screens in the tests: answers a dialog from a timer once it shows, and
 ''' clicks or presses keys on controls the way the mouse and keyboard do.</summary>
 Friend Module UiDriver
@@ -29,7 +26,7 @@ Friend Module UiDriver
     End Sub
 
     Private Sub Raise(ctl As Control, name As String, e As EventArgs)
-        ctl.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(ctl, {e})
+        ctl.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(ctl, {e})
     End Sub
 
     ''' <summary>A left click at a point of the control: mouse down, up, then Click.</summary>
