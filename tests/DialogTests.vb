@@ -163,4 +163,18 @@ Public Class DialogTests
         Assert.True(f.PickF1(code))
         Assert.Equal("A01", code)
     End Sub
+
+    <Fact>
+    Public Sub ComboPicksFromAQuery()
+        GridTests.WithMenu(Sub()
+                               Dim f As New frmCombo
+                               Dim code As String = "-", dscp As String = "-"
+                               UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Keys.Escape))
+                               Assert.False(f.PickItem("SELECT code, name FROM menu ORDER BY code", code, dscp))
+                               Assert.Equal("-", code)
+                               UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 3, 0))
+                               Assert.True(f.PickSQL("SELECT code, name FROM menu ORDER BY code", code, dscp, "代碼"))
+                               Assert.Equal("C3|綠茶", code & "|" & dscp)
+                           End Sub)
+    End Sub
 End Class

@@ -110,7 +110,7 @@ Public Class GridTests
         ' By name each field goes to the column of that name; fields without one are skipped.
         fg.ColNames = "x|code|price"
         fg.LoadRecordSet(New RMRST(data), True)
-        Assert.Equal({"", "A1", "12.5"}, {fg.Item(1, 0), fg.Item(1, 1), fg.Item(1, 2)})
+        Assert.Equal("|A1|12.5", fg.Item(1, 0) & "|" & fg.Item(1, 1) & "|" & fg.Item(1, 2))
         Assert.Equal(3, fg.Rows)
     End Sub
 
@@ -168,5 +168,60 @@ Public Class GridTests
         FGLoad(mGrid, New RMRST("code" & vbTab & "name;RECORD_2;A1" & vbTab & "咖啡;B2" & vbTab & "茶"))
         Assert.Equal({3, 2}, {mGrid.Rows, mGrid.Cols})
         Assert.Equal({"A1", "咖啡", "茶"}, {mGrid(1, 0), mGrid(1, 1), mGrid(2, 1)})
+    End Sub
+
+    ''' <summary>Runs body with goFC on a new SQLite file holding a small menu table.</summary>
+    Friend Shared Sub WithMenu(body As Action)
+        Dim db = Path.Combine(Path.GetTempPath(), "autowb-menu-" & Guid.NewGuid().ToString("N") & ".db")
+        Dim keep = FitsDB.goFC
+        FitsDB.goFC = New FitsConnection("Provider=MSDASQL;Driver={SQLite3 ODBC Driver};Database=" & db)
+        Try
+            FitsDB.goFC.ExecuteCMD("CREATE TABLE menu (code TEXT, name TEXT, price NUMERIC)")
+            FitsDB.goFC.ExecuteCMD("INSERT INTO menu VALUES ('A1', '咖啡', 12.5), ('B2', '紅茶', 30), ('C3', '綠茶', 25)")
+            body()
+        Finally
+            FitsDB.goFC.Close()
+            FitsDB.goFC = keep
+            File.Delete(db)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LoadSqlAndFitsRecordset()
+        WithMenu(Sub()
+                     Dim fg = Items("old")
+                     fg.LoadSQL("SELECT code, name, price FROM menu ORDER BY code")
+                     Assert.Equal("code|name|price", fg.ColNames)
+                     Assert.Equal({4, 1}, {fg.Rows, fg.FixedRows})
+                     Assert.Equal({"A1", "咖啡", "12.5", "25"}, {fg.Item(1, "code"), fg.Item(1, "name"), fg.Item(1, "price"), fg.Item(3, 2)})
+                     fg.ColNames = "price|x|code"
+                     fg.LoadRecordSet(FitsDB.goFC.Execute("SELECT code, price FROM menu WHERE code = 'B2'", 0), True)
+                     Assert.Equal("30||B2", fg.Item(1, 0) & "|" & fg.Item(1, 1) & "|" & fg.Item(1, 2))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub QueryRowsGoBelowOrInPlaceOfTheCurrentRow()
+        WithMenu(Sub()
+                     mGrid.Rows = 1
+                     mGrid.Cols = 2
+                     mGrid.AddItem("x1") : mGrid.AddItem("x2")
+                     Dim n As Integer = -1
+                     mGrid.Row = 1
+                     FGAddRow(mGrid, "SELECT code, name FROM menu WHERE code <> 'A1' ORDER BY code", n)
+                     Assert.Equal({"x1", "B2", "C3", "x2"}, Enumerable.Range(1, 4).Select(Function(r) CStr(mGrid(r, 0))))
+                     Assert.Equal({2, 3, FGROWQUERY}, {n, mGrid.Row, mGrid.RowData(3)})
+                     FGLoadRow(mGrid, "SELECT code, name FROM menu WHERE code = 'A1'", n)
+                     Assert.Equal({"x1", "B2", "A1", "x2"}, Enumerable.Range(1, 4).Select(Function(r) CStr(mGrid(r, 0))))
+                     Assert.Equal({1, 3}, {n, mGrid.Row})
+                     ' An empty result leaves the grid alone, and so does a grid without a current row.
+                     FGLoadRow(mGrid, "SELECT code, name FROM menu WHERE code = 'none'", n)
+                     mGrid.Row = -1
+                     FGAddRow(mGrid, "SELECT code, name FROM menu", n)
+                     Assert.Equal(5, mGrid.Rows)
+                     FGLoad(mGrid, "SELECT name, price, code FROM menu ORDER BY price")
+                     Assert.Equal({4, 3}, {mGrid.Rows, mGrid.Cols})
+                     Assert.Equal("咖啡|25|B2", mGrid(1, 0) & "|" & mGrid(2, 1) & "|" & mGrid(3, 2))
+                 End Sub)
     End Sub
 End Class
