@@ -83,7 +83,7 @@ Public Class FitsFTP
         Dim lhInternet As Long
         Dim liPort As Integer
         '開啟連線
-        lhInternet = InternetOpen("WININET", 1, vbNullString, vbNullString, 0)
+        lhInternet = InternetOpen("WININET", 1, "", "", 0)
         If lhInternet = 0 Then
             ErrorMesssage = _T("無法開啟連線", "")
             WriteLog(ErrorMesssage)

@@ -314,19 +314,22 @@ L1:
         FTPUpdateProg = False
 
         lsLocalProg = App.Path & "\" & psProgName
+        For Each lsFile As String In Directory.GetFiles(App.Path)
+            If GetFileName(lsFile) = psProgName Then lsLocalProg = lsFile
+        Next
         lsBakProg = App.Path & "\" & GetFileNameNoExt(psProgName) & ".bak"
         lsTmpHap = App.Path & "\" & GetFileNameNoExt(psProgName) & ".tmp"
 
         File.Delete(lsBakProg)
         File.Delete(lsTmpHap)
 
-        lhInternetSession = InternetOpen(vbNullString, INTERNET_OPEN_TYPE_PRECONFIG, vbNullString, vbNullString, 0)
+        lhInternetSession = InternetOpen("", INTERNET_OPEN_TYPE_PRECONFIG, "", "", 0)
         If lhInternetSession <= 0 Then
             lsMsg = _T("無法開啟連線", "")
             MsgBox(lsMsg)
             GoTo L999
         End If
-        lsFTPSRV = "203.0.113.10"
+        lsFTPSRV = getIniDef("UpdateFTP", "203.0.113.10")
         lsFTPSRV2 = "203.0.113.10"
         lhFtpSession = InternetConnect(lhInternetSession, lsFTPSRV, 0, "store", "<FTP_STORE_PASSWORD>", INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
         If lhFtpSession <= 0 Then

@@ -1,8 +1,13 @@
 Public Class IniTests
+    Implements IDisposable
     Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "autowb-ini-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(mDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mDir, True)
     End Sub
 
     ' The program names its ini with backslashes and any letter case.

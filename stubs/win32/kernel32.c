@@ -4,6 +4,7 @@
    is given for a missing file, section or key, the result is cut to the buffer, a NULL section
    or key lists the names; a write creates the file, section or key, replaces a value, and a NULL
    key or value deletes the section or key. */
+#define _GNU_SOURCE
 #include "winpath.h"
 #include <ctype.h>
 #include <stdio.h>
