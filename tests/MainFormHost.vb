@@ -31,7 +31,7 @@ Public Class MainFormHost
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pos.db"), DbFile)
         Dim lines As New List(Of String)(File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AutoWB.ini")))
         Dim settings As New List(Of String)(psSettings)
-        settings.Add("GCNT=Provider=MSDASQL;Driver={SQLite3 ODBC Driver};Database=" & DbFile)
+        If Not settings.Exists(Function(x) x.StartsWith("GCNT=")) Then settings.Add("GCNT=Provider=MSDASQL;Driver={SQLite3 ODBC Driver};Database=" & DbFile)
         If web IsNot Nothing Then settings.Add("WebURL=" & web.Url)
         For Each setting In settings
             Dim key As String = setting.Split("="c)(0) & "="
@@ -87,7 +87,7 @@ Public Class MainFormHost
                     buttons.First(Function(b) b.Text = "Cancel").PerformClick()
                 End If
             Else
-                Dim button = buttons.FirstOrDefault(Function(b) b.Text.Contains(answer))
+                Dim button = buttons.FirstOrDefault(Function(b) b.Visible AndAlso b.Text.Contains(answer))
                 If button Is Nothing OrElse answer = "" Then
                     f.Close()
                 Else
@@ -118,7 +118,7 @@ Public Class MainFormHost
 
     ''' <summary>The tooltips set on a control (ToolTip instances hook its MouseEnter).</summary>
     Public Shared Function ToolTips(c As Control) As List(Of String)
-        Dim events = CType(GetType(ComponentModel.Component).GetProperty("Events", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(c), ComponentModel.EventHandlerList)
+        Dim events = CType(GetType(System.ComponentModel.Component).GetProperty("Events", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(c), System.ComponentModel.EventHandlerList)
         Dim handlers = events(GetType(Control).GetField("MouseEnterEvent", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing))
         Return handlers.GetInvocationList().Select(Function(d) TryCast(d.Target, ToolTip)).Where(Function(t) t IsNot Nothing).Select(Function(t) t.GetToolTip(c)).ToList()
     End Function
@@ -149,7 +149,8 @@ Public Class MainFormHost
                     While rd.Read()
                         Dim row As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                         For c = 0 To rd.FieldCount - 1
-                            row(rd.GetName(c)) = Convert.ToString(rd.GetValue(c), Globalization.CultureInfo.InvariantCulture)
+                            ' Dates are read as the text stored.
+                            row(rd.GetName(c)) = If(rd.IsDBNull(c), "", If(rd.GetDataTypeName(c) = "datetime", rd.GetString(c), Convert.ToString(rd.GetValue(c), Globalization.CultureInfo.InvariantCulture)))
                         Next
                         result.Add(row)
                     End While

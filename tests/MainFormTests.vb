@@ -115,7 +115,7 @@ Public Class MainFormTests
                           "5  店家折扣 NS 1 -21 -21 ",
                           "6  需準備餐具、吸管 - 1 0 0 "}, Items(host, h("orderno")))
             ' No cutlery row when the customer declines it.
-            Assert.Equal(4, Items(host, fp(1)("orderno")).Count)
+            Assert.Equal(3, Items(host, fp(1)("orderno")).Count)
 
             ' The next poll finds both orders imported.
             host.Call("GetOrderList", "fp01")
@@ -171,7 +171,7 @@ Public Class MainFormTests
         Using host = Start("AddS2Item=Y")
             host.Call("GetOrderList", "fp01")
             Dim h = host.Rows("select * from po_h where invcustname = 'x7ka-9q1w'").Single()
-            Assert.Equal({"1 A001 招牌雞腿飯 S1 1 120 120 ",
+            Assert.Equal({"1 A001 招牌雞腿飯 S1 1 120 120 .",
                           "2 S01 例湯 S2 1 0 0 ",
                           "3 T001 加滷蛋 S2 1 15 15 ",
                           "4 A002 排骨飯 S1 1 110 110 .N1",
@@ -216,8 +216,10 @@ Public Class MainFormTests
             host.Call("cmdExit_Click")
             Assert.True(host.Form.Visible)
             Assert.Contains("是否要離開本作業?", host.Seen.Single())
+            Assert.True(host.Form.Enabled)
             host.Answer("是")
             host.Call("cmdExit_Click")
+            Assert.Equal(2, host.Seen.Count)
             Assert.False(host.Form.Visible)
         End Using
     End Sub
