@@ -258,8 +258,8 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         lblMsg.Text = ""
-        DoEvents()
         Timer1.Enabled = True
+        DoEvents()
         Exit Sub
 Err_Renamed:
         ErrorSave("Timer1_Tick")

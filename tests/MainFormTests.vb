@@ -73,7 +73,9 @@ Public Class MainFormTests
             Assert.NotNull(goFC)
             Assert.Contains("啟動服務" & vbTab & "OK", host.GridLines())
 
-            host.Call("cmdStop_Click")
+            ' 停止 clicked while a pass runs (its click handled by the pass's DoEvents) stays stopped.
+            host.Form.BeginInvoke(New Action(Sub() host.Call("cmdStop_Click")))
+            host.Call("Timer1_Tick")
             Assert.False(host.Form.Timer1.Enabled)
             Assert.True(host.Form.cmdExec.Visible)
             Assert.Contains("停止服務" & vbTab & "服務已停止", host.GridLines())
