@@ -12,6 +12,13 @@ Public Class DialogTests
         Assert.Equal("AutoWB|是否要離開本作業?|False", shown)
         UiDriver.Answer(Of frmMsg)(Sub(d) d.cmdNo.PerformClick())
         Assert.False(f.ShowMsg("是否要離開本作業?", "", True))
+        ' A notice (here a missing code table) shows 確定 alone on the form's default instance.
+        UiDriver.Answer(Of frmMsg)(Sub(d)
+                                       shown = d.lblMsg.Text & "|" & d.cmdYes.Visible
+                                       d.cmdOK.PerformClick()
+                                   End Sub)
+        FitsDB.JPCode_Init("none.txt")
+        Assert.Equal(_T("請安裝日文轉換字碼表", "") & ":none.txt|False", shown)
     End Sub
 
     <Fact>
