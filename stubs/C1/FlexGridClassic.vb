@@ -527,6 +527,7 @@ Namespace C1.Win.C1FlexGrid.Classic
             If mRows(row).Hidden Then Return False
             Dim level = mRows(row).OutlineLevel
             For r As Integer = row - 1 To mFixedRows Step -1
+                If level <= 0 Then Exit For
                 Dim above = mRows(r)
                 If above.IsSubtotal AndAlso above.OutlineLevel < level Then
                     If above.IsCollapsed Then Return False
@@ -765,17 +766,17 @@ Namespace C1.Win.C1FlexGrid.Classic
             mVScroll.Value = Math.Min(Math.Max(TopRow, mFixedRows), max)
         End Sub
 
+        ''' <summary>Scrolls just enough for the row to be in sight.</summary>
         Private Sub ShowRow(row As Integer)
             If row < mFixedRows Then Exit Sub
-            If row < TopRow Then
-                TopRow = row
-            Else
-                Dim room = DataHeight()
-                For r As Integer = TopRow To row
-                    If RowShown(r) Then room -= RowHeight(r)
-                Next
-                If room < 0 Then TopRow = TopRow + 1 : ShowRow(row)
-            End If
+            If row < TopRow Then TopRow = row : Exit Sub
+            Dim room = DataHeight(), top = row
+            For r As Integer = row To mFixedRows Step -1
+                If RowShown(r) Then room -= RowHeight(r)
+                If room < 0 Then Exit For
+                top = r
+            Next
+            If top > TopRow Then TopRow = top
         End Sub
 
         Private Function RowSpans() As List(Of Span)
