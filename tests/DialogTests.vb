@@ -38,8 +38,8 @@ Public Class DialogTests
         Assert.True(onTop)
     End Sub
 
-    Private Shared Function DayButton(d As frmDate, day As Integer) As Button
-        Return d.pnCalendar.Controls.OfType(Of Button)().Single(Function(b) b.Visible AndAlso b.Text = CStr(day))
+    Private Shared Function DayButton(d As frmDate, day As Integer) As Windows.Forms.Button
+        Return d.pnCalendar.Controls.OfType(Of Windows.Forms.Button)().Single(Function(b) b.Visible AndAlso b.Text = CStr(day))
     End Function
 
     <Fact>
@@ -48,7 +48,7 @@ Public Class DialogTests
         Dim month As String = "", days As Integer
         UiDriver.Answer(Of frmDate)(Sub(d)
                                         month = d.cboMonth.Text
-                                        days = d.pnCalendar.Controls.OfType(Of Button)().Count(Function(b) b.Visible)
+                                        days = d.pnCalendar.Controls.OfType(Of Windows.Forms.Button)().Count(Function(b) b.Visible)
                                         DayButton(d, 15).PerformClick()
                                     End Sub)
         Assert.True(f.PickDate("2024/02/10"))
@@ -69,7 +69,7 @@ Public Class DialogTests
         Dim seen As New List(Of String)
         UiDriver.Answer(Of frmDate)(Sub(d)
                                         d.cmdNext.PerformClick()
-                                        seen.Add(d.cboMonth.Text & " " & d.pnCalendar.Controls.OfType(Of Button)().Single(Function(b) b.ForeColor = Drawing.Color.Red).Text)
+                                        seen.Add(d.cboMonth.Text & " " & d.pnCalendar.Controls.OfType(Of Windows.Forms.Button)().Single(Function(b) b.ForeColor = Drawing.Color.Red).Text)
                                         d.cmdNextYear.PerformClick()
                                         seen.Add(d.cboMonth.Text)
                                         d.btnPrevYear.PerformClick()
@@ -104,7 +104,7 @@ Public Class DialogTests
                                            prompt = d.lblMsg.Text & "|" & d.Text
                                            d.cmdClear.PerformClick()
                                            d.cmdKey2.PerformClick()
-                                           UiDriver.KeyDown(d, Keys.Enter)
+                                           UiDriver.KeyDown(d, Windows.Forms.Keys.Enter)
                                        End Sub)
         Assert.True(f.ShowInput2(text, "桌號", "99"))
         Assert.Equal("桌號|桌號|/", prompt & "|" & text)
@@ -163,7 +163,7 @@ Public Class DialogTests
                                      End Sub)
         Assert.False(f.PickF1(code))
         Assert.True(hidden)
-        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Keys.Escape))
+        UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Windows.Forms.Keys.Escape))
         Assert.False(f.PickList(code, dscp))
         Assert.Equal("A02", code)
         UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 1, 0))
@@ -176,7 +176,7 @@ Public Class DialogTests
         GridTests.WithMenu(Sub()
                                Dim f As New frmCombo
                                Dim code As String = "-", dscp As String = "-"
-                               UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Keys.Escape))
+                               UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.KeyDown(d, Windows.Forms.Keys.Escape))
                                Assert.False(f.PickItem("SELECT code, name FROM menu ORDER BY code", code, dscp))
                                Assert.Equal("-", code)
                                UiDriver.Answer(Of frmCombo)(Sub(d) UiDriver.ClickCell(d.fgCode, 3, 0))

@@ -2,8 +2,8 @@
 Public Class GridTests
     Implements IDisposable
 
-    Private ReadOnly mForm As New Form With {.Width = 600, .Height = 400}
-    Private ReadOnly mGrid As New C1FlexGridClassic With {.Dock = DockStyle.Fill}
+    Private ReadOnly mForm As New Windows.Forms.Form With {.Width = 600, .Height = 400}
+    Private ReadOnly mGrid As New C1FlexGridClassic With {.Dock = Windows.Forms.DockStyle.Fill}
     Private ReadOnly mTemp As String = Path.Combine(Path.GetTempPath(), "autowb-grid-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
@@ -72,12 +72,12 @@ Public Class GridTests
     Public Sub ColoursSpareTheFixedCells()
         Dim fg = Items("A" & vbTab & "1", "B" & vbTab & "2")
         fg.FixedCols = 1
-        fg.SetRowBackColor(1, Color.Pink)
-        fg.SetColForeColor("qty", Color.Red)
-        Dim back = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpBackColor, r, c), Color)
-        Dim fore = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpForeColor, r, c), Color)
-        Assert.Equal({mGrid.BackColor, Color.Pink, Color.Pink, mGrid.BackColor}, {back(1, 0), back(1, 1), back(1, 2), back(2, 1)})
-        Assert.Equal({mGrid.ForeColor, Color.Red, Color.Red}, {fore(0, 1), fore(1, 1), fore(2, 1)})
+        fg.SetRowBackColor(1, Drawing.Color.Pink)
+        fg.SetColForeColor("qty", Drawing.Color.Red)
+        Dim back = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpBackColor, r, c), Drawing.Color)
+        Dim fore = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpForeColor, r, c), Drawing.Color)
+        Assert.Equal({mGrid.BackColor, Drawing.Color.Pink, Drawing.Color.Pink, mGrid.BackColor}, {back(1, 0), back(1, 1), back(1, 2), back(2, 1)})
+        Assert.Equal({mGrid.ForeColor, Drawing.Color.Red, Drawing.Color.Red}, {fore(0, 1), fore(1, 1), fore(2, 1)})
     End Sub
 
     <Fact>
@@ -123,7 +123,7 @@ Public Class GridTests
         UiDriver.ClickCell(mGrid, 1, 1)
         UiDriver.ClickCell(mGrid, 0, 1)
         Assert.Equal({3}, fg.MultiSelectedList)
-        Assert.Equal(Color.Yellow, mGrid.Cell(CellPropertySettings.flexcpBackColor, 3, 1))
+        Assert.Equal(Drawing.Color.Yellow, mGrid.Cell(CellPropertySettings.flexcpBackColor, 3, 1))
         Assert.Equal(mGrid.BackColor, mGrid.Cell(CellPropertySettings.flexcpBackColor, 1, 1))
         ' Leaving the mode clears the choice and gives the grid its own settings back.
         fg.MultiSelectMode = False

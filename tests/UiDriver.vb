@@ -4,12 +4,12 @@ Friend Module UiDriver
     ''' <summary>Runs act on the first shown form of type T, from a timer on the calling thread, so
     ''' it runs while that thread's dialog is open. A dialog still open after 10 s is hidden, so a
     ''' test fails instead of hanging.</summary>
-    Public Sub Answer(Of T As Form)(act As Action(Of T))
+    Public Sub Answer(Of T As Windows.Forms.Form)(act As Action(Of T))
         Dim started = Date.Now
-        Dim tm As New Timer With {.Interval = 50}
+        Dim tm As New Windows.Forms.Timer With {.Interval = 50}
         AddHandler tm.Tick,
             Sub()
-                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                Dim f = Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
                 If f IsNot Nothing Then
                     tm.Stop()
                     act(f)
@@ -17,7 +17,7 @@ Friend Module UiDriver
                     tm.Stop()
                 End If
                 If (Date.Now - started).TotalSeconds > 10 Then
-                    For Each x In Application.OpenForms.OfType(Of T)().ToList()
+                    For Each x In Windows.Forms.Application.OpenForms.OfType(Of T)().ToList()
                         x.Hide()
                     Next
                 End If
@@ -25,14 +25,14 @@ Friend Module UiDriver
         tm.Start()
     End Sub
 
-    Private Sub Raise(ctl As Control, name As String, e As EventArgs)
+    Private Sub Raise(ctl As Windows.Forms.Control, name As String, e As EventArgs)
         ctl.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(ctl, {e})
     End Sub
 
     ''' <summary>A left click at a point of the control: mouse down, up, then Click.</summary>
-    Public Sub ClickAt(ctl As Control, x As Integer, y As Integer)
-        Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
-        Raise(ctl, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, x, y, 0))
+    Public Sub ClickAt(ctl As Windows.Forms.Control, x As Integer, y As Integer)
+        Dim e As New Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 1, x, y, 0)
+        Raise(ctl, "OnMouseMove", New Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.None, 0, x, y, 0))
         Raise(ctl, "OnMouseDown", e)
         Raise(ctl, "OnMouseUp", e)
         Raise(ctl, "OnClick", e)
@@ -51,7 +51,7 @@ Friend Module UiDriver
     End Sub
 
     ''' <summary>A key press as the form's KeyDown sees it.</summary>
-    Public Sub KeyDown(ctl As Control, key As Keys)
-        Raise(ctl, "OnKeyDown", New KeyEventArgs(key))
+    Public Sub KeyDown(ctl As Windows.Forms.Control, key As Windows.Forms.Keys)
+        Raise(ctl, "OnKeyDown", New Windows.Forms.KeyEventArgs(key))
     End Sub
 End Module
