@@ -180,4 +180,55 @@ Public Class DatabaseTests
         Assert.False(lTarget.LoadText(Path.Combine(mFiles.Folder, "none.txt"), "menutype", liRecs, liErrs))
         lTarget.Close()
     End Sub
+
+    <Fact>
+    Public Sub TableRowIsSavedAndLoadedOverFitsConnection()
+        Dim lRow As New FitsData("po_h", mFC)
+        lRow.Item("OrderNo") = "0012_F2401311230"
+        lRow.Item("OrderDate") = "2024/01/31 12:30:00"
+        lRow.Item("Amt") = "120.50"
+        lRow.FileDate = "1999/01/01"
+        Assert.True(lRow.Save(mFC))
+        Assert.Equal(1, lRow.RNo)
+        lRow.Item("Amt") = "99"
+        lRow.Remark = "it's late"
+        Assert.True(lRow.Save(mFC))
+        Assert.Equal("1", Scalar("select count(*) from po_h"))
+
+        Dim lRead As New FitsData("po_h", mFC.Execute("select * from po_h"))
+        Assert.Equal("1|0012_F2401311230|2024/01/31 12:30:00||99|it's late",
+                     String.Join("|", {"rno", "orderno", "OrderDate", "ShipDate", "Amt", "Remark"}.Select(Function(k) lRead.Item(k))))
+        Assert.StartsWith(Format(Today, "yyyy/MM/dd"), lRead.FileDate)
+        Assert.StartsWith(Format(Today, "yyyy/MM/dd"), lRead.UpdDate)
+        lRead.GetData(mFC.Execute("select * from po_h where rno = 2"))
+        Assert.Equal(0, lRead.RNo)
+        Assert.False(New FitsData("po_x", mFC).Save(mFC))
+        Assert.False(New FitsData("", mFC).AddNew(mFC))
+    End Sub
+
+    <Fact>
+    Public Sub TableRowIsSavedAndLoadedOverAdoConnection()
+        Dim lsCnt As String = mFiles.PosConnectionString("ado.db")
+        Dim lCnt As ADODB.Connection = Nothing
+        Assert.True(ConnectADO(lsCnt, lCnt))
+        bmADODB.SetDBType(lsCnt)
+        Dim lRow As New FitsData("po_i")
+        lRow.Item("ItemName") = "Tea"
+        lRow.Item("Qty") = "2"
+        lRow.Item("ShipDate") = "2024-01-31"
+        Assert.True(lRow.AddNew(lCnt))
+        Assert.True(lRow.AddNew(lCnt))
+        Assert.Equal(2, lRow.RNo)
+        lRow.Item("Qty") = "3"
+        Assert.True(lRow.Update(lCnt))
+
+        Dim lRead As New FitsData("po_i", lCnt.Execute("select * from po_i order by rno desc"))
+        Assert.Equal("2|Tea|3|2024/01/31",
+                     String.Join("|", {"rno", "ItemName", "Qty", "ShipDate"}.Select(Function(k) lRead.Item(k))))
+        Assert.StartsWith(Format(Today, "yyyy/MM/dd"), lRead.UpdDate)
+        lRead.GetData(lCnt.Execute("select * from po_i where rno = 1"))
+        Assert.Equal("2||", lRead.Item("Qty") & "|" & lRead.UpdDate & "|" & lRead.Item("Remark"))
+        Assert.False(New FitsData("po_x").Update(lCnt))
+        lCnt.Close()
+    End Sub
 End Class
