@@ -178,7 +178,9 @@ Public Class Recordset
                 lValues.Add(mEdit(i))
             End If
         Next
-        If mbNew Then
+        If mbNew AndAlso lsCols.Count = 0 Then
+            lsSQL = "insert into " & lsTable & " default values"
+        ElseIf mbNew Then
             lsSQL = "insert into " & lsTable & " (" & String.Join(", ", lsCols) & ") values (" &
                     String.Join(", ", lsCols.Select(Function(c) "?")) & ")"
         Else
