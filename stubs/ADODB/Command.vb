@@ -38,15 +38,9 @@ Public Class Parameters
         End Get
     End Property
 
-    ''' <summary>
-    ''' By position, or by name ignoring case.
-    ''' </summary>
-    Default Public ReadOnly Property Item(ByVal Index As Object) As Parameter
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As Parameter
         Get
-            If TypeOf Index Is String Then
-                Return mList.First(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-            End If
-            Return mList(CInt(Index))
+            Return mList(Index)
         End Get
     End Property
 

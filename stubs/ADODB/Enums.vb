@@ -2,15 +2,12 @@
 ' numeric values.
 
 Public Enum CursorLocationEnum
-    adUseNone = 1
     adUseServer = 2
     adUseClient = 3
 End Enum
 
 Public Enum CursorTypeEnum
     adOpenUnspecified = -1
-    adOpenForwardOnly = 0
-    adOpenKeyset = 1
     adOpenDynamic = 2
     adOpenStatic = 3
 End Enum
@@ -19,20 +16,14 @@ Public Enum LockTypeEnum
     adLockUnspecified = -1
     adLockReadOnly = 1
     adLockPessimistic = 2
-    adLockOptimistic = 3
-    adLockBatchOptimistic = 4
 End Enum
 
 Public Enum CommandTypeEnum
-    adCmdUnspecified = -1
-    adCmdText = 1
-    adCmdTable = 2
     adCmdStoredProc = 4
     adCmdUnknown = 8
 End Enum
 
 Public Enum ExecuteOptionEnum
-    adOptionUnspecified = -1
     adExecuteNoRecords = 128
 End Enum
 
@@ -46,11 +37,7 @@ Public Enum ObjectStateEnum
 End Enum
 
 Public Enum ParameterDirectionEnum
-    adParamUnknown = 0
     adParamInput = 1
-    adParamOutput = 2
-    adParamInputOutput = 3
-    adParamReturnValue = 4
 End Enum
 
 Public Enum DataTypeEnum
