@@ -222,7 +222,7 @@ ErrProc:
             Dim loDefaultBtn As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1
             MessageBox.Show(loMsg)
         Else
-            System.Diagnostics.Process.Start("Notepad.Exe", psFileName)
+            System.Diagnostics.Process.Start("Notepad.Exe", """" & psFileName & """")
         End If
 Exit_loop:
         Exit Sub
