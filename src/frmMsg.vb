@@ -22,15 +22,15 @@ Public Class frmMsg
 
     Private Sub cmdYes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdYes.Click, cmdOK.Click
         mbYes = True
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Private Sub frmMsg_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        If e.KeyCode = Keys.Escape Then Me.Hide()
+        If e.KeyCode = Keys.Escape Then Me.Close()
     End Sub
 
     Private Sub cmdNo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdNo.Click
         mbYes = False
-        Me.Hide()
+        Me.Close()
     End Sub
 End Class
