@@ -17,7 +17,7 @@
 #include <time.h>
 #include <unistd.h>
 
-#define MAX_HANDLES 256
+#define MAX_HANDLES 4096
 #define ERROR_NO_MORE_FILES 18
 #define ERROR_INSUFFICIENT_BUFFER 122
 #define ERROR_INVALID_HANDLE 6
