@@ -151,6 +151,7 @@ Public Class RMDB
         Dim lCommand As RMCommand = RMCommand.GetCNTCommand(lPass)
         If Not ExecCmd(lCommand) Then Return False
         If lCommand.ReturnCode <> "00" Then
+            msErrorMessage = lCommand.ResponseData
             Return False
         End If
         ' Login reply layout: chars 1-4 server version, char 5 "Y" for UTF-8, chars 6-9 the new
@@ -172,6 +173,8 @@ Public Class RMDB
             mType = DBType.Access
         ElseIf lsVer = "PGSQL" Then
             mType = DBType.Postgres
+        ElseIf lsVer = "SQLITE" Then
+            mType = DBType.SQLite
         Else
             mType = DBType.Unknow
         End If
@@ -427,6 +430,9 @@ Public Class RMDB
     End Function
 
     Public Sub WriteAPLog(psProgID As String, psActionID As String, psLogMsg As String, Optional psRemark As String = "")
+        Execute("INSERT INTO xxAPLOG (  UserID,  LoginWS,  ProgID,  ActionID,  LogMsg,  Remark,  FileDate  ) VALUES ( " &
+                QuotStr(gUserID) & ", " & QuotStr(My.Computer.Name) & ", " & QuotStr(psProgID) & ", " & QuotStr(psActionID) & ", " &
+                QuotStr(psLogMsg) & ", " & QuotStr(psRemark) & ", " & msGetDateString & ") ")
     End Sub
 
     Public Function DelByKey(psTableName As String, psKeyField As String, psKey As String) As Boolean

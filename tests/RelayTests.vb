@@ -1,0 +1,220 @@
+Public Class RelayTests
+    Implements IClassFixture(Of RelayFixture)
+
+    Private ReadOnly fx As RelayFixture
+
+    Public Sub New(ByVal fixture As RelayFixture)
+        fx = fixture
+    End Sub
+
+    Private Function TempFile() As String
+        Return Path.Combine(fx.Folder, Guid.NewGuid().ToString("N") & ".csv")
+    End Function
+
+    <Fact>
+    Public Sub OpenLogsInOrTellsWhyNot()
+        Dim cnt As New RMDB(fx.ConnectionString())
+        Assert.True(cnt.Open())
+        Assert.Equal("1.00", cnt.RMVersion)
+        Assert.Equal(DBType.SQLite, cnt.Dscp)
+        Assert.Equal("1", cnt.Execute("SELECT 1").Item(0))
+
+        Dim refused As New RMDB(fx.ConnectionString("wrong"))
+        Assert.False(refused.Open())
+        Assert.Equal("login refused", refused.ErrorMessage)
+
+        Dim noHost As New RMDB("Port=" & fx.Port)
+        Assert.False(noHost.Open())
+        Assert.Equal("未設定主機IP", noHost.ErrorMessage)
+
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim closedPort As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim nobody As New RMDB("host=127.0.0.1;Port=" & closedPort & ";CmdLens=8")
+        Assert.False(nobody.Open())
+        Assert.Equal("連線失敗", nobody.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub SelectGivesRecordsetToWalk()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO item (code, name, price, sdate) VALUES ('W1', '甲', 12.5, '2026-12-01 10:30:00'), ('W2', 'b', 3, NULL), ('W3', 'c', 0, NULL)")
+        Dim rs As RMRST = cnt.Execute("select code, name, price, sdate from item where code like 'W%' order by code")
+        Assert.Equal("00", rs.ReturnCode)
+        Assert.Equal(3, rs.RecordCount)
+        Assert.Equal(4, rs.FieldCount)
+        Assert.Equal("name", rs.FieldName(1))
+        Assert.Equal(2, rs.IndexOf(" PRICE "))
+        Assert.Equal("Text Text Numeric DateTime Unknown", String.Join(" ", Enumerable.Range(0, 5).Select(Function(i) rs.DataType(i))))
+        Assert.Equal("W1", rs.Item(0))
+        Assert.Equal("甲", rs.Item("NAME"))
+        Assert.Equal("2026/12/01 10:30:00", rs.Item("sdate"))
+        Assert.Equal("", rs.Item("nosuch"))
+        Assert.False(rs.MoveNext())
+        Assert.Equal("W2", rs.Item(0))
+        rs.MoveLast()
+        Assert.Equal("W3", rs.Item("code"))
+        Assert.True(rs.MoveNext())
+        Assert.Equal("", rs.Item(0))
+        rs.MoveFirst()
+        Assert.True(rs.MovePrevious())
+        Assert.False(rs.IsNull)
+
+        rs.KeyField = "code"
+        Assert.Equal("b", rs.DataByKey("w2", "name"))
+        Assert.Equal("", rs.DataByKey("W9", "name"))
+
+        Dim none As RMRST = cnt.Execute("select code from item where 1 <> 1")
+        Assert.True(none.EOF)
+        Assert.True(none.IsNull)
+        Assert.Equal("code", none.FieldName(0))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsetWritesFileCsvAndLine()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO item (code, name, price, sdate) VALUES ('F1', 'O''Neil', 7.25, '2026-12-02 08:00:00'), ('F2', '乙', 1, NULL)")
+        Const Query As String = "select rno, code, name, price, sdate from item where code like 'F%' order by code"
+        Dim rs As RMRST = cnt.Execute(Query)
+        Assert.Equal("'F1','O''Neil',7.25,'2026/12/02 08:00:00'", rs.WriteToLine())
+        Assert.Equal("F1|O'Neil|7.25|2026/12/02 08:00:00", rs.WriteToLine(False, "|"))
+
+        Dim file = TempFile()
+        Assert.True(rs.WriteToFile(file, "item"))
+        Assert.True(rs.EOF)
+        Assert.Equal({"TABLECSV_item", "code,name,price,sdate", "'F1','O''Neil',7.25,'2026/12/02 08:00:00'", "'F2','乙',1,NULL"},
+                     IO.File.ReadAllLines(file, Text.Encoding.Default))
+        rs.MoveLast()
+        Assert.True(rs.WriteToCSV(file, "", True))
+        Assert.Equal("'F2','乙',1,NULL", IO.File.ReadAllLines(file, Text.Encoding.Default).Last())
+        Assert.Equal(6, IO.File.ReadAllLines(file, Text.Encoding.Default).Length)
+
+        Dim written = TempFile()
+        Assert.True(cnt.WriteText(Query, written))
+        Assert.Equal(IO.File.ReadAllLines(file, Text.Encoding.Default).Skip(1).Take(3), IO.File.ReadAllLines(written, Text.Encoding.Default))
+        Assert.False(cnt.WriteText("select code from item where 1 <> 1", TempFile()))
+        Assert.False(cnt.Execute("select code from item where 1 <> 1").WriteToCSV(written))
+    End Sub
+
+    <Fact>
+    Public Sub StatementsGiveAffectedRowsAndErrorsTheirMessage()
+        Dim cnt = fx.Connect()
+        Dim affected As Integer = -1
+        Dim rs As RMRST = cnt.Execute("INSERT INTO item (code, name, price) VALUES ('S1', 'a', 1), ('S2', 'b', 2), ('S3', 'c', 3)", affected)
+        Assert.Equal(3, affected)
+        Assert.Equal(3, rs.RecordCount)
+        cnt.SQL = "UPDATE item SET price = price * 10 WHERE code IN ('S1', 'S2')"
+        cnt.Execute(, affected)
+        Assert.Equal(2, affected)
+        Assert.Equal("20", cnt.Execute("select price from item where code = 'S2'").Item(0))
+        cnt.Execute("DELETE FROM item WHERE code LIKE 'S%'", affected)
+        Assert.Equal(3, affected)
+        cnt.Execute("DELETE FROM item WHERE code LIKE 'S%'", affected)
+        Assert.Equal(0, affected)
+
+        rs = cnt.Execute("select * from nosuch")
+        Assert.NotEqual("00", rs.ReturnCode)
+        Assert.Contains("no such table: nosuch", rs.Message)
+        Assert.True(rs.EOF)
+        rs = cnt.Execute("UPDATE item SET nosuch = 1", affected)
+        Assert.NotEqual("00", rs.ReturnCode)
+        Assert.Contains("nosuch", rs.Message)
+        Assert.Equal(0, affected)
+    End Sub
+
+    <Fact>
+    Public Sub ParamsAndCodesAreLookedUp()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO xxparam (ParamID, ParamValue) VALUES ('ShopID', 'S01'), ('Blank', '')")
+        cnt.Execute("INSERT INTO xxcode (CodeType, Code, Dscp, ProgCode, Remark) VALUES ('Takeout_Note', 'N1', '少冰', 'P1', 'R1')")
+        Assert.Equal("S01", cnt("ShopID"))
+        Assert.Equal("def", cnt.Param("Missing", "def"))
+        Assert.Equal("def", cnt.Param("Blank", "def"))
+        Dim value As String = "x"
+        Assert.True(cnt.GetParamValue(" ShopID ", value))
+        Assert.Equal("S01", value)
+        Assert.False(cnt.GetParamValue("Blank", value))
+        Assert.Equal("", value)
+        Assert.False(cnt.GetParamValue("", value))
+
+        Dim dscp = "", progCode = "", remark = ""
+        Assert.True(cnt.GetCode("Takeout_Note", "N1", dscp, progCode, remark))
+        Assert.Equal({"少冰", "P1", "R1"}, {dscp, progCode, remark})
+        Assert.Equal("少冰", cnt.CodeDscp("Takeout_Note", "N1"))
+        Assert.False(cnt.GetCode("Takeout_Note", "N9"))
+        Assert.Equal("", cnt.CodeDscp("Takeout_Note", "N9"))
+    End Sub
+
+    <Fact>
+    Public Sub ExistsChecksTablesFieldsAndData()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO item (code, name) VALUES ('E1', 'x,y')")
+        Assert.True(cnt.TableExists(" ITEM "))
+        Assert.False(cnt.TableExists("nosuch"))
+        Assert.False(cnt.TableExists(""))
+        Assert.True(cnt.FieldExists("item", "Name"))
+        Assert.False(cnt.FieldExists("item", "nosuch"))
+        Assert.False(cnt.FieldExists("nosuch", "name"))
+        Assert.True(cnt.DataExists("item", "code", "E1"))
+        Assert.True(cnt.DataExists("item", "name", "x,y"))
+        Assert.False(cnt.DataExists("item", "code", "E9"))
+        Assert.True(cnt.DataExists("item", "code", ""))
+        Assert.False(cnt.DataExists("item", "", "E1"))
+    End Sub
+
+    <Fact>
+    Public Sub NumbersComeFromXxnoAndNewRows()
+        Dim cnt = fx.Connect()
+        Dim noNext As Integer, noStr As String = ""
+        Assert.True(cnt.GetNextXXNo("PO", "T", noNext, noStr))
+        Assert.Equal(1, noNext)
+        Assert.Equal("T-001", noStr)
+        Assert.True(cnt.GetNextXXNo("PO", "T", noNext, noStr))
+        Assert.Equal("T-002", noStr)
+        Assert.True(cnt.GetNextXXNo("PO", "U", noNext, noStr))
+        Assert.Equal("U-001", noStr)
+        cnt.Execute("UPDATE xxno SET NoNext = 1000 WHERE NoCode = 'PO' AND NoBy = 'T'")
+        Assert.True(cnt.GetNextXXNo("PO", "T", noNext, noStr))
+        Assert.Equal(1000, noNext)
+        Assert.Equal("T1000", noStr)
+
+        cnt.Execute("INSERT INTO item (code) VALUES ('N1')")
+        Dim rno As Long = cnt.GetNewRNo()
+        Assert.True(rno > 0)
+        Assert.Equal("N1", cnt.GetRecByRNo("item", rno).Item("code"))
+    End Sub
+
+    <Fact>
+    Public Sub WriteAPLogAddsLogRow()
+        Dim cnt = fx.Connect()
+        cnt.WriteAPLog("RelayTest", "Start", "服務啟動", "remark")
+        Dim rs As RMRST = cnt.Execute("select ActionID, LogMsg, Remark, LoginWS, FileDate from xxaplog where ProgID = 'RelayTest'")
+        Assert.Equal(1, rs.RecordCount)
+        Assert.Equal({"Start", "服務啟動", "remark", Environment.MachineName}, Enumerable.Range(0, 4).Select(Function(i) rs.Item(i)))
+        Assert.Equal(Today, CDate(rs.Item("FileDate")).Date)
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreReadAndDeletedByKeyOrRNo()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO item (code, name) VALUES ('D1', 'one'), ('D2', 'two'), ('D3', 'three')")
+        Dim rno As Long = CLng(cnt.Execute("select rno from item where code = 'D2'").Item(0))
+        Dim rec As RMRST = cnt.GetRecByRNo("item", rno)
+        Assert.Equal("two", rec.Item("name"))
+        Assert.True(cnt.GetRecByRNo("item", -5).EOF)
+
+        Assert.True(cnt.DelByRNo("item", rno))
+        Assert.True(cnt.DelByKey("item", "code", "D3"))
+        Assert.Equal({"D1"}, ColumnValues(cnt.Execute("select code from item where code like 'D%'")))
+    End Sub
+
+    Private Function ColumnValues(ByVal rs As RMRST) As List(Of String)
+        Dim values As New List(Of String)
+        Do Until rs.EOF
+            values.Add(rs.Item(0))
+            rs.MoveNext()
+        Loop
+        Return values
+    End Function
+End Class
