@@ -72,6 +72,17 @@ Public Class RelayTests
     End Sub
 
     <Fact>
+    Public Sub LongRepliesArriveWhole()
+        Dim cnt = fx.Connect()
+        cnt.Execute("INSERT INTO item (code, name, price) WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 300) " &
+                    "SELECT printf('L%03d', i), '雞腿便當第' || i || '號', i * 1.5 FROM n")
+        Dim rs As RMRST = cnt.Execute("select code, name, price from item where code like 'L%' order by code")
+        Assert.Equal(300, ColumnValues(rs).Count)
+        rs.MoveLast()
+        Assert.Equal("'L300','雞腿便當第300號',450", rs.WriteToLine())
+    End Sub
+
+    <Fact>
     Public Sub RecordsetWritesFileCsvAndLine()
         Dim cnt = fx.Connect()
         cnt.Execute("INSERT INTO item (code, name, price, sdate) VALUES ('F1', 'O''Neil', 7.25, '2026-12-02 08:00:00'), ('F2', '乙', 1, NULL)")

@@ -5,7 +5,7 @@
 ' Start:  mono RelayServer.exe [port=9100] [password=relay] [database=pos.db] [cmdlens=6]
 ' A setting left off the command line comes from RelayServer.exe.config (appSettings Port,
 ' Password, Database, CmdLens). It listens on 127.0.0.1 only, prints "listening on <port>" when
-' ready and then one line per request. RMDB's connection string for it:
+' ready and then one line per request (and one per error). RMDB's connection string for it:
 ' "host=127.0.0.1;Port=9100;Password=relay;CmdLens=6" (CmdLens as the server's).
 '
 ' Framing, as RMDB and RMRST read it: one request per TCP connection, each way ended by byte 3,
@@ -81,7 +81,7 @@ Module RelayServer
         Dim apid As String = head.Substring(0, 4)
         Dim verb As String = head.Substring(4, 6)
         Dim payload As String = If(psRequest.Length > head.Length + 2, psRequest.Substring(head.Length + 2), "")
-        Console.WriteLine(apid & " " & verb & " " & payload)
+        Console.WriteLine(apid & " " & verb & " " & Left(payload, 160))
         Dim code As String = "00"
         Dim count As Integer = 0
         Dim data As String = ""
