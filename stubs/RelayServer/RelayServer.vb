@@ -129,7 +129,9 @@ Module RelayServer
             Dim types(rd.FieldCount - 1) As String
             For i As Integer = 0 To rd.FieldCount - 1
                 names(i) = rd.GetName(i)
+                ' An expression has no declared type; the type of its value stands for it.
                 Dim declared As String = rd.GetDataTypeName(i).ToUpperInvariant()
+                If declared = "" Then declared = rd.GetFieldType(i).Name.ToUpperInvariant()
                 If declared.Contains("DATE") OrElse declared.Contains("TIME") Then
                     types(i) = "D"
                 ElseIf {"INT", "REAL", "NUM", "DEC", "FLOA", "DOUB", "MONEY"}.Any(Function(s) declared.Contains(s)) Then
