@@ -4,12 +4,6 @@ Public Class RelayFixture
     Implements IDisposable
 
     Public Const Password As String = "relay-pw"
-    Private Const Schema As String =
-        "CREATE TABLE xxparam (rno INTEGER PRIMARY KEY AUTOINCREMENT, ParamID VARCHAR(30), ParamValue VARCHAR(200), FileDate DATETIME);" &
-        "CREATE TABLE xxcode (rno INTEGER PRIMARY KEY AUTOINCREMENT, CodeType VARCHAR(20), Code VARCHAR(20), Dscp VARCHAR(100), ProgCode VARCHAR(50), Remark VARCHAR(200), FileDate DATETIME);" &
-        "CREATE TABLE xxno (rno INTEGER PRIMARY KEY AUTOINCREMENT, NoCode VARCHAR(20), NoBy VARCHAR(20), NoNext INTEGER, FileDate DATETIME, UpdDate DATETIME);" &
-        "CREATE TABLE xxaplog (rno INTEGER PRIMARY KEY AUTOINCREMENT, UserID VARCHAR(20), LoginWS VARCHAR(50), ProgID VARCHAR(50), ActionID VARCHAR(20), LogMsg VARCHAR(500), Remark VARCHAR(200), FileDate DATETIME);" &
-        "CREATE TABLE item (rno INTEGER PRIMARY KEY AUTOINCREMENT, code VARCHAR(20), name VARCHAR(50), price NUMERIC, sdate DATETIME, filedate DATETIME, upddate DATETIME);"
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "autowb-relay-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Port As Integer
@@ -18,11 +12,7 @@ Public Class RelayFixture
     Public Sub New()
         Directory.CreateDirectory(Folder)
         Dim db As String = Path.Combine(Folder, "pos.db")
-        Using sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", """" & db & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
-            sqlite.StandardInput.Write(Schema)
-            sqlite.StandardInput.Close()
-            sqlite.WaitForExit()
-        End Using
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pos.db"), db)
         Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         probe.Start()
         Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port

@@ -39,44 +39,44 @@ Public Class RelayTests
     <Fact>
     Public Sub SelectGivesRecordsetToWalk()
         Dim cnt = fx.Connect()
-        cnt.Execute("INSERT INTO item (code, name, price, sdate) VALUES ('W1', '甲', 12.5, '2026-12-01 10:30:00'), ('W2', 'b', 3, NULL), ('W3', 'c', 0, NULL)")
-        Dim rs As RMRST = cnt.Execute("select code, name, price, sdate from item where code like 'W%' order by code")
+        cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName, Price1, upddate) VALUES ('W1', '甲', 12.5, '2026-12-01 10:30:00'), ('W2', 'b', 3, NULL), ('W3', 'c', 0, NULL)")
+        Dim rs As RMRST = cnt.Execute("select ItemCode, ItemName, Price1, upddate from menuitem where ItemCode like 'W%' order by ItemCode")
         Assert.Equal("00", rs.ReturnCode)
         Assert.Equal(3, rs.RecordCount)
         Assert.Equal(4, rs.FieldCount)
-        Assert.Equal("name", rs.FieldName(1))
-        Assert.Equal(2, rs.IndexOf(" PRICE "))
+        Assert.Equal("ItemName", rs.FieldName(1))
+        Assert.Equal(2, rs.IndexOf(" PRICE1 "))
         Assert.Equal("Text Text Numeric DateTime Unknown", String.Join(" ", Enumerable.Range(0, 5).Select(Function(i) rs.DataType(i))))
         Assert.Equal("W1", rs.Item(0))
-        Assert.Equal("甲", rs.Item("NAME"))
-        Assert.Equal("2026/12/01 10:30:00", rs.Item("sdate"))
+        Assert.Equal("甲", rs.Item("ITEMNAME"))
+        Assert.Equal("2026/12/01 10:30:00", rs.Item("upddate"))
         Assert.Equal("", rs.Item("nosuch"))
         Assert.False(rs.MoveNext())
         Assert.Equal("W2", rs.Item(0))
         rs.MoveLast()
-        Assert.Equal("W3", rs.Item("code"))
+        Assert.Equal("W3", rs.Item("itemcode"))
         Assert.True(rs.MoveNext())
         Assert.Equal("", rs.Item(0))
         rs.MoveFirst()
         Assert.True(rs.MovePrevious())
         Assert.False(rs.IsNull)
 
-        rs.KeyField = "code"
-        Assert.Equal("b", rs.DataByKey("w2", "name"))
-        Assert.Equal("", rs.DataByKey("W9", "name"))
+        rs.KeyField = "ItemCode"
+        Assert.Equal("b", rs.DataByKey("w2", "itemname"))
+        Assert.Equal("", rs.DataByKey("W9", "itemname"))
 
-        Dim none As RMRST = cnt.Execute("select code from item where 1 <> 1")
+        Dim none As RMRST = cnt.Execute("select ItemCode from menuitem where 1 <> 1")
         Assert.True(none.EOF)
         Assert.True(none.IsNull)
-        Assert.Equal("code", none.FieldName(0))
+        Assert.Equal("ItemCode", none.FieldName(0))
     End Sub
 
     <Fact>
     Public Sub LongRepliesArriveWhole()
         Dim cnt = fx.Connect()
-        cnt.Execute("INSERT INTO item (code, name, price) WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 300) " &
+        cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName, Price1) WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 300) " &
                     "SELECT printf('L%03d', i), '雞腿便當第' || i || '號', i * 1.5 FROM n")
-        Dim rs As RMRST = cnt.Execute("select code, name, price from item where code like 'L%' order by code")
+        Dim rs As RMRST = cnt.Execute("select ItemCode, ItemName, Price1 from menuitem where ItemCode like 'L%' order by ItemCode")
         Assert.Equal(300, ColumnValues(rs).Count)
         rs.MoveLast()
         Assert.Equal("'L300','雞腿便當第300號',450", rs.WriteToLine())
@@ -85,16 +85,16 @@ Public Class RelayTests
     <Fact>
     Public Sub RecordsetWritesFileCsvAndLine()
         Dim cnt = fx.Connect()
-        cnt.Execute("INSERT INTO item (code, name, price, sdate) VALUES ('F1', 'O''Neil', 7.25, '2026-12-02 08:00:00'), ('F2', '乙', 1, NULL)")
-        Const Query As String = "select rno, code, name, price, sdate from item where code like 'F%' order by code"
+        cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName, Price1, upddate) VALUES ('F1', 'O''Neil', 7.25, '2026-12-02 08:00:00'), ('F2', '乙', 1, NULL)")
+        Const Query As String = "select rno, ItemCode, ItemName, Price1, upddate from menuitem where ItemCode like 'F%' order by ItemCode"
         Dim rs As RMRST = cnt.Execute(Query)
         Assert.Equal("'F1','O''Neil',7.25,'2026/12/02 08:00:00'", rs.WriteToLine())
         Assert.Equal("F1|O'Neil|7.25|2026/12/02 08:00:00", rs.WriteToLine(False, "|"))
 
         Dim file = TempFile()
-        Assert.True(rs.WriteToFile(file, "item"))
+        Assert.True(rs.WriteToFile(file, "menuitem"))
         Assert.True(rs.EOF)
-        Assert.Equal({"TABLECSV_item", "code,name,price,sdate", "'F1','O''Neil',7.25,'2026/12/02 08:00:00'", "'F2','乙',1,NULL"},
+        Assert.Equal({"TABLECSV_menuitem", "ItemCode,ItemName,Price1,upddate", "'F1','O''Neil',7.25,'2026/12/02 08:00:00'", "'F2','乙',1,NULL"},
                      IO.File.ReadAllLines(file, Text.Encoding.Default))
         rs.MoveLast()
         Assert.True(rs.WriteToCSV(file, "", True))
@@ -104,31 +104,31 @@ Public Class RelayTests
         Dim written = TempFile()
         Assert.True(cnt.WriteText(Query, written))
         Assert.Equal(IO.File.ReadAllLines(file, Text.Encoding.Default).Skip(1).Take(3), IO.File.ReadAllLines(written, Text.Encoding.Default))
-        Assert.False(cnt.WriteText("select code from item where 1 <> 1", TempFile()))
-        Assert.False(cnt.Execute("select code from item where 1 <> 1").WriteToCSV(written))
+        Assert.False(cnt.WriteText("select ItemCode from menuitem where 1 <> 1", TempFile()))
+        Assert.False(cnt.Execute("select ItemCode from menuitem where 1 <> 1").WriteToCSV(written))
     End Sub
 
     <Fact>
     Public Sub StatementsGiveAffectedRowsAndErrorsTheirMessage()
         Dim cnt = fx.Connect()
         Dim affected As Integer = -1
-        Dim rs As RMRST = cnt.Execute("INSERT INTO item (code, name, price) VALUES ('S1', 'a', 1), ('S2', 'b', 2), ('S3', 'c', 3)", affected)
+        Dim rs As RMRST = cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName, Price1) VALUES ('S1', 'a', 1), ('S2', 'b', 2), ('S3', 'c', 3)", affected)
         Assert.Equal(3, affected)
         Assert.Equal(3, rs.RecordCount)
-        cnt.SQL = "UPDATE item SET price = price * 10 WHERE code IN ('S1', 'S2')"
+        cnt.SQL = "UPDATE menuitem SET Price1 = Price1 * 10 WHERE ItemCode IN ('S1', 'S2')"
         cnt.Execute(, affected)
         Assert.Equal(2, affected)
-        Assert.Equal("20", cnt.Execute("select price from item where code = 'S2'").Item(0))
-        cnt.Execute("DELETE FROM item WHERE code LIKE 'S%'", affected)
+        Assert.Equal("20", cnt.Execute("select Price1 from menuitem where ItemCode = 'S2'").Item(0))
+        cnt.Execute("DELETE FROM menuitem WHERE ItemCode LIKE 'S%'", affected)
         Assert.Equal(3, affected)
-        cnt.Execute("DELETE FROM item WHERE code LIKE 'S%'", affected)
+        cnt.Execute("DELETE FROM menuitem WHERE ItemCode LIKE 'S%'", affected)
         Assert.Equal(0, affected)
 
         rs = cnt.Execute("select * from nosuch")
         Assert.NotEqual("00", rs.ReturnCode)
         Assert.Contains("no such table: nosuch", rs.Message)
         Assert.True(rs.EOF)
-        rs = cnt.Execute("UPDATE item SET nosuch = 1", affected)
+        rs = cnt.Execute("UPDATE menuitem SET nosuch = 1", affected)
         Assert.NotEqual("00", rs.ReturnCode)
         Assert.Contains("nosuch", rs.Message)
         Assert.Equal(0, affected)
@@ -160,18 +160,18 @@ Public Class RelayTests
     <Fact>
     Public Sub ExistsChecksTablesFieldsAndData()
         Dim cnt = fx.Connect()
-        cnt.Execute("INSERT INTO item (code, name) VALUES ('E1', 'x,y')")
-        Assert.True(cnt.TableExists(" ITEM "))
+        cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName) VALUES ('E1', 'x,y')")
+        Assert.True(cnt.TableExists(" MENUITEM "))
         Assert.False(cnt.TableExists("nosuch"))
         Assert.False(cnt.TableExists(""))
-        Assert.True(cnt.FieldExists("item", "Name"))
-        Assert.False(cnt.FieldExists("item", "nosuch"))
-        Assert.False(cnt.FieldExists("nosuch", "name"))
-        Assert.True(cnt.DataExists("item", "code", "E1"))
-        Assert.True(cnt.DataExists("item", "name", "x,y"))
-        Assert.False(cnt.DataExists("item", "code", "E9"))
-        Assert.True(cnt.DataExists("item", "code", ""))
-        Assert.False(cnt.DataExists("item", "", "E1"))
+        Assert.True(cnt.FieldExists("menuitem", "itemname"))
+        Assert.False(cnt.FieldExists("menuitem", "nosuch"))
+        Assert.False(cnt.FieldExists("nosuch", "ItemName"))
+        Assert.True(cnt.DataExists("menuitem", "ItemCode", "E1"))
+        Assert.True(cnt.DataExists("menuitem", "ItemName", "x,y"))
+        Assert.False(cnt.DataExists("menuitem", "ItemCode", "E9"))
+        Assert.True(cnt.DataExists("menuitem", "ItemCode", ""))
+        Assert.False(cnt.DataExists("menuitem", "", "E1"))
     End Sub
 
     <Fact>
@@ -190,10 +190,10 @@ Public Class RelayTests
         Assert.Equal(1000, noNext)
         Assert.Equal("T1000", noStr)
 
-        cnt.Execute("INSERT INTO item (code) VALUES ('N1')")
+        cnt.Execute("INSERT INTO menuitem (ItemCode) VALUES ('N1')")
         Dim rno As Long = cnt.GetNewRNo()
         Assert.True(rno > 0)
-        Assert.Equal("N1", cnt.GetRecByRNo("item", rno).Item("code"))
+        Assert.Equal("N1", cnt.GetRecByRNo("menuitem", rno).Item("ItemCode"))
     End Sub
 
     <Fact>
@@ -209,15 +209,15 @@ Public Class RelayTests
     <Fact>
     Public Sub RowsAreReadAndDeletedByKeyOrRNo()
         Dim cnt = fx.Connect()
-        cnt.Execute("INSERT INTO item (code, name) VALUES ('D1', 'one'), ('D2', 'two'), ('D3', 'three')")
-        Dim rno As Long = CLng(cnt.Execute("select rno from item where code = 'D2'").Item(0))
-        Dim rec As RMRST = cnt.GetRecByRNo("item", rno)
-        Assert.Equal("two", rec.Item("name"))
-        Assert.True(cnt.GetRecByRNo("item", -5).EOF)
+        cnt.Execute("INSERT INTO menuitem (ItemCode, ItemName) VALUES ('D1', 'one'), ('D2', 'two'), ('D3', 'three')")
+        Dim rno As Long = CLng(cnt.Execute("select rno from menuitem where ItemCode = 'D2'").Item(0))
+        Dim rec As RMRST = cnt.GetRecByRNo("menuitem", rno)
+        Assert.Equal("two", rec.Item("ItemName"))
+        Assert.True(cnt.GetRecByRNo("menuitem", -5).EOF)
 
-        Assert.True(cnt.DelByRNo("item", rno))
-        Assert.True(cnt.DelByKey("item", "code", "D3"))
-        Assert.Equal({"D1"}, ColumnValues(cnt.Execute("select code from item where code like 'D%'")))
+        Assert.True(cnt.DelByRNo("menuitem", rno))
+        Assert.True(cnt.DelByKey("menuitem", "ItemCode", "D3"))
+        Assert.Equal({"D1"}, ColumnValues(cnt.Execute("select ItemCode from menuitem where ItemCode like 'D%'")))
     End Sub
 
     Private Function ColumnValues(ByVal rs As RMRST) As List(Of String)
