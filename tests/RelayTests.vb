@@ -220,6 +220,32 @@ Public Class RelayTests
         Assert.Equal({"D1"}, ColumnValues(cnt.Execute("select ItemCode from menuitem where ItemCode like 'D%'")))
     End Sub
 
+    <Fact>
+    Public Sub FitsDataAddsUpdatesAndLoadsRowsOverRelay()
+        Dim cnt = fx.Connect()
+        Dim row As New FitsData("menuitem", cnt)
+        row.Item("ItemCode") = "R1"
+        row.Item("ItemName") = "排骨飯"
+        row.Item("Price1") = "95"
+        row.Item("upddate") = "2026/12/03 12:00:00"
+        Assert.True(row.AddNew(cnt))
+        Assert.True(row.RNo > 0)
+        Dim rs As RMRST = cnt.GetRecByRNo("menuitem", row.RNo)
+        Assert.Equal({"R1", "排骨飯", "95", ""}, {rs.Item("ItemCode"), rs.Item("ItemName"), rs.Item("Price1"), rs.Item("upddate")})
+        Assert.Equal(Today, CDate(rs.Item("filedate")).Date)
+
+        Dim loaded As New FitsData("menuitem")
+        Assert.True(loaded.GetDataByRM(rs))
+        Assert.Equal(row.RNo, loaded.RNo)
+        loaded.Item("Price1") = "100"
+        Assert.True(loaded.Update(cnt))
+        rs = cnt.GetRecByRNo("menuitem", row.RNo)
+        Assert.Equal({"R1", "排骨飯", "100"}, {rs.Item("ItemCode"), rs.Item("ItemName"), rs.Item("Price1")})
+        Assert.Equal(Today, CDate(rs.Item("upddate")).Date)
+        Assert.Equal(1, CType(cnt.Execute("select rno from menuitem where ItemCode = 'R1'"), RMRST).RecordCount)
+        Assert.False(loaded.GetDataByRM(cnt.Execute("select * from menuitem where 1 <> 1")))
+    End Sub
+
     Private Function ColumnValues(ByVal rs As RMRST) As List(Of String)
         Dim values As New List(Of String)
         Do Until rs.EOF
