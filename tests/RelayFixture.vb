@@ -1,5 +1,6 @@
 ' Starts the relay server stand-in (stubs/RelayServer, built beside the tests) on a free 127.0.0.1
-' port over a new SQLite file holding the tables the relay tests use, and stops it by its process id.
+' port over a copy of the empty POS database the build puts beside the program, and stops it by its
+' process id.
 Public Class RelayFixture
     Implements IDisposable
 
