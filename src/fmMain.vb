@@ -281,7 +281,7 @@ Err_Renamed:
         On Error GoTo Err_Renamed
         Dim mvProgPath As String = Application.StartupPath
         OpenFileDialog1.InitialDirectory = mvProgPath
-        OpenFileDialog1.Filter = "Log/Err files |log_*.log;All files (*.*)|*.*"
+        OpenFileDialog1.Filter = "Log/Err files |log_*.log|All files (*.*)|*.*"
         OpenFileDialog1.FilterIndex = 1
         OpenFileDialog1.FileName = ""
         Dim proc As New ProcessStartInfo

@@ -21,11 +21,19 @@ Public Class MainFormHost
     ''' <summary>The text of every dialog seen, in order.</summary>
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly _answers As New Queue(Of String)
-    Private WithEvents _timer As New Timer With {.Interval = 100}
+    Private _timer As Timer
 
     ''' <summary>
     ''' psSettings: "Key=Value" lines that replace or add keys of the shipped [PARAM] section.
     ''' </summary>
+    Shared Sub New()
+        ' The Windows programs the window starts are found on PATH, as the start command sets it.
+        Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "bin"))
+        If Not Environment.GetEnvironmentVariable("PATH").Contains(stubs) Then
+            Environment.SetEnvironmentVariable("PATH", stubs & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+        End If
+    End Sub
+
     Sub New(web As WebApiFixture, ParamArray psSettings() As String)
         Directory.CreateDirectory(Folder)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pos.db"), DbFile)
@@ -46,7 +54,7 @@ Public Class MainFormHost
         For Each f In {LogFile, ErrFile}
             If File.Exists(f) Then File.Delete(f)
         Next
-        _timer.Start()
+        StartTimer()
         Form = New fmMain()
         Form.Show()
         Application.DoEvents()
@@ -63,9 +71,15 @@ Public Class MainFormHost
         Next
     End Sub
 
-    Private Sub _timer_Tick(sender As Object, e As EventArgs) Handles _timer.Tick
+    Private Sub StartTimer()
+        _timer = New Timer With {.Interval = 100}
+        AddHandler _timer.Tick, AddressOf _timer_Tick
+        _timer.Start()
+    End Sub
+
+    Private Sub _timer_Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-            If f Is Form OrElse Not f.Visible OrElse f.Modal = False Then Continue For
+            If f Is Form OrElse f.InvokeRequired OrElse Not f.Visible OrElse f.Modal = False Then Continue For
             Dim text As String = f.Text
             Dim msg As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
             If msg IsNot Nothing Then text &= "|" & msg.GetValue(f)
@@ -76,6 +90,9 @@ Public Class MainFormHost
             Dim answer As String = If(_answers.Count > 0, _answers.Dequeue(), "")
             If answer = "!" Then
                 f.Close()
+                ' The throw ends this timer under Mono; a new one answers the dialogs after.
+                _timer.Stop()
+                StartTimer()
                 Throw New DialogStop(text)
             End If
             Dim buttons = AllControls(f).OfType(Of Button)().ToList()
@@ -132,6 +149,28 @@ Public Class MainFormHost
         Return lines
     End Function
 
+    ''' <summary>
+    ''' Whether the Notepad stand-in (stubs/bin on PATH) was started on the file within 10 s; the
+    ''' viewer found is ended by its process id.
+    ''' </summary>
+    Public Shared Function ViewerShown(psFile As String) As Boolean
+        For i = 1 To 100
+            For Each procDir In Directory.GetDirectories("/proc").Where(Function(d) Path.GetFileName(d).All(AddressOf Char.IsDigit))
+                Dim args As String = ""
+                Try
+                    args = File.ReadAllText(Path.Combine(procDir, "cmdline")).Replace(ChrW(0), " ").Replace("\", "/")
+                Catch ex As IOException
+                End Try
+                If args.Contains("Notepad.exe") AndAlso args.Contains(psFile) Then
+                    Process.GetProcessById(CInt(Path.GetFileName(procDir))).Kill()
+                    Return True
+                End If
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+        Return False
+    End Function
+
     Public Shared Function LogText() As String
         Return If(File.Exists(LogFile), File.ReadAllText(LogFile, Text.Encoding.Default), "")
     End Function
@@ -177,6 +216,8 @@ Public Class MainFormHost
         Form.Timer1.Enabled = False
         Form.TimerStart.Enabled = False
         Form.Dispose()
+        ' A message box stopped by an exception is left half closed: the thread gets a new one.
+        AutoWB.My.MyProject.Forms.frmMsg = Nothing
         If goFC IsNot Nothing Then goFC.Close()
         goFC = Nothing
         gCnt = Nothing

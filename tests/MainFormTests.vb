@@ -235,4 +235,48 @@ Public Class MainFormTests
             Assert.Empty(host.Seen)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DoubleClickingTheModeLabelShowsTheErrorFileInNotepad()
+        Using host As New MainFormHost(_web)
+            host.Call("lblMode_DoubleClick")
+            Assert.Equal("沒找到檔案:" & gERRFile, host.Form.lblMsg.Text)
+            File.WriteAllText(MainFormHost.ErrFile, "2026-12-15 12:00:00 [GetOrder]: Err(5)")
+            host.Call("lblMode_DoubleClick")
+            Assert.True(MainFormHost.ViewerShown(MainFormHost.ErrFile))
+            Assert.Empty(host.Seen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ViewLogOpensTheFileDialogOnTheProgramFolder()
+        Using host As New MainFormHost(_web)
+            host.Answer("")
+            host.Call("cmdViewLog_Click")
+            Assert.Equal("Open", host.Seen.Single().Split("|"c)(0))
+            Assert.Equal(Application.StartupPath, host.Form.OpenFileDialog1.InitialDirectory)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdateFetchesTheProgramByFtpAndKeepsTheOldOne()
+        Using ftp As New FtpServer(), host As New MainFormHost(_web, "UpdateFTP=" & ftp.Host)
+            File.WriteAllText(Path.Combine(ftp.Root, "AutoWB.EXE"), "new program")
+            Dim prog = Path.Combine(MainFormHost.ProgramFolder, "AutoWB.exe")
+            File.WriteAllText(prog, "old program")
+            Try
+                ' The program ends after the message; the test stops it there instead.
+                host.Answer("!", "OK")
+                host.Call("cmdUpdateProg_Click")
+                Assert.Contains("更新下載OK, 程式將自動結束", host.Seen(0))
+                Assert.Equal("new program", File.ReadAllText(prog))
+                Assert.Equal("old program", File.ReadAllText(Path.Combine(MainFormHost.ProgramFolder, "AutoWB.bak")))
+                Assert.True(host.Form.cmdUpdateProg.Visible)
+            Finally
+                For Each f In {"AutoWB.exe", "AutoWB.bak", "AutoWB.tmp"}
+                    If File.Exists(Path.Combine(MainFormHost.ProgramFolder, f)) Then File.Delete(Path.Combine(MainFormHost.ProgramFolder, f))
+                Next
+            End Try
+        End Using
+    End Sub
 End Class
