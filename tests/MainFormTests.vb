@@ -169,6 +169,15 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub NidinWithLoadBuildOrderTakesTheOrdersInBuildStatus()
+        SaveSetting("Fits", "Nidin", "TokenDate", "")
+        Using host = Start("LoadBuildOrder=Y")
+            host.Call("GetNidinOrder")
+            Assert.Equal({"1003"}, host.Rows("select * from po_h where ordertype = 'ND'").Select(Function(r) r("invcustname")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SideItemsFollowTheirMainItem()
         Using host = Start("AddS2Item=Y")
             host.Call("GetOrderList", "fp01")
