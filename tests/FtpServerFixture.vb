@@ -64,10 +64,12 @@ Public Module TestDialogs
     ''' </summary>
     Public Function CloseDialogs(action As Action) As List(Of String)
         Dim texts As New List(Of String)
+        Dim closed As New List(Of System.Windows.Forms.Form)
         Using t As New System.Windows.Forms.Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
-                                       If f.Modal Then
+                                       If f.Modal AndAlso f.Visible AndAlso Not closed.Contains(f) Then
+                                           closed.Add(f)
                                            texts.Add(String.Join(" ", f.Controls.Cast(Of System.Windows.Forms.Control).Select(Function(c) c.Text)) & f.Text)
                                            f.Close()
                                        End If

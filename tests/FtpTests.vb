@@ -92,7 +92,7 @@ Public Class FtpTests
             Dim ok As Boolean
             Dim shown = CloseDialogs(Sub() ok = FTPUpdateProg(name & ".EXE", False))
             Assert.True(ok)
-            Assert.Equal(1, shown.Count)
+            Assert.Single(shown)
             Assert.Equal({name & ".bak", name & ".exe"}, Directory.GetFiles(App.Path, name & ".*").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n))
             Assert.Equal("new program", File.ReadAllText(prog))
             Assert.Equal("old program", File.ReadAllText(Path.Combine(App.Path, name & ".bak")))

@@ -37,7 +37,15 @@ Public Class RelayScreenTests
         If mForm IsNot Nothing Then
             ' The worker runs until the program ends: stopped here instead.
             For Each t In {CType(GetType(fmMainBak).GetField("_Handle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(mForm), Threading.Thread), mTick}
-                If t IsNot Nothing Then t.Abort() : t.Join(5000)
+                If t Is Nothing Then Continue For
+                t.Abort()
+                ' Aborted inside a routine with On Error, the thread shows its error box: closed here.
+                For i = 1 To 100
+                    If t.Join(100) Then Exit For
+                    For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Where(Function(x) x.Modal AndAlso x.Visible).ToList()
+                        f.BeginInvoke(New Action(AddressOf f.Close))
+                    Next
+                Next
             Next
             mForm.Dispose()
         End If
