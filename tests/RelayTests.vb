@@ -1,3 +1,5 @@
+' RMDB pumps the window messages (DoEvents) on every call, so these run in turn with the screen tests.
+<Collection("Screens")>
 Public Class RelayTests
     Implements IClassFixture(Of RelayFixture)
 
