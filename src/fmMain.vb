@@ -286,7 +286,7 @@ Err_Renamed:
         OpenFileDialog1.FileName = ""
         Dim proc As New ProcessStartInfo
         If OpenFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
-            Process.Start(OpenFileDialog1.FileName)
+            OpenTxtFile(OpenFileDialog1.FileName)
         End If
 Err_Exit:
         On Error Resume Next

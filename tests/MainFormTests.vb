@@ -258,12 +258,13 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
-    Public Sub ViewLogOpensTheFileDialogOnTheProgramFolder()
+    Public Sub ViewLogOpensTheChosenFileFromTheProgramFolder()
         Using host As New MainFormHost(_web)
-            host.Answer("")
+            host.Answer(MainFormHost.LogFile)
             host.Call("cmdViewLog_Click")
             Assert.Equal("Open", host.Seen.Single().Split("|"c)(0))
             Assert.Equal(Application.StartupPath, host.Form.OpenFileDialog1.InitialDirectory)
+            Assert.True(MainFormHost.ViewerShown(MainFormHost.LogFile))
         End Using
     End Sub
 
