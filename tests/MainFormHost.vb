@@ -80,6 +80,9 @@ Public Class MainFormHost
     Private Sub _timer_Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f Is Form OrElse f.InvokeRequired OrElse Not f.Visible OrElse f.Modal = False Then Continue For
+            ' A dialog still being laid out is answered on a later tick.
+            If Not AllControls(f).OfType(Of Button)().Any() Then Continue For
+            If f.GetType().Name = "DialogForm" AndAlso Not AllControls(f).OfType(Of ComboBox)().Any(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown) Then Continue For
             Dim text As String = f.Text
             Dim msg As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
             If msg IsNot Nothing Then text &= "|" & msg.GetValue(f)
