@@ -12,10 +12,7 @@ Public Class FtpServer
 
     Public Sub New()
         Directory.CreateDirectory(Root)
-        Dim probe As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, System.Net.IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
         Dim info As New ProcessStartInfo("/usr/bin/python3",
             String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d ""{1}"" -u {2} -P ""{3}""", Port, Root, User, Password))
         info.UseShellExecute = False
@@ -23,15 +20,7 @@ Public Class FtpServer
         Dim p = Process.Start(info)
         p.BeginErrorReadLine()
         mPid = p.Id
-        For i = 1 To 100
-            Try
-                Using c As New System.Net.Sockets.TcpClient("127.0.0.1", Port)
-                    Exit For
-                End Using
-            Catch ex As System.Net.Sockets.SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
+        WaitForListener(Port)
     End Sub
 
     ''' <summary>The server name with its port, as the ini settings give it.</summary>

@@ -181,12 +181,8 @@ Public Class MainFormHost
     ''' <summary>Runs SQL with @p0, @p1, ... on pos.db and gives the rows as column → text.</summary>
     Public Function Rows(psSQL As String, ParamArray args() As Object) As List(Of Dictionary(Of String, String))
         Dim result As New List(Of Dictionary(Of String, String))
-        Using cn As New SqliteConnection("Data Source=" & DbFile)
-            cn.Open()
-            Using cmd As New SqliteCommand(psSQL, cn)
-                For i = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
+        Using cn As SqliteConnection = OpenDb()
+            Using cmd = Command(cn, psSQL, args)
                 Using rd = cmd.ExecuteReader()
                     While rd.Read()
                         Dim row As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -203,16 +199,25 @@ Public Class MainFormHost
     End Function
 
     Public Sub Exec(psSQL As String, ParamArray args() As Object)
-        Using cn As New SqliteConnection("Data Source=" & DbFile)
-            cn.Open()
-            Using cmd As New SqliteCommand(psSQL, cn)
-                For i = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
+        Using cn As SqliteConnection = OpenDb()
+            Using cmd = Command(cn, psSQL, args)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
     End Sub
+
+    Private Function OpenDb() As SqliteConnection
+        OpenDb = New SqliteConnection("Data Source=" & DbFile)
+        OpenDb.Open()
+    End Function
+
+    ''' <summary>The statement with its values as @p0, @p1, ...</summary>
+    Private Shared Function Command(cn As SqliteConnection, psSQL As String, args() As Object) As SqliteCommand
+        Command = New SqliteCommand(psSQL, cn)
+        For i = 0 To args.Length - 1
+            Command.Parameters.AddWithValue("@p" & i, args(i))
+        Next
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _timer.Stop()

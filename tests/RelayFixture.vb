@@ -14,10 +14,7 @@ Public Class RelayFixture
         Directory.CreateDirectory(Folder)
         Dim db As String = Path.Combine(Folder, "pos.db")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pos.db"), db)
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
         Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RelayServer.exe")
         mServer = New Process With {.StartInfo = New ProcessStartInfo("mono", String.Format("""{0}"" port={1} password={2} ""database={3}"" cmdlens=8", exe, Port, Password, db)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}}

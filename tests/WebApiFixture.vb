@@ -27,10 +27,7 @@ Public Class WebApiFixture
             System.IO.File.Copy(file, target)
         Next
 
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
 
         Dim args As String = Port & " """ & DataFolder & """"
         Dim exe As String = Path.Combine(bin, "WebApi.exe")
@@ -46,15 +43,7 @@ Public Class WebApiFixture
         AddHandler _process.OutputDataReceived, Sub(s, e) Return
         _process.BeginOutputReadLine()
 
-        For i = 1 To 100
-            Try
-                Using client As New Net.Sockets.TcpClient("127.0.0.1", Port)
-                    Return
-                End Using
-            Catch ex As Net.Sockets.SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
+        If WaitForListener(Port) Then Return
         Dispose()
         Throw New InvalidOperationException("WebApi did not start on port " & Port)
     End Sub
