@@ -51,7 +51,6 @@ Public Class FitsConnection
             mCnt = Nothing
             Return False
         End Try
-        msCntStr = psConnectionString
         SetDBType(msCntStr)
         Return True
     End Function

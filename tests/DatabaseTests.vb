@@ -36,6 +36,10 @@ Public Class DatabaseTests
         mFC.CommitTrans()
         Assert.Equal(1, liCount)
         Assert.Equal("1 Rices", Scalar("select count(*) || ' ' || max(TypeName) from menutype"))
+        mFC.Close()
+        Assert.True(mFC.Open())
+        Assert.EndsWith("pos.db", mFC.ConnectionString)
+        Assert.Equal("Rices", Scalar("select TypeName from menutype"))
 
         Assert.ThrowsAny(Of Exception)(Sub() mFC.Execute("select * from no_such_table"))
         Dim lFC As New FitsConnection

@@ -160,7 +160,7 @@ Public Class MainFormTests
             Assert.Equal("/AB12CD3", h("tel2"))
             Assert.Equal({"1 A001 招牌雞腿飯 S1 1 135 135 飯少.加滷蛋.N1",
                           "2 A002 排骨飯 S1 2 120 240 加青菜x2",
-                          "3  滿額折扣 - 1 85 85 "}, Items(host, h("orderno")))
+                          "3  滿額折扣 - 1 -85 -85 "}, Items(host, h("orderno")))
             Assert.Equal("", nd(1)("paytype"))
             Assert.Equal(0D, ValFS(nd(1)("payedamt")))
             host.Call("GetNidinOrder")

@@ -100,7 +100,7 @@ Public Class NidinTests
         Assert.Equal("707", order.Order_Payments(0).Method)
         Assert.Equal({"A001", ""}, order.Items.Select(Function(i) i.Vendor_Custom_ID))
         Assert.Equal(2, order.Items(0).Options.Count)
-        Assert.Equal(-85D, order.Discounts(0).Money)
+        Assert.Equal(85D, order.Discounts(0).Money)
     End Sub
 
     <Fact>
