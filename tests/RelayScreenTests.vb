@@ -63,8 +63,8 @@ Public Class RelayScreenTests
     End Sub
 
     ''' <summary>A transaction file: its first line holds the values of one TxnData row.</summary>
-    Private Sub Txn(psOPDate As String, psMerchant As String, psTxnNo As String, piAmt As Integer)
-        File.WriteAllText(Path.Combine(mIn, psTxnNo & ".txt"), String.Format(
+    Private Sub Txn(psOPDate As String, psMerchant As String, psTxnNo As String, piAmt As Integer, Optional psFolder As String = Nothing)
+        File.WriteAllText(Path.Combine(If(psFolder, mIn), psTxnNo & ".txt"), String.Format(
             "'{0}','{0}','093015','{1}','S01','POS01','01','{2}','','T{2}','',{3},{3},0,'JKOS',0,'',''", psOPDate, psMerchant, psTxnNo, piAmt) & vbCrLf)
     End Sub
 
@@ -96,8 +96,8 @@ Public Class RelayScreenTests
     End Function
 
     ''' <summary>MerchantID TxnNo SendFlag SendFile of each row of JKOS.mdb.</summary>
-    Private Function Rows() As String()
-        Dim fc As New FitsConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Path.Combine(App.Path, "JKOS.mdb") & ";Persist Security Info=False")
+    Private Function Rows(Optional psFolder As String = Nothing) As String()
+        Dim fc As New FitsConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Path.Combine(If(psFolder, App.Path), "JKOS.mdb") & ";Persist Security Info=False")
         Dim rs = fc.Execute("select MerchantID, TxnNo, SendFlag, SendFile from txndata order by rno", 0)
         Dim list As New List(Of String)
         Do Until rs.EOF
@@ -125,6 +125,26 @@ Public Class RelayScreenTests
         Assert.True(WaitFor(Function() File.Exists(err) AndAlso File.ReadAllText(err).Contains("寫入資料庫錯誤")))
         Assert.True(File.Exists(Path.Combine(mIn, "bad.txt")))
         Assert.Equal(3, Rows().Length)
+    End Sub
+
+    <Fact>
+    Public Sub TheProgramWithTheArgumentJkosStartsTheRelayOnItsIniDataPath()
+        ' A copy of the program folder, with the shipped AutoWB.ini.
+        Dim program = Path.Combine(mData, "program")
+        Directory.CreateDirectory(Path.Combine(program, "JKOSData"))
+        For Each f In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "bin", "Debug", "net48"))
+            File.Copy(f, Path.Combine(program, Path.GetFileName(f)))
+        Next
+        Using p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", "AutoWB.exe JKOS") With {.WorkingDirectory = program, .UseShellExecute = False})
+            Try
+                Txn(mToday, "M001", "TX1", 150, Path.Combine(program, "JKOSData"))
+                Assert.True(WaitFor(Function() Not File.Exists(Path.Combine(program, "JKOSData", "TX1.txt")), 60))
+                Assert.Equal({"M001 TX1"}, Rows(program))
+            Finally
+                p.Kill()
+                p.WaitForExit()
+            End Try
+        End Using
     End Sub
 
     <Fact>

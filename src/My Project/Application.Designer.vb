@@ -8,7 +8,13 @@ Namespace My
         End Sub
 
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.AutoWB.fmMain
+            ' mono AutoWB.exe JKOS starts the JKOS relay instead; its worker reads the ini when it is made.
+            If Me.CommandLineArgs.Contains("JKOS") Then
+                InitGlobal("AutoWB.ini", App.Path)
+                Me.MainForm = New Global.AutoWB.fmMainBak
+            Else
+                Me.MainForm = Global.AutoWB.fmMain
+            End If
         End Sub
     End Class
 End Namespace
