@@ -1,5 +1,6 @@
 ''' <summary>
-''' The JKOS relay screen as a caller opens it: New fmMainBak, Show. Its folders (FtpDir, Log,
+''' The JKOS relay screen: the program started with the argument JKOS, and in the test process
+''' New fmMainBak, Show, as the program makes it. Its folders (FtpDir, Log,
 ''' JKOS.mdb) are in the program folder, which is also the current folder as when the program runs.
 ''' </summary>
 <Collection("FTP")>
