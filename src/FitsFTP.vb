@@ -1,9 +1,9 @@
 Option Compare Text
 
 ''' <summary>
-''' FTP client over WinINet. It holds a single connection handle in mhConnection, and every transfer
-''' method uses it, so Open must succeed first. Failures set ErrorMesssage and are written to the
-''' log.
+''' FTP client over WinINet. It holds a single connection handle in mhConnection (its session in
+''' mhInternet), and every transfer method uses it, so Open must succeed first. Failures set
+''' ErrorMesssage and are written to the log.
 ''' </summary>
 Public Class FitsFTP
     Public Property RemoteHost As String = ""
@@ -16,6 +16,7 @@ Public Class FitsFTP
     Public Property GetDir As String = ""
 
     Private mhConnection As Integer
+    Private mhInternet As Integer
 
     Public Sub New()
         ' Settings come from the registry under BKSendBHQ\FTP. A missing value becomes an empty
@@ -84,6 +85,7 @@ Public Class FitsFTP
         Dim liPort As Integer
         '開啟連線
         lhInternet = InternetOpen("WININET", 1, "", "", 0)
+        mhInternet = lhInternet
         If lhInternet = 0 Then
             ErrorMesssage = _T("無法開啟連線", "")
             WriteLog(ErrorMesssage)
@@ -116,6 +118,11 @@ Public Class FitsFTP
                 Open = True
             End If
         End If
+        ' A session that gives no connection is closed here; an open one is closed by Close.
+        If Open = False And lhInternet <> 0 Then
+            InternetCloseHandle(lhInternet)
+            mhInternet = 0
+        End If
 
 ExitHandler:
         On Error Resume Next
@@ -129,12 +136,14 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Only the connection handle is closed. mhConnection keeps its value afterwards.
+    ''' The connection and its session handle are closed. mhConnection keeps its value afterwards.
     ''' </summary>
     Public Sub Close()
         On Error Resume Next
         '關閉連線
         If mhConnection <> 0 Then InternetCloseHandle(mhConnection)
+        If mhInternet <> 0 Then InternetCloseHandle(mhInternet)
+        mhInternet = 0
     End Sub
 
     Public Function ChDir(ByVal psDir As String) As Boolean
@@ -280,8 +289,9 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' A name without * or ? is downloaded directly, and only then is the return value the
-    ''' FtpGetFile result. pFileList is filled only in the pattern branch.
+    ''' A name without * or ? is downloaded directly, and the return value is the FtpGetFile result.
+    ''' A pattern returns True only when every matching file downloads; pFileList is filled only in
+    ''' the pattern branch, with the local paths of the files downloaded.
     ''' </summary>
     Public Function GetFile(ByVal psLocalDir As String, ByVal psPattern As String, Optional ByRef pFileList As List(Of String) = Nothing, _
                             Optional ByRef psErrMsg As String = "") As Boolean
@@ -315,16 +325,19 @@ ErrorHandler:
                 WriteLog(ErrorMesssage)
             Else
                 lsRemoteFile = lvData.cFileName
+                Dim lbAllGot As Boolean = True
                 Do Until lsRemoteFile = ""
                     lsLocalFile = psLocalDir & "\" & lsRemoteFile
-                    If pFileList Is Nothing Then
-                    Else
-                        ' The local path is listed before its download, so it appears whatever
-                        ' FtpGetFile returns.
+                    lhRc = FtpGetFile(mhConnection, lsRemoteFile, lsLocalFile, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
+                    ' A file that fails to download is logged, is not listed, and makes the result False.
+                    If lhRc = 0 Then
+                        ErrorMesssage = _T("無法下載檔案", "") & lsRemoteFile
+                        psErrMsg = ErrorMesssage
+                        WriteLog(ErrorMesssage)
+                        lbAllGot = False
+                    ElseIf pFileList IsNot Nothing Then
                         pFileList.Add(lsLocalFile)
                     End If
-
-                    lhRc = FtpGetFile(mhConnection, lsRemoteFile, lsLocalFile, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
 
                     lvData.cFileName = New String(New Char(), 260)
                     InternetFindNextFile(lhSession, lvData)
@@ -333,9 +346,8 @@ ErrorHandler:
 
                 Me.Close()
                 Me.Open()
-                ' True means at least one name matched. The per-file result in lhRc does not
-                ' change it.
-                GetFile = True
+                ' True means at least one name matched and every matching file was downloaded.
+                GetFile = lbAllGot
             End If
         End If
 
@@ -351,7 +363,8 @@ ErrorHandler:
 
     ''' <summary>
     ''' Same as GetFile, except that in the pattern branch each file that downloads is renamed on
-    ''' the server to the GetFileNameNoExt name plus ".OK". The single-file branch does not rename.
+    ''' the server to the GetFileNameNoExt name plus ".OK", and a file that fails leaves the result
+    ''' True (it is only left out of the list). The single-file branch does not rename.
     ''' </summary>
     Public Function GetRenameFile(ByVal psLocalDir As String, ByVal psPattern As String, Optional ByRef pFileList As List(Of String) = Nothing, _
                         Optional ByRef psErrMsg As String = "") As Boolean

@@ -64,8 +64,8 @@ Partial Module bmBase
         End If
         strServer1 = "203.0.113.10"
         strServer2 = "203.0.113.10"
-        strUser = "<FTP_USER>"
-        strPW = "<FTP_PASSWORD>"
+        strUser = getIniDef("UpdateAP7User", "<FTP_USER>")
+        strPW = getIniDef("UpdateAP7Password", "<FTP_PASSWORD>")
         '建立連線
         lngConnectionHandle = InternetConnect(lngSessionHandle, strServer1, lngPort, strUser, strPW, 1, INTERNET_FLAG_PASSIVE, 0)
         If lngConnectionHandle <= 0 Then
@@ -75,7 +75,7 @@ Partial Module bmBase
                 strMsg = _T("無法登入FTP:" & strServer1 & "/" & strServer2, "")
                 MsgBox(strMsg)
                 WriteLog(strMsg)
-                Exit Function
+                GoTo PROC_EXIT
             Else
                 strMsg = _T("無法登入FTP:", "") & strServer1 & ", " & _T("使用FTP2:", "") & strServer2
                 MsgBox(strMsg)
@@ -90,7 +90,7 @@ Partial Module bmBase
                 strMsg = _T("無法CD到下載目錄", "") & ":" & psHostPath
                 MsgBox(strMsg)
                 WriteLog(strMsg)
-                Exit Function
+                GoTo PROC_EXIT
             End If
         End If
         blnRetVal = FtpGetFile(lngConnectionHandle, psProgName,
@@ -99,7 +99,7 @@ Partial Module bmBase
             strMsg = _T("無法下載檔案", "")
             MsgBox(strMsg)
             WriteLog(strMsg)
-            Exit Function
+            GoTo PROC_EXIT
         End If
 
 
@@ -120,6 +120,8 @@ Partial Module bmBase
 
 PROC_EXIT:
         On Error Resume Next
+        InternetCloseHandle(lngConnectionHandle)
+        InternetCloseHandle(lngSessionHandle)
         Return (blnRet)
         Exit Function
 
@@ -231,7 +233,7 @@ PROC_ERR:
 
         Select Case UCase(LeftFS(psPrinter, 3))
             Case "COM", "LPT"
-                If PortOpen(psPrinter, piPtr, 9600, 0, 1000, 8) = False Then Exit Function
+                If PortOpen(psPrinter, piPtr, piBaudRate, piParity, 1000, 8) = False Then Exit Function
             Case Else
                 If InStr(psPrinter, ".") > 0 Then
                     '=== Network Printer, 先取得所有的Bytes, 於EP_Close輸出

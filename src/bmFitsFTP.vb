@@ -295,6 +295,8 @@ L1:
 L999:
 L0:
         On Error Resume Next
+        InternetCloseHandle(lhFtpSession)
+        InternetCloseHandle(lhInternetSession)
         Exit Function
 L1:
         ErrorProc("AP7UpdateProg")
@@ -367,6 +369,8 @@ L1:
 L999:
 L0:
         On Error Resume Next
+        InternetCloseHandle(lhFtpSession)
+        InternetCloseHandle(lhInternetSession)
         Exit Function
 L1:
         ErrorProc("FTPUpdateProg")

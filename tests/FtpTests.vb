@@ -76,6 +76,18 @@ Public Class FtpTests
         Assert.Equal({"kept"}, names)
         Assert.False(ftp.GetFile(mLocal, "none.txt"))
         Assert.False(File.Exists(Path.Combine(mLocal, "none.txt")))
+
+        ' A pattern download where one file fails (a folder holds its local name) lists only the other.
+        Dim dir = "get" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Directory.CreateDirectory(Path.Combine(mServer.Root, dir))
+        File.WriteAllText(Path.Combine(mServer.Root, dir, "a.get"), "a")
+        File.WriteAllText(Path.Combine(mServer.Root, dir, "b.get"), "b")
+        Directory.CreateDirectory(Path.Combine(mLocal, "b.get"))
+        Assert.True(ftp.ChDir(dir))
+        Dim got As New List(Of String)
+        Assert.False(ftp.GetFile(mLocal, "*.get", got, msg))
+        Assert.Equal({Local("a.get")}, got)
+        Assert.Equal("無法下載檔案b.get", msg)
         ftp.Close()
     End Sub
 
