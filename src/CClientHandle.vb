@@ -70,16 +70,29 @@ L1:
                             lsData = sr.ReadLine
                             sr.Close()
                             If lsData <> "" Then
+                                ' The line is a value list: 'text' (with '' for a quote) or numbers, split on the
+                                ' commas outside quotes; each value goes in as a parameter.
+                                Dim saValues() As String = System.Text.RegularExpressions.Regex.Split(lsData, ",(?=(?:[^']*'[^']*')*[^']*$)")
                                 Dim msg As String = "insert into TxnData ( OPDate, TradeDate, TradeTime,MerchantID, StoreID, POSID, TradeType,TxnNo, RTxnNo, TradeNo, RefundTradeNo,TradeAmt, DebitAmt, RedeemAmt, PaymentType,AvailableAmt, RedeemName, IsRep ,FileDate ) values ("
-                                msg = msg & lsData & "," & Conn.GetDateString & ")"
-                                WriteLog(msg, mLogFile)
+                                msg = msg & String.Join(",", saValues.Select(Function(v) "?")) & "," & Conn.GetDateString & ")"
+                                WriteLog(msg & " " & lsData, mLogFile)
+                                ' The row is committed only once its file is deleted, so a file that stays is not imported twice.
+                                Conn.BeginTrans()
                                 Try
-                                    Conn.Execute(msg, 0)
+                                    Dim cmd As New ADODB.Command With {.ActiveConnection = Conn.Connection, .CommandText = msg}
+                                    For Each lsValue As String In saValues
+                                        lsValue = lsValue.Trim
+                                        Dim lValue As Object = If(lsValue Like "'*'", Mid(lsValue, 2, lsValue.Length - 2).Replace("''", "'"), CDbl(lsValue))
+                                        cmd.Parameters.Append(cmd.CreateParameter("", If(TypeOf lValue Is String, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adDouble), ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(lValue)), lValue))
+                                    Next
+                                    cmd.Execute()
                                     WriteLog(File, mLogFile)
                                     System.IO.File.Delete(File)
+                                    Conn.CommitTrans()
                                     RaiseEvent Notify("AddRecord")
                                     DoEvents()
                                 Catch ex As Exception
+                                    Conn.RollbackTrans()
                                     WriteLog("寫入資料庫錯誤:" & ex.Message, mErrFile)
                                 End Try
                             End If

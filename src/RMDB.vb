@@ -214,19 +214,25 @@ Public Class RMDB
         Buffer.BlockCopy(baCmd, 0, baWrite, 0, baCmd.Length)
         baWrite(baCmd.Length) = ENDCHAR
         Dim ns As Sockets.NetworkStream = lClient.GetStream()
-        ns.Write(baWrite, 0, baWrite.Length)
+        Try
+            ns.Write(baWrite, 0, baWrite.Length)
+        Catch ex As Exception
+            lClient.Close()
+            msErrorMessage = _T("連線失敗", "")
+            Return False
+        End Try
         Dim baMsg() As Byte = {}
         Dim lInx = 0
         Dim lbGetAllData As Boolean = False
-        ' The loop ends only when a chunk holding ENDCHAR arrives or a read throws; while no data
-        ' is available it polls again at once.
+        ' The loop ends when a chunk holding ENDCHAR arrives, a read throws, or a read gives 0
+        ' bytes because the relay closed the connection; each read waits for data.
         Do
             ' A fresh zero-filled 1025-byte buffer each pass means IndexOf cannot match ENDCHAR in
             ' bytes from an earlier read. Bytes after ENDCHAR in the same chunk are dropped.
             Dim baData(1024) As Byte
             Try
-                If ns.DataAvailable Then
-                    Dim lRead As Integer = ns.Read(baData, 0, baData.Length)
+                Dim lRead As Integer = ns.Read(baData, 0, baData.Length)
+                If lRead > 0 Then
                     Dim lDataEnd As Integer = Array.IndexOf(baData, ENDCHAR)
                     If lDataEnd >= 0 Then
                         If lInx = 0 Then
@@ -254,6 +260,8 @@ Public Class RMDB
                         lInx += lRead
                         WriteLog(":Read Bytes:" & lInx, gLOGFile)
                     End If
+                Else
+                    Exit Do
                 End If
             Catch ex As Exception
                 WriteErr(ex, "DoLoop=>Client Data Error.", gERRFile)
@@ -443,7 +451,7 @@ Public Class RMDB
             lsSQL &= " WHERE " & psKeyField & " = " & QuotStr(psKey, False)
         End If
         Try
-            Execute(lsSQL)
+            If CType(Execute(lsSQL), RMRST).ReturnCode <> "00" Then Return False
         Catch ex As Exception
             WriteErr(ex, "DelByKey", lsSQL)
             Return False
@@ -455,7 +463,7 @@ Public Class RMDB
         Dim lsSQL As String = "DELETE From " & psTableName
         lsSQL &= " WHERE rno = " & piRNo
         Try
-            Execute(lsSQL)
+            If CType(Execute(lsSQL), RMRST).ReturnCode <> "00" Then Return False
         Catch ex As Exception
             WriteErr(ex, "DelByRNo", lsSQL)
             Return False

@@ -114,11 +114,11 @@ Public Class RMRST
             ' A blank value is ignored and the previous key field is kept.
             If Value.Trim() = "" Then Exit Property
             _keyField = Value.Trim()
-            ' A name that is not a column is still stored but builds no map. Setting it before any
-            ' fields are loaded never builds one.
+            ' The map of an earlier key field is dropped. A name that is not a column is still
+            ' stored but builds no map. Setting it before any fields are loaded never builds one.
+            _dataMap.Clear()
             If _dict Is Nothing OrElse _dict.Count = 0 Then Exit Property
             If Not _dict.ContainsKey(_keyField.ToLower()) Then Exit Property
-            ' Entries already in the map are kept, and only keys not yet present are added.
             MakeDataMap()
         End Set
     End Property
@@ -311,6 +311,7 @@ Public Class RMRST
         End If
 
         Dim oWriter As IO.StreamWriter = Nothing
+        Dim lbWritten As Boolean = False
         Try
             ' A Nothing encoding falls back to Encoding.Default.
             oWriter = New IO.StreamWriter(psFileName, pbAppend, If(pEncoding Is Nothing, System.Text.Encoding.Default, pEncoding))
@@ -341,6 +342,7 @@ Public Class RMRST
                 oWriter.WriteLine(sLine)
                 Me.MoveNext()
             Loop
+            lbWritten = True
 
         Catch ex As Exception
             bmBase.ErrorProc("RMRST.WriteToFile")
@@ -350,7 +352,7 @@ Public Class RMRST
         If oWriter Is Nothing = False Then
             oWriter.Close()
         End If
-        Return True
+        Return lbWritten
 
     End Function
     Public Function GetRecord() As Dictionary(Of String, String)

@@ -163,9 +163,13 @@ L1:
                 Continue Do
             End If
             ' The file name uses today's date, not the operating date. A second run on the same
-            ' day replaces that merchant's file.
+            ' day replaces that merchant's file; the rows of a file not yet uploaded go into the
+            ' new one again.
             Dim sPackFile As String = bmBase.AddBackslash(mFilePath, "\") & "jkos_o2o_trx_" & sMerchantID & "_" & bmBase.FormatFS(Now, "yyyyMMdd") & "_S.txt"
             If bmBase.FileExists(sPackFile) Then
+                Dim cmdRePack As New ADODB.Command With {.ActiveConnection = fc.Connection, .CommandText = "update txndata set sendflag = 'PACK' where sendflag = 'SEND' and sendFile = ?"}
+                cmdRePack.Parameters.Append(cmdRePack.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 255, bmBase.GetFileName(sPackFile)))
+                cmdRePack.Execute()
                 System.IO.File.Delete(sPackFile)
             End If
             Dim sText As String
@@ -266,15 +270,17 @@ L3:
             sUploadDir = "."
         End If
         If Not ftp.ChDir(sUploadDir) Then
+            ftp.Close()
             GoTo L0
         End If
         ' Every file in FtpDir is sent, including files left by earlier failed uploads. Only a
-        ' successful upload moves the file to Log, so failed files are tried again next time.
+        ' successful upload moves the file to Log (over a copy sent earlier the same day), so
+        ' failed files are tried again next time.
         Dim sFileList() As String = System.IO.Directory.GetFiles(mFilePath)
         For Each sFile In sFileList
             If ftp.PutFile(sFile, bmBase.GetFileName(sFile), "") Then
                 bmBase.WriteLog(bmBase.GetFileName(sFile) & "上傳成功!")
-                System.IO.File.Move(sFile, bmBase.AddBackslash(mLogPath, "\") & bmBase.GetFileName(sFile))
+                My.Computer.FileSystem.MoveFile(sFile, bmBase.AddBackslash(mLogPath, "\") & bmBase.GetFileName(sFile), True)
             Else
                 bmBase.WriteLog(bmBase.GetFileName(sFile) & "上傳失敗!")
             End If
@@ -286,6 +292,7 @@ L0:
         Exit Sub
 L1:
         ErrorSave("fmMain_SendFile", "")
+        If ftp IsNot Nothing Then ftp.Close()
         Resume L0
 
     End Sub

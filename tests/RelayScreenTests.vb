@@ -116,16 +116,35 @@ Public Class RelayScreenTests
     <Fact>
     Public Sub ImportMovesTransactionFilesIntoJkosAndCountsThem()
         ThreeTransactions(mYesterday)
+        ' Text with a quote (written '') and a comma.
+        File.WriteAllText(Path.Combine(mIn, "TX4.txt"), "'" & mYesterday & "','" & mYesterday & "','093015','M003','S01','POS01','01','O''Neil, 4','','T4','',5,5,0,'JKOS',0,'',''" & vbCrLf)
         Start()
-        Assert.True(WaitFor(Function() mForm.txtCount.Text = "3"))
-        Assert.Equal({"M001 TX1", "M001 TX2", "M002 TX3"}, Rows().OrderBy(Function(r) r.Substring(5)))
+        Assert.True(WaitFor(Function() mForm.txtCount.Text = "4"))
+        Assert.Equal({"M003 O'Neil, 4", "M001 TX1", "M001 TX2", "M002 TX3"}, Rows().OrderBy(Function(r) r.Substring(5)))
         Assert.Empty(Directory.GetFiles(mIn))
         ' A row the database refuses is logged, and its file stays.
         File.WriteAllText(Path.Combine(mIn, "bad.txt"), "'20200101','x'" & vbCrLf)
         Dim err = Path.Combine(App.Path, "Log_" & Format(Now, "yyyyMM") & ".err")
         Assert.True(WaitFor(Function() File.Exists(err) AndAlso File.ReadAllText(err).Contains("寫入資料庫錯誤")))
         Assert.True(File.Exists(Path.Combine(mIn, "bad.txt")))
-        Assert.Equal(3, Rows().Length)
+        Assert.Equal(4, Rows().Length)
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatCannotBeDeletedIsImportedOnceItCan()
+        Txn(mYesterday, "M001", "TX1", 150)
+        Dim locked = Path.Combine(mIn, "TX1.txt")
+        Diagnostics.Process.Start("chattr", "+i " & locked).WaitForExit()
+        Try
+            Start()
+            Dim err = Path.Combine(App.Path, "Log_" & Format(Now, "yyyyMM") & ".err")
+            Assert.True(WaitFor(Function() File.Exists(err) AndAlso File.ReadAllText(err).Contains("寫入資料庫錯誤")))
+            Assert.Empty(Rows())
+        Finally
+            Diagnostics.Process.Start("chattr", "-i " & locked).WaitForExit()
+        End Try
+        Assert.True(WaitFor(Function() mForm.txtCount.Text = "1"))
+        Assert.Equal({"M001 TX1"}, Rows())
     End Sub
 
     <Fact>
@@ -191,6 +210,19 @@ Public Class RelayScreenTests
         Assert.StartsWith("T00000002 ", lines(3))
         Assert.Equal(File.ReadAllText(Path.Combine(logDir, PackFile("M002"))), File.ReadAllText(Path.Combine(mServer.Root, "jkos", PackFile("M002"))))
         Assert.Equal({"M001 TX1 SEND " & PackFile("M001"), "M001 TX2 SEND " & PackFile("M001"), "M002 TX3 SEND " & PackFile("M002"), "M001 TX4"}, Rows().OrderBy(Function(r) r.Substring(5)))
+
+        ' A resend the same day uploads files of the same names again, and moves them to Log too.
+        Txn(mYesterday, "M001", "TX5", 5)
+        Txn(mYesterday, "M002", "TX6", 6)
+        Assert.True(WaitFor(Function() Rows().Length = 6))
+        mForm.cmdExec.PerformClick()
+        Notice()
+        UiDriver.Answer(Of frmMsg)(Sub(f) f.cmdOK.PerformClick())
+        mForm.cmdResend.PerformClick()
+        Assert.Empty(Directory.GetFiles(Path.Combine(App.Path, "FtpDir")))
+        Assert.Equal(2, Directory.GetFiles(logDir).Length)
+        Assert.Contains("TX5", File.ReadAllText(Path.Combine(mServer.Root, "jkos", PackFile("M001"))))
+        Assert.Equal(File.ReadAllText(Path.Combine(logDir, PackFile("M002"))), File.ReadAllText(Path.Combine(mServer.Root, "jkos", PackFile("M002"))))
     End Sub
 
     <Fact>
@@ -214,5 +246,20 @@ Public Class RelayScreenTests
         Dim lines = File.ReadAllLines(Path.Combine(ftpDir, PackFile("M001")))
         Assert.Equal(mYesterday & Format(Now.AddDays(-3), "yyyyMMdd"), lines.Single(Function(l) l.Contains("TX1")).Substring(21, 16))
         Assert.Equal({"M001 TX1 SEND " & PackFile("M001"), "M001 TX2 SEND " & PackFile("M001"), "M002 TX3 SEND " & PackFile("M002"), "M002 TX4"}, Rows().OrderBy(Function(r) r.Substring(5)))
+
+        ' A second resend the same day, before those files are uploaded: the merchant's file keeps
+        ' its earlier rows along with the new one.
+        mForm.cmdExec.PerformClick()
+        Notice()
+        Txn(mYesterday, "M001", "TX5", 5)
+        Assert.True(WaitFor(Function() mForm.txtCount.Text = "5"))
+        mForm.cmdExec.PerformClick()
+        Notice()
+        UiDriver.Answer(Of frmMsg)(Sub(f) f.cmdOK.PerformClick())
+        mForm.cmdResend.PerformClick()
+        lines = File.ReadAllLines(Path.Combine(ftpDir, PackFile("M001")))
+        Assert.Equal({"TX1", "TX2", "TX5"}, {"TX1", "TX2", "TX5"}.Where(Function(t) lines.Any(Function(l) l.Contains(t))))
+        Assert.StartsWith("T00000003 ", lines.Last())
+        Assert.Equal({"M001 TX1 SEND " & PackFile("M001"), "M001 TX2 SEND " & PackFile("M001"), "M002 TX3 SEND " & PackFile("M002"), "M002 TX4", "M001 TX5 SEND " & PackFile("M001")}, Rows().OrderBy(Function(r) r.Substring(5)))
     End Sub
 End Class

@@ -36,6 +36,19 @@ Public Class RelayTests
         Dim nobody As New RMDB("host=127.0.0.1;Port=" & closedPort & ";CmdLens=8")
         Assert.False(nobody.Open())
         Assert.Equal("連線失敗", nobody.ErrorMessage)
+
+        ' A relay that closes the connection without the end byte: the login fails instead of hanging.
+        Dim closing As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closing.Start()
+        Dim server = Threading.Tasks.Task.Run(Sub()
+                                                  Using c = closing.AcceptTcpClient()
+                                                      c.GetStream().Read(New Byte(4095) {}, 0, 4096)
+                                                  End Using
+                                              End Sub)
+        Dim login = Threading.Tasks.Task.Run(Function() New RMDB("host=127.0.0.1;Port=" & CType(closing.LocalEndpoint, Net.IPEndPoint).Port & ";CmdLens=8").Open())
+        Assert.True(login.Wait(10000))
+        Assert.False(login.Result)
+        closing.Stop()
     End Sub
 
     <Fact>
@@ -108,6 +121,14 @@ Public Class RelayTests
         Assert.Equal(IO.File.ReadAllLines(file, Text.Encoding.Default).Skip(1).Take(3), IO.File.ReadAllLines(written, Text.Encoding.Default))
         Assert.False(cnt.WriteText("select ItemCode from menuitem where 1 <> 1", TempFile()))
         Assert.False(cnt.Execute("select ItemCode from menuitem where 1 <> 1").WriteToCSV(written))
+
+        ' A file that cannot be created: its error box is closed, and the export reports failure.
+        rs.MoveFirst()
+        Dim box As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler box.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal AndAlso f.Visible).ToList().ForEach(Sub(f) f.Close())
+        box.Start()
+        Assert.False(rs.WriteToFile(Path.Combine(fx.Folder, "nosuch", "x.csv")))
+        box.Stop()
     End Sub
 
     <Fact>
@@ -220,6 +241,9 @@ Public Class RelayTests
         Assert.True(cnt.DelByRNo("menuitem", rno))
         Assert.True(cnt.DelByKey("menuitem", "ItemCode", "D3"))
         Assert.Equal({"D1"}, ColumnValues(cnt.Execute("select ItemCode from menuitem where ItemCode like 'D%'")))
+        ' A delete the relay refuses is reported as failed.
+        Assert.False(cnt.DelByRNo("nosuch", rno))
+        Assert.False(cnt.DelByKey("nosuch", "ItemCode", "D1"))
     End Sub
 
     <Fact>
