@@ -66,9 +66,14 @@ L1:
                     If Conn.IsOpen = True Then
                         For Each File As String In Directory.GetFiles(mDataPath)
                             Dim lsData As String = ""
-                            Dim sr As StreamReader = New StreamReader(File, System.Text.Encoding.Default)
-                            lsData = sr.ReadLine
-                            sr.Close()
+                            Try
+                                Dim sr As StreamReader = New StreamReader(File, System.Text.Encoding.Default)
+                                lsData = sr.ReadLine
+                                sr.Close()
+                            Catch ex As Exception
+                                ' A file its writer still holds is read on a later pass.
+                                Continue For
+                            End Try
                             If lsData <> "" Then
                                 ' The line is a value list: 'text' (with '' for a quote) or numbers, split on the
                                 ' commas outside quotes; each value goes in as a parameter.
@@ -82,7 +87,7 @@ L1:
                                     Dim cmd As New ADODB.Command With {.ActiveConnection = Conn.Connection, .CommandText = msg}
                                     For Each lsValue As String In saValues
                                         lsValue = lsValue.Trim
-                                        Dim lValue As Object = If(lsValue Like "'*'", Mid(lsValue, 2, lsValue.Length - 2).Replace("''", "'"), CDbl(lsValue))
+                                        Dim lValue As Object = If(lsValue Like "'*'", CObj(Mid(lsValue, 2, lsValue.Length - 2).Replace("''", "'")), CDbl(lsValue))
                                         cmd.Parameters.Append(cmd.CreateParameter("", If(TypeOf lValue Is String, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adDouble), ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(lValue)), lValue))
                                     Next
                                     cmd.Execute()
