@@ -116,10 +116,10 @@ Public Class FitsGrid
 
     Public Property Value(ByVal piRow As Integer, ByVal psColName As String) As Decimal
         Get
-            Return ValFS(Me._Grid(piRow, Me.ColumnIndex(psColName)))
+            Return Me.Value(piRow, Me.ColumnIndex(psColName))
         End Get
         Set(ByVal pValue As Decimal)
-            Me._Grid(piRow, Me.ColumnIndex(psColName)) = pValue
+            Me.Value(piRow, Me.ColumnIndex(psColName)) = pValue
         End Set
     End Property
     ''' <summary>
@@ -277,6 +277,7 @@ Public Class FitsGrid
         Call SetColBackColor(pColor, piCol, Me._Grid.FixedRows)
     End Sub
     Public Sub SetColBackColor(ByVal pColor As Color, ByVal piCol As Integer, Optional ByVal piRowB As Integer = 0, Optional ByVal piRowE As Integer = -1)
+        If piCol < 0 OrElse piCol > Me.LastCol Then Exit Sub
         If piRowE > Me.LastRow OrElse piRowE < 0 Then piRowE = Me.LastRow
         If piRowB < 0 Then piRowB = 0
         Me._Grid.Cell(CellPropertySettings.flexcpBackColor, piRowB, piCol, piRowE, piCol) = pColor
@@ -301,6 +302,7 @@ Public Class FitsGrid
         Call SetColForeColor(pColor, piCol, Me._Grid.FixedRows)
     End Sub
     Public Sub SetColForeColor(ByVal pColor As Color, ByVal piCol As Integer, Optional ByVal piRowB As Integer = 0, Optional ByVal piRowE As Integer = -1)
+        If piCol < 0 OrElse piCol > Me.LastCol Then Exit Sub
         If piRowE > Me.LastRow OrElse piRowE < 0 Then piRowE = Me.LastRow
         If piRowB < 0 Then piRowB = 0
         Me._Grid.Cell(CellPropertySettings.flexcpForeColor, piRowB, piCol, piRowE, piCol) = pColor
@@ -317,6 +319,7 @@ Public Class FitsGrid
     ''' ValFS("1.5") + ValFS("2") + ValFS("").
     ''' </summary>
     Public Function SumColumn(ByVal pCol As Integer, Optional ByVal pRow1 As Integer = -1, Optional pRow2 As Integer = -1) As Decimal
+        If pCol < 0 OrElse pCol > Me.LastCol Then Return 0
         If pRow1 = -1 Then pRow1 = Me._Grid.FixedRows
         If pRow2 = -1 Then pRow2 = Me.LastRow
         Dim ldTotalValue As Decimal = 0

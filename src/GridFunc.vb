@@ -140,6 +140,7 @@ ErrorHandler:
         If pFG.Row < 0 Then GoTo ExitHandler
 
         lhRs = goFC.Execute(psSQL, 0)
+        If lhRs Is Nothing Then GoTo ExitHandler
 
         pFG.Redraw = RedrawSettings.flexRDNone
         If lhRs.EOF Then GoTo ExitHandler
@@ -194,6 +195,7 @@ ErrorHandler:
         If pFG.Row < 0 Then GoTo ExitHandler
 
         lhRs = goFC.Execute(psSQL, 0)
+        If lhRs Is Nothing Then GoTo ExitHandler
 
         pFG.Redraw = RedrawSettings.flexRDNone
         ' The row is removed only after the query proves non-empty, so an empty result leaves the
@@ -233,7 +235,7 @@ ErrorHandler:
 
     Public Sub FGLoad(ByRef pFG As C1FlexGridClassic, ByVal psSQL As String)
         On Error GoTo ErrorHandler
-        Dim lhRs As FitsRS
+        Dim lhRs As FitsRS = Nothing
         lhRs = goFC.Execute(psSQL, 0)
         pFG.Redraw = RedrawSettings.flexRDNone
         FGLoad(pFG, lhRs)
@@ -241,6 +243,7 @@ ErrorHandler:
 
 ExitHandler:
         On Error Resume Next
+        lhRs.Close()
         Return
 
 ErrorHandler:
@@ -258,7 +261,7 @@ ErrorHandler:
 
         '先保留Fix Rows
         pFG.Rows = pFG.FixedRows
-        If pRS.EOF Then Exit Sub
+        If pRS Is Nothing OrElse pRS.EOF Then Exit Sub
 
         pFG.Cols = pRS.FieldCount
         Do Until pRS.EOF

@@ -171,7 +171,7 @@ L1:
     End Sub
 
     ''' <summary>
-    ''' mbInputOK is set True only here. Exit sets it False.
+    ''' mbInputOK is set True only here. Exit and each opening of the keypad set it False.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         On Error Resume Next
@@ -187,8 +187,10 @@ L1:
     Public Function ShowInput(ByRef psInputText As String, Optional psDefault As String = "") As Object
         ShowInput = False
         msDefault = psDefault
+        mbInputOK = False
 
         lblMsg.Text = ""
+        Me.Text = ""
         txtKey.Text = psDefault
 
         txtKey.Focus()
@@ -210,6 +212,7 @@ L1:
     Public Function ShowInput2(ByRef psInputText As String, psLabel As String, Optional psDefault As String = "") As Object
         ShowInput2 = False
         msDefault = psDefault
+        mbInputOK = False
 
         ' The prompt appears both in the message bar and in the window caption.
         lblMsg.Text = psLabel
@@ -233,6 +236,7 @@ L1:
     Public Function EnterPWD(ByRef psInputText As String, Optional psDefault As String = "") As Object
         On Error GoTo L1
         EnterPWD = False
+        mbInputOK = False
         ' Password entry always starts empty, and psDefault is not shown in the box.
         txtKey.Text = ""
         msDefault = psDefault

@@ -49,11 +49,12 @@ L0:     Call ErrorProc("fmComBo_PickRST")
         Me.fgCode.ColHidden(1) = True
         Me.ShowDialog()
 
-        If mbPicked = False Then Exit Function
+        If mbPicked = False Then GoTo L0
         psPickItem = msF1
-        Me.fgCode.ColHidden(1) = False
         PickF1 = True
 L0:     On Error Resume Next
+        ' Runs on every way out, so the pickers after this one show the description column again.
+        Me.fgCode.ColHidden(1) = False
         Exit Function
 L1:     Call ErrorProc("PickF1") : GoTo L0
         Resume Next

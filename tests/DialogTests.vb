@@ -108,6 +108,9 @@ Public Class DialogTests
                                        End Sub)
         Assert.True(f.ShowInput2(text, "桌號", "99"))
         Assert.Equal("桌號|桌號|/", prompt & "|" & text)
+        ' Closing the window after an earlier OK is no OK.
+        UiDriver.Answer(Of frmANumKey)(Sub(d) d.Close())
+        Assert.False(f.ShowInput(text, "7"))
     End Sub
 
     <Fact>

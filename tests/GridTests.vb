@@ -43,6 +43,8 @@ Public Class GridTests
         fg.Item(1, "nosuch") = "x"
         fg.Item(9, 0) = "x"
         Assert.Equal("", fg.Item(1, "nosuch") & fg.Item(9, 0))
+        fg.Value(1, "nosuch") = 5
+        Assert.Equal(0D, fg.Value(1, "nosuch"))
         Assert.Equal(2, fg.Rows)
         fg.ColWidth("qty") = 90
         fg.ColHidden("amt") = True
@@ -57,6 +59,7 @@ Public Class GridTests
         Dim fg = Items("A" & vbTab & "1.5" & vbTab & "2", "B" & vbTab & "2", "C" & vbTab & "x" & vbTab & "3")
         Assert.Equal(3.5D, fg.SumColumn("qty"))
         Assert.Equal(2D, fg.SumColumn(1, 2))
+        Assert.Equal(0D, fg.SumColumn("nosuch"))
         ' SumRow starts after the fixed column (the grid's default one).
         Assert.Equal(3.5, CDbl(fg.SumRow(1)))
         fg.InsertRow("Z" & vbTab & "9", 2)
@@ -74,6 +77,9 @@ Public Class GridTests
         fg.FixedCols = 1
         fg.SetRowBackColor(1, Drawing.Color.Pink)
         fg.SetColForeColor("qty", Drawing.Color.Red)
+        ' An unknown column name changes nothing.
+        fg.SetColBackColor("nosuch", Drawing.Color.Blue)
+        fg.SetColForeColor(Drawing.Color.Blue, "nosuch")
         Dim back = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpBackColor, r, c), Drawing.Color)
         Dim fore = Function(r As Integer, c As Integer) CType(mGrid.Cell(CellPropertySettings.flexcpForeColor, r, c), Drawing.Color)
         Assert.Equal({mGrid.BackColor, Drawing.Color.Pink, Drawing.Color.Pink, mGrid.BackColor}, {back(1, 0), back(1, 1), back(1, 2), back(2, 1)})
@@ -222,6 +228,21 @@ Public Class GridTests
                      FGLoad(mGrid, "SELECT name, price, code FROM menu ORDER BY price")
                      Assert.Equal({4, 3}, {mGrid.Rows, mGrid.Cols})
                      Assert.Equal("咖啡|25|B2", mGrid(1, 0) & "|" & mGrid(2, 1) & "|" & mGrid(3, 2))
+                     ' A failing query shows its error once and adds no rows; FGLoad leaves the header.
+                     Dim keep = gERRFile
+                     gERRFile = Path.Combine(mTemp, "grid.err")
+                     Try
+                         mGrid.Row = 1
+                         Assert.Equal(2, UiDriver.CloseBoxes(Sub()
+                                                                 FGLoadRow(mGrid, "SELECT nosuch FROM menu", n)
+                                                                 FGAddRow(mGrid, "SELECT nosuch FROM menu", n)
+                                                             End Sub, 2))
+                         Assert.Equal("咖啡|4", mGrid(1, 0) & "|" & mGrid.Rows)
+                         Assert.Equal(1, UiDriver.CloseBoxes(Sub() FGLoad(mGrid, "SELECT nosuch FROM menu"), 1))
+                         Assert.Equal(1, mGrid.Rows)
+                     Finally
+                         gERRFile = keep
+                     End Try
                  End Sub)
     End Sub
 End Class

@@ -25,6 +25,29 @@ Friend Module UiDriver
         tm.Start()
     End Sub
 
+    ''' <summary>Runs act, closing each message box it shows, and gives their count. The box past
+    ''' max is closed with an exception thrown through act, so a caller that keeps showing boxes
+    ''' fails the test instead of hanging it.</summary>
+    Public Function CloseBoxes(act As Action, max As Integer) As Integer
+        Dim closed As New List(Of Windows.Forms.Form)
+        Using tm As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler tm.Tick,
+                Sub()
+                    For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal AndAlso x.Visible AndAlso Not closed.Contains(x)).ToList()
+                        closed.Add(f)
+                        f.Close()
+                        If closed.Count > max Then
+                            tm.Stop()
+                            Throw New InvalidOperationException("more than " & max & " message boxes")
+                        End If
+                    Next
+                End Sub
+            tm.Start()
+            act()
+        End Using
+        Return closed.Count
+    End Function
+
     Private Sub Raise(ctl As Windows.Forms.Control, name As String, e As EventArgs)
         ctl.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {e.GetType()}, Nothing).Invoke(ctl, {e})
     End Sub
