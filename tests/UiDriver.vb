@@ -25,26 +25,36 @@ Friend Module UiDriver
         tm.Start()
     End Sub
 
-    ''' <summary>Runs act, closing each message box it shows, and gives their count. The box past
+    ''' <summary>Runs act, closing each message box it shows, and gives their count. Each box past
     ''' max is closed with an exception thrown through act, so a caller that keeps showing boxes
-    ''' fails the test instead of hanging it.</summary>
+    ''' fails the test instead of hanging it. The throw ends its timer under Mono, so a new one
+    ''' takes over.</summary>
     Public Function CloseBoxes(act As Action, max As Integer) As Integer
-        Dim closed As New List(Of Windows.Forms.Form)
-        Using tm As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler tm.Tick,
-                Sub()
-                    For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal AndAlso x.Visible AndAlso Not closed.Contains(x)).ToList()
-                        closed.Add(f)
-                        f.Close()
-                        If closed.Count > max Then
-                            tm.Stop()
-                            Throw New InvalidOperationException("more than " & max & " message boxes")
-                        End If
-                    Next
+        Dim closed As New List(Of Windows.Forms.Form), timers As New List(Of Windows.Forms.Timer)
+        Dim start As Action = Nothing
+        start = Sub()
+                    Dim tm As New Windows.Forms.Timer With {.Interval = 50}
+                    timers.Add(tm)
+                    AddHandler tm.Tick,
+                        Sub()
+                            For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal AndAlso x.Visible AndAlso Not closed.Contains(x)).ToList()
+                                closed.Add(f)
+                                f.Close()
+                                If closed.Count > max Then
+                                    tm.Stop()
+                                    start()
+                                    Throw New InvalidOperationException("more than " & max & " message boxes")
+                                End If
+                            Next
+                        End Sub
+                    tm.Start()
                 End Sub
-            tm.Start()
+        start()
+        Try
             act()
-        End Using
+        Finally
+            timers.ForEach(Sub(t) t.Dispose())
+        End Try
         Return closed.Count
     End Function
 
