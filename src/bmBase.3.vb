@@ -227,7 +227,7 @@ ErrorGetBit:
 
         ConvUTF8Html = False
         vlsw = New StreamWriter(psUTF8File, False, System.Text.Encoding.UTF8)
-        If Not FileExists(psAnsiFile) Then Exit Function
+        If Not FileExists(psAnsiFile) Then vlsw.Close() : Exit Function
         vlsr = New StreamReader(psAnsiFile, System.Text.Encoding.Default)
         While vlsr.EndOfStream = False
             vlLine = vlsr.ReadLine()
@@ -465,7 +465,7 @@ ErrorSockConnect:
             vlMsg = "02"
             vlReadByte = pSR.Read(vlBuffer, 0, vlBuffer.Length)
             If vlReadByte <= 0 Then
-                vlMsg = "02.i<=0" : Exit Do
+                vlMsg = "02.i<=0" : Exit Function
             End If
             vlMsg = "03"
             ' Receive datas
@@ -481,9 +481,9 @@ ErrorSockConnect:
                     Buffer.BlockCopy(vlBuffer, 0, vlSB, vlDataLength, vlETXPos)
                 End If
                 If psUTF8MODE = "Y" Then
-                    psReceive = System.Text.Encoding.UTF8.GetString(vlSB, 0, vlSB.Length)   '20201102
+                    psReceive = System.Text.Encoding.UTF8.GetString(vlSB, 0, vlDataLength + vlETXPos)   '20201102
                 Else
-                    psReceive = System.Text.Encoding.Default.GetString(vlSB, 0, vlSB.Length)   '20201102
+                    psReceive = System.Text.Encoding.Default.GetString(vlSB, 0, vlDataLength + vlETXPos)   '20201102
                 End If
                 Exit Do
             Else
@@ -505,7 +505,7 @@ SockSendRecv_exit:
         Exit Function
 ERR_SUB2:
         ErrorSave("SockSendRecv" & vlMsg)
-        Resume Next
+        Resume SockSendRecv_exit
     End Function
     Public Function SockSendData(ByRef pSR As System.Net.Sockets.NetworkStream, ByVal psCommand As String, Optional ByVal psUTF8MODE As String = "N") As Boolean
         'Follow ETX
@@ -522,6 +522,8 @@ ERR_SUB2:
         End If
         ReDim vlSB(vlSend.Length)
         Buffer.BlockCopy(vlSend, 0, vlSB, 0, vlSend.Length)
+        ' Add ETX
+        vlSB(vlSend.Length) = 3
 
         ' Send datas
         pSR.Write(vlSB, 0, vlSB.Length)
@@ -657,7 +659,7 @@ ErrorDisplblMsg:
         ErrorProc("DisplblMsg")
         Resume Next
     End Sub
-    Public Function StrToHex(ByRef Data As String) As String
+    Public Function StrToHex(ByVal Data As String) As String
         'Purpose : Convert InputByte to HEX message  (for AscStr seek debug)
         'Inputs  : Data - the input string
         'Outputs : Return the converted result
@@ -690,6 +692,7 @@ ErrorDisplblMsg:
             If StartDocPrinter(hPrinter, 1, DocInfo) Then
                 If Not StartPagePrinter(hPrinter) Then
                     EndDocPrinter(hPrinter)
+                    ClosePrinter(hPrinter)
                     GoTo EscP_OpenExit
                 End If
             Else

@@ -71,8 +71,8 @@ ErrHandler:
         'Process オブジェクトを作成する
         Dim stInfo As New System.Diagnostics.Process()
         stInfo.StartInfo.FileName = lsPath
-        If InStr(psCmd, "\") > 0 Then
-            stInfo.StartInfo.WorkingDirectory = GetPath(psCmd)
+        If InStr(lsPath, "\") > 0 Then
+            stInfo.StartInfo.WorkingDirectory = GetPath(lsPath)
         End If
         '文書ファイルを指定する
         stInfo.StartInfo.Arguments = lsArg
@@ -138,9 +138,9 @@ ErrHandler:
         If piWaitSec > 0 Then
             stInfo.WaitForExit(piWaitSec * 1000)
             If stInfo.HasExited = False Then
-                ' On timeout the process is killed and the function returns False without calling
-                ' Close.
+                ' On timeout the process is killed, closed, and the function returns False.
                 stInfo.Kill()
+                stInfo.Close()
                 GoTo ExitHandler
             End If
         Else
@@ -341,12 +341,13 @@ ErrHandler:
             Exit Sub
         End If
 
-        ' If piLen is below 1, indexing at piLen-1 raises an error. The handler then exits and
-        ' leaves psLine1 and psLine2 unchanged.
-        lngCut = piLen
-        If bytText(piLen - 1) > 127 Then                  'マルチバイト文字列の場合
-            lngCut = lngCut - 1
-        End If
+        ' The cut falls after the last whole character within piLen bytes (a trail byte is above
+        ' 127 too, so the byte at the cut cannot tell). A piLen below 1 puts all in psLine2.
+        lngCut = 0
+        For lngCount = 1 To psTest.Length                 'マルチバイト文字列の場合
+            If System.Text.Encoding.Default.GetByteCount(psTest.Substring(0, lngCount)) > piLen Then Exit For
+            lngCut = System.Text.Encoding.Default.GetByteCount(psTest.Substring(0, lngCount))
+        Next
         'キリのいいところでカット
         strDouLen = lngAllByte - lngCut               'ダブルバイトの配列確保
 
@@ -365,7 +366,7 @@ ErrHandler:
         bytTmp = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Unicode, bytLine1)
         psLine1 = System.Text.Encoding.Unicode.GetString(bytTmp)
         If piLen > lngCut Then
-            psLine1 = psLine1 & " "
+            psLine1 = psLine1 & Space(piLen - lngCut)
         End If
         '２行目.変換
         bytTmp = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Unicode, bytLine2)

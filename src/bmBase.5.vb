@@ -178,6 +178,7 @@ Proc_Exit:
 
 ErrorHandler:
         Call ErrorProc("DispCD")
+        PortClose(lhCDPort)
         Resume Proc_Exit
         Resume Next
 

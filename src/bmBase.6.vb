@@ -90,6 +90,7 @@ ErrProc:
                 pTimeOuts.WriteTotalTimeoutConstant = 0
                 pTimeOuts.WriteTotalTimeoutMultiplier = 0
                 If Not SetCommTimeouts(vHandler, pTimeOuts) Then
+                    CloseHandle(vHandler)
                     PortOpen = False
                     Exit Function
                 End If
@@ -98,6 +99,7 @@ ErrProc:
 
             Catch ex As Exception
                 ErrorSave("PortOpen")
+                If vHandler.ToInt32 <> -1 Then CloseHandle(vHandler)
                 PortOpen = False
             End Try
         Else    'LPT
@@ -117,6 +119,7 @@ ErrProc:
                 pTimeOuts.WriteTotalTimeoutConstant = 0
                 pTimeOuts.WriteTotalTimeoutMultiplier = 0
                 If Not SetCommTimeouts(vHandler, pTimeOuts) Then
+                    CloseHandle(vHandler)
                     PortOpen = False
                     Exit Function
                 End If
@@ -125,6 +128,7 @@ ErrProc:
 
             Catch ex As Exception
                 ErrorSave("PortOpen")
+                If vHandler.ToInt32 <> -1 Then CloseHandle(vHandler)
                 PortOpen = False
             End Try
         End If
@@ -203,7 +207,7 @@ ErrProc:
         End If
         WriteLog("BytesRead:" & Result)
         WriteLog("Hex:" & HexDumpA(Buf, 10, " "))
-        psReadText = System.Text.Encoding.Default.GetString(Buf)
+        psReadText = System.Text.Encoding.Default.GetString(Buf, 0, Result)
         PortRead = True
 Exit_loop:
         Exit Function
@@ -273,7 +277,10 @@ ErrProc:
 
         'Load this image and use it 
         Dim MyImage As Image
-        MyImage = System.Drawing.Image.FromStream(MyStream)
+        ' The image reads its stream as long as it lives, so it gets a copy in memory.
+        Dim MyMemory As New System.IO.MemoryStream
+        MyStream.CopyTo(MyMemory)
+        MyImage = System.Drawing.Image.FromStream(MyMemory)
         MyStream.Close()
         Return MyImage
 
@@ -750,8 +757,8 @@ ErrProc:
         Dim ls As String
 
         If gQuotDateChar = "TO_DATE" Then
-            ls = Format(psDate, "yyyy/MM/dd HH:mm:ss")
-            Return "TO_DATE('" & ls & "','yyyy/mm/dd hh24:M:SS')"
+            ls = Format(CDate(psDate), "yyyy/MM/dd HH:mm:ss")
+            Return "TO_DATE('" & ls & "','yyyy/mm/dd hh24:mi:ss')"
         Else
             ls = psDate
             ' gQuotDateChar wraps the string unchanged on both sides.

@@ -347,7 +347,7 @@ TryAgain:
         Dim lsColorStr As String = psColorString
         If pbVB6 = True Then
             lsColorStr = psColorString.Substring(2)
-            lsColorStr = New String("0", 6 - lsColorStr.Length) & lsColorStr
+            lsColorStr = Right(New String("0", 6) & lsColorStr, 6)
             lsColorStr = "&HFF" & lsColorStr.Substring(4, 2) & lsColorStr.Substring(2, 2) & lsColorStr.Substring(0, 2)
         End If
 
@@ -370,7 +370,7 @@ L1:
 
         Dim lsColorStr As String = psColorString
         lsColorStr = Mid(psColorString, 3)
-        lsColorStr = New String("0", 6 - lsColorStr.Length) & lsColorStr
+        lsColorStr = Right(New String("0", 6) & lsColorStr, 6)
         lsColorStr = "#FF" & lsColorStr.Substring(4, 2) & lsColorStr.Substring(2, 2) & lsColorStr.Substring(0, 2)
         Return ColorTranslator.FromHtml(lsColorStr)
 
@@ -381,7 +381,7 @@ L1:
     Public Function Color2VB6Str(ByVal pColor As Color) As String
         On Error GoTo L1
         Dim lsColor As String = ""
-        lsColor = pColor.ToArgb().ToString("X")
+        lsColor = pColor.ToArgb().ToString("X8")
         Color2VB6Str = "&H" & Mid(lsColor, 7) & Mid(lsColor, 5, 2) & Mid(lsColor, 3, 2)
         Exit Function
 L1:
@@ -400,7 +400,7 @@ L1:
 
         Dim lsColorStr As String = psVB6ColorStr
         lsColorStr = Mid(psVB6ColorStr, 3)
-        lsColorStr = New String("0", 6 - lsColorStr.Length) & lsColorStr
+        lsColorStr = Right(New String("0", 6) & lsColorStr, 6)
         lsColorStr = "#FF" & lsColorStr.Substring(4, 2) & lsColorStr.Substring(2, 2) & lsColorStr.Substring(0, 2)
         Return ColorTranslator.FromHtml(lsColorStr)
 
@@ -421,7 +421,7 @@ L1:
         Do While Len(lsTemp) >= 4
             lsASC = Left(lsTemp, 4)
             lsTemp = Mid(lsTemp, 5)
-            lsPWD = lsPWD & Chr("&H" + lsASC)
+            lsPWD = lsPWD & Chr("&H" + Right(lsASC, 2) + Left(lsASC, 2))
         Loop
 
         DecryptPWD = Encrypt(lsPWD)

@@ -173,6 +173,8 @@ L1:
     ' piStart = 3 and piLen = 2, bytes bb(2) and bb(3) are copied.
     aa = System.Text.Encoding.Unicode.GetBytes(psText)
     bb = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, System.Text.Encoding.Default, aa)
+    If piLen > bb.Length - piStart + 1 Then piLen = bb.Length - piStart + 1
+    If piLen < 1 Then Return ""
     ReDim cc(piLen - 1)
     Dim i As Integer
     For i = 0 To piLen - 1
@@ -351,6 +353,7 @@ L1:
 
 L0:
     On Error Resume Next
+    resp.Close()
     Exit Function
 L1:
     On Error GoTo 0

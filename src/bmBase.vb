@@ -249,7 +249,7 @@ ErrHand:
 
             'AP7,IP,IP
             'AP7,DB SERVER,DBSERVER
-            sTmpStr = Split(sTmp, ",")
+            sTmpStr = Split(sTmp, ",", 4)
             If sTmpStr.Length < 3 Then GoTo Next_Exit
 
             ' Lines for application SYS are skipped and never written.
@@ -258,7 +258,7 @@ ErrHand:
             On Error Resume Next
             DeleteSetting(sTmpStr(0), sTmpStr(1), sTmpStr(2))
             On Error GoTo ErrHand
-            SaveSetting(sTmpStr(0), sTmpStr(1), sTmpStr(2), sTmpStr(3))
+            SaveSetting(sTmpStr(0), sTmpStr(1), sTmpStr(2), If(sTmpStr.Length > 3, sTmpStr(3), ""))
             i = i + 1
             ' Numbered lines are logged only when CheckIDE returns True.
             If CheckIDE() = True Then WriteLog(Format(i, "000") & ": " & sTmp)
@@ -270,6 +270,7 @@ Next_Exit:
 
 L_Exit:
         On Error Resume Next
+        sr.Close()
         Exit Function
 
 ErrHand:

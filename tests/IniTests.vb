@@ -49,4 +49,16 @@ Public Class IniTests
         putIni(WinName("Long.ini"), "PARAM", "Remark", New String("a"c, 1500))
         Assert.Equal(1023, getIni(WinName("Long.ini"), "PARAM", "Remark").Length)
     End Sub
+
+    <Fact>
+    Public Sub LoadRegFileImportsThreeAndFourFieldLines()
+        File.WriteAllText(Path.Combine(mDir, "reg.txt"), "AP7,IniTests,Port,9600,n,8,1" & vbCrLf & "AP7,IniTests,Blank" & vbCrLf)
+        Try
+            Assert.True(LoadRegFile(WinName("reg.txt")))
+            Assert.Equal("", GetSetting("AP7", "IniTests", "Blank", "x"))
+            Assert.Equal("9600,n,8,1", GetSetting("AP7", "IniTests", "Port"))
+        Finally
+            DeleteSetting("AP7")
+        End Try
+    End Sub
 End Class
