@@ -280,6 +280,7 @@ ErrProc:
         ' The image reads its stream as long as it lives, so it gets a copy in memory.
         Dim MyMemory As New System.IO.MemoryStream
         MyStream.CopyTo(MyMemory)
+        MyMemory.Position = 0
         MyImage = System.Drawing.Image.FromStream(MyMemory)
         MyStream.Close()
         Return MyImage

@@ -91,10 +91,13 @@ Public Class BaseTests
         Dim lsFile As String = Path.Combine(mDir, "note.txt")
         File.WriteAllText(lsFile, "note")
         ' MainFormHost puts the Notepad stand-in on PATH; a failed start shows its error in a
-        ' message box, closed so the test goes on.
+        ' message box, closed while StartDoc runs so the test goes on.
         Assert.True(Directory.Exists(MainFormHost.ProgramFolder))
-        UiDriver.Answer(Of Windows.Forms.Form)(Sub(f) f.Close())
-        StartDoc("Notepad.Exe """ & lsFile.Replace("/", "\") & """")
+        Using tm As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler tm.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(f) f.Modal AndAlso Not f.InvokeRequired)?.Close()
+            tm.Start()
+            StartDoc("Notepad.Exe """ & lsFile.Replace("/", "\") & """")
+        End Using
         Assert.True(MainFormHost.ViewerShown(lsFile))
     End Sub
 End Class
