@@ -551,6 +551,10 @@ err_VoidPoint:
         If unit > point.Max_Apply_Unit Then
             unit = point.Max_Apply_Unit
         End If
+        ' Less than one whole unit redeems nothing, so no apply is sent.
+        If unit < 1 Then
+            Return False
+        End If
 
         ' Rounded down to a multiple of the unit, so 250 becomes 200. Points is ByVal, so the
         ' caller's variable is unchanged. The figure used is reported through Response.Used_Point.
@@ -1094,7 +1098,9 @@ err_Notify:
         responseReader.Close()
         responseData.Close()
 
-        result = System.Text.RegularExpressions.Regex.Unescape(result)
+        ' A reply whose body is a JSON string holding JSON is read out of that string; any other reply
+        ' is parsed as it came, so escapes inside its values stay JSON escapes.
+        If result.StartsWith("""") Then result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(result)
 
         If HasHead Then
             WriteLog("收到的訊息:" & vbCrLf & result, _logFile)
@@ -1153,7 +1159,9 @@ err_Notify:
         responseReader.Close()
         responseData.Close()
 
-        result = System.Text.RegularExpressions.Regex.Unescape(result)
+        ' A reply whose body is a JSON string holding JSON is read out of that string; any other reply
+        ' is parsed as it came, so escapes inside its values stay JSON escapes.
+        If result.StartsWith("""") Then result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(result)
 
         ' Unlike PostMessage, the response is always logged.
         WriteLog("收到的訊息:" & vbCrLf & result, _logFile)

@@ -24,7 +24,7 @@ Public Class Eater
 End Class
 
 Public Class Cart
-    Public Property items As Item
+    Public Property items As List(Of Item)
     Public Property version_id As String
     Public Property fulfillment_issues As Object
 End Class
@@ -34,7 +34,7 @@ Public Class Item
     Public Property title As String
     Public Property quantity As Integer
     Public Property price As Price
-    Public Property selected_modifier_groups As Selected_Modifier_Groups
+    Public Property selected_modifier_groups As List(Of Selected_Modifier_Groups)
     Public Property special_instructions As String
     Public Property instance_id As String
     Public Property eater_id As String
@@ -50,7 +50,7 @@ End Class
 Public Class Selected_Modifier_Groups
     Public Property id As String
     Public Property title As String
-    Public Property selected_items As Selected_Items
+    Public Property selected_items As List(Of Selected_Items)
     Public Property removed_items As Object
 End Class
 

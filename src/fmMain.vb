@@ -182,7 +182,8 @@ Err_Renamed:
         '修改開始服務邏輯先停止計時器, 全部都完成後才開始計時
         TimerStart.Enabled = False
 
-        gCntStr = getIni("GCNT")
+        ' Without a GCNT entry the default set at start stays.
+        gCntStr = getIniDef("GCNT", gCntStr)
         ' If the connection fails, the process ends with no retry. goFC must exist before Timer1
         ' is enabled, because every polling pass runs its queries through it.
         If ConnectADO(gCntStr, gCnt, 7) = False Then
@@ -1028,7 +1029,7 @@ Err_Renamed:
                                 Dim iRItems As JArray = s2Modifiers(index2)("selected_items")
                                 For indexr As Int32 = 0 To iRItems.Count - 1
                                     Dim iItemName As String = iRItems(indexr)("title").ToString()
-                                    If Strings.Right(sRemarkCode, 1) = "N" Then
+                                    If Strings.Right(CType(iRItems(indexr)("id"), String), 1) = "N" Then
                                         If s2Remark = "" Then
                                             s2Remark = ChangeNote(iItemName)
                                         Else
@@ -1235,7 +1236,8 @@ Err_Renamed:
         DoEvents()
         '先停止服務計時器再開始服務, 否則有可能多執行幾次 (因為等太久了)
         TimerStart.Enabled = False
-        gCntStr = getIni("GCNT")
+        ' Without a GCNT entry the default set at start stays.
+        gCntStr = getIniDef("GCNT", gCntStr)
 
         If IsNothing(gCnt) Then
             If ConnectADO(gCntStr, gCnt, 7) = False Then
@@ -1263,9 +1265,9 @@ Err_Renamed:
     End Sub
 
     ''' <summary>
-    ''' Writes or queues the automatic side items for a main item, reusing one PO_I instance for
-    ''' every match. ListNo counts up from the main item's: main ListNo 3 with two matches gives 4
-    ''' and 5, and 5 is returned.
+    ''' Writes or queues the automatic side items for a main item, one S2 row for each match (a
+    ''' queued row is a copy of its own). ListNo counts up from the main item's: main ListNo 3 with
+    ''' two matches gives 4 and 5, and 5 is returned.
     ''' </summary>
     Private Function AddS2Item(ByRef pS1Item As PO_I, Optional ByVal AddList As Boolean = False) As Integer
         On Error GoTo Err_Renamed
@@ -1292,6 +1294,7 @@ Err_Renamed:
             .UserID = pS1Item.UserID
             .PriceType = "1"
             .PriceCap = ""
+            .ItemType = "S2"
         End With
         vSQL = "select * from MenuItem "
         vSQL += " WHERE ( TypeNo = " & pS1Item.TypeNo
@@ -1319,6 +1322,9 @@ Err_Renamed:
             pS2Item.ListNo += 1
             If AddList = True Then
                 _itemList.Add(pS2Item)
+                Dim pNext As New PO_I
+                pS2Item.CopyItem(pNext)
+                pS2Item = pNext
             Else
                 pS2Item.AddNew(goFC)
             End If
@@ -1587,7 +1593,7 @@ Err_Renamed:
                     Call NidinItemParsing(item, False)
                 Next
             End If
-            '優惠折扣品項 Discounts 部分, 這邊傳進來的是負值
+            '優惠折扣品項 Discounts 部分, 這邊傳進來的是正值, 存成負值
             If iOrderResponse.Order.Discounts IsNot Nothing AndAlso iOrderResponse.Order.Discounts.Count > 0 Then
                 For Each iNidinDiscount As Nidin_Discount In iOrderResponse.Order.Discounts
                     Dim iItem As New PO_I With {
@@ -1763,10 +1769,11 @@ Err_Renamed:
 
             _itemList.Add(iPItem)
 
-            ' Side items are written straight to the database here, not added to _itemList.
+            ' Side items are added to _itemList after their main item, so they are numbered and
+            ' take the order's number and dates with the other rows.
             If msAddS2Item = "Y" Then
                 If iPItem.ItemType = "S1" Or iPItem.ItemType = "SN" Then
-                    AddS2Item(iPItem, False)
+                    AddS2Item(iPItem, True)
                 End If
             End If
         End If

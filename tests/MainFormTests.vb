@@ -94,6 +94,24 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub StartServiceWithoutAConnectionStringUsesTheDefault()
+        Using host As New MainFormHost(_web, "GCNT=")
+            Dim saved = Environment.CurrentDirectory
+            Environment.CurrentDirectory = host.Folder
+            Try
+                File.Copy(host.DbFile, Path.Combine(host.Folder, "JKOS.mdb"))
+                host.Answer("!")
+                host.Call("cmdExec_Click")
+                Assert.Empty(host.Seen)
+                Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=JKOS.mdb;Persist Security Info=False", gCntStr)
+                Assert.True(host.Form.Timer1.Enabled)
+            Finally
+                Environment.CurrentDirectory = saved
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FoodpandaImportWritesEachNewOrderOnce()
         Using host = Start()
             ' The cycle: nothing before CycleTime ticks, then one poll of both stores and Nidin.
@@ -141,9 +159,20 @@ Public Class MainFormTests
                           "3 A002 排骨飯 S1 2 110 220 .",
                           "4 T002 加青菜 S2 1 10 10 ",
                           "5  需準備餐具 - 1 0 0 "}, Items(host, h("orderno")))
+            ' A note modifier nested in a topping is the topping's remark.
+            Assert.Equal({"1 A001 招牌雞腿飯 S1 1 120 120 ",
+                          "2 A002 排骨飯 S1 1 110 110 .",
+                          "3 T001 加滷蛋 S2 1 15 15 N1"}, Items(host, ue(1)("orderno")))
             host.Call("GetOrderList", "ue-store-0001")
             Assert.Equal(2, host.Rows("select * from po_h where ordertype = 'U'").Count)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub UberEatsOrderBindsToTheOrderClasses()
+        Dim order = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Rootobject)(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "ubereats", "ue-store-0001", "5f3c1a2e-0001.json")))
+        Assert.Equal({"A001", "UE-77"}, order.cart.items.Select(Function(i) i.id))
+        Assert.Equal({"T001", "R01N"}, order.cart.items(0).selected_modifier_groups(0).selected_items.Select(Function(i) i.id))
     End Sub
 
     <Fact>
@@ -162,6 +191,7 @@ Public Class MainFormTests
                           "2 A002 排骨飯 S1 2 120 240 加青菜x2",
                           "3  滿額折扣 - 1 -85 -85 "}, Items(host, h("orderno")))
             Assert.Equal("", nd(1)("paytype"))
+            Assert.Equal("放""警衛室""", nd(1)("remark"))
             Assert.Equal(0D, ValFS(nd(1)("payedamt")))
             host.Call("GetNidinOrder")
             Assert.Equal(2, host.Rows("select * from po_h where ordertype = 'ND'").Count)
@@ -187,6 +217,20 @@ Public Class MainFormTests
                           "3 T001 加滷蛋 S2 1 15 15 ",
                           "4 A002 排骨飯 S1 1 110 110 .N1",
                           "5 S01 例湯 S2 1 0 0 "}, Items(host, h("orderno")))
+
+            ' Nidin: each side item is a row of its order, after its main item.
+            host.Exec("insert into menuitem (typeno, itemno, itemcode, itemname, itemtype, kptype, remark, price1) values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", 2101, 2, "S02", "紅茶", "Q1", "K", "V", 0)
+            SaveSetting("Fits", "Nidin", "TokenDate", "")
+            host.Call("GetNidinOrder")
+            Dim nd = host.Rows("select * from po_h where invcustname = '1001'").Single()
+            Assert.Equal({"1 A001 招牌雞腿飯 S1 1 135 135 飯少.加滷蛋.N1",
+                          "2 S01 例湯 S2 1 0 0 ",
+                          "3 S02 紅茶 S2 1 0 0 ",
+                          "4 A002 排骨飯 S1 2 120 240 加青菜x2",
+                          "5 S01 例湯 S2 2 0 0 ",
+                          "6 S02 紅茶 S2 2 0 0 ",
+                          "7  滿額折扣 - 1 -85 -85 "}, Items(host, nd("orderno")))
+            Assert.Empty(host.Rows("select * from po_i where ordertype = ''"))
         End Using
     End Sub
 

@@ -101,6 +101,8 @@ Public Class NidinTests
         Assert.Equal({"A001", ""}, order.Items.Select(Function(i) i.Vendor_Custom_ID))
         Assert.Equal(2, order.Items(0).Options.Count)
         Assert.Equal(85D, order.Discounts(0).Money)
+        ' Escaped quotes in a reply keep their text.
+        Assert.Equal("放""警衛室""", client.GetOrder(1002).Order.Order_Info.Shopper_Remark)
     End Sub
 
     <Fact>
@@ -134,6 +136,7 @@ Public Class NidinTests
         Dim shopper = client.QueryVIP("0911222333").shopper
         Assert.Equal("M0001", shopper.User_No)
         Assert.Equal("陳小姐", shopper.shopper_name)
+        Assert.Equal({"會員\VIP", """一般""會員"}, {shopper.Group_Name, shopper.Group_Member_Name})
         Dim missing = client.QueryVIP("0900000000")
         Assert.Equal("0000", client.ErrorCode)
         Assert.Null(missing.shopper)
