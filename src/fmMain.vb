@@ -1427,7 +1427,8 @@ Err_Renamed:
             mTakeNoList.Clear()
         End If
 
-        If _nidinObject Is Nothing Then
+        ' A new client each day (or until one has signed in today), as its token is good for the day.
+        If _nidinObject Is Nothing OrElse GetSetting("Fits", "Nidin", "TokenDate", "") <> Format(Now, "yyyy-MM-dd") Then
             _nidinObject = New Nidin("")
         End If
 

@@ -195,6 +195,15 @@ Public Class MainFormTests
             Assert.Equal(0D, ValFS(nd(1)("payedamt")))
             host.Call("GetNidinOrder")
             Assert.Equal(2, host.Rows("select * from po_h where ordertype = 'ND'").Count)
+
+            ' The next day the token of the day before is refused: the service signs in again.
+            Dim orders = Path.Combine(_web.DataFolder, "nidin", "orders")
+            File.WriteAllText(Path.Combine(orders, "2101.json"), File.ReadAllText(Path.Combine(orders, "1001.json")).Replace("1001", "2101"))
+            SaveSetting("Fits", "Nidin", "TokenDate", "2000-01-01")
+            GetType(Nidin).GetField("_token", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(host.Field("_nidinObject"), "token of the day before")
+            host.Call("GetNidinOrder")
+            File.Delete(Path.Combine(orders, "2101.json"))
+            Assert.Equal(1, host.Rows("select * from po_h where invcustname = '2101'").Count)
         End Using
     End Sub
 
