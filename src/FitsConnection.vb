@@ -38,6 +38,7 @@ Public Class FitsConnection
             msCntStr = psConnectionString
         End If
 
+        Close()
         mCnt = New Connection
         mCnt.ConnectionString = msCntStr
         mCnt.CursorLocation = CursorLocationEnum.adUseClient
@@ -205,6 +206,10 @@ Public Class FitsConnection
         Dim vsTemp As String = psDate.Trim()
         If Not bmBase.IsDate(vsTemp) Then
             QuotDate = "null"
+            Exit Function
+        End If
+        If msQuotChar = "TO_DATE" Then
+            QuotDate = "TO_DATE('" & FormatFS(CVDate(vsTemp), "yyyy/MM/dd HH:mm:ss") & "','yyyy/mm/dd hh24:mi:ss')"
             Exit Function
         End If
         QuotDate = msQuotChar & vsTemp & msQuotChar
@@ -409,7 +414,7 @@ L1:
             Dim vsRet As String
 
             Me.SQL = "Select *  from xxCODE "
-            If mType = DBType.Postgres Then
+            If mType = DBType.Postgres OrElse mType = DBType.SQLite OrElse mType = DBType.Oracle Then
                 Me.SQL &= " WHERE upper(CodeType) = " & bmBase.QuotStr(psCodeType.ToUpper())
                 Me.SQL &= "   AND upper(Dscp) = " & bmBase.QuotStr(psDscp.ToUpper())
             Else
@@ -741,7 +746,6 @@ L1:
 
 L0:
         bmBase.ErrorProc("getNoSQ3")
-        Resume Next
         Return False
     End Function
     Private Function getNoMDB(ByVal psNoCode As String,

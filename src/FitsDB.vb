@@ -12,7 +12,7 @@ Module FitsDB
 
     Public Sub Menu2JSON(ByVal psFilePath As String, ByVal psJPConv As String)
         ' Each error is logged and execution resumes at the next statement, so one failing query
-        ' or file does not stop the later exports.
+        ' or file does not stop the later exports; a failed query's file is not written.
         On Error GoTo ErrHand
         Dim vRST As FitsRS
 
@@ -27,15 +27,16 @@ Module FitsDB
         vSQL = vSQL & "order by TypeNo "
         vRST = goFC.Execute(vSQL, 0)
 
-        Call Menu2JSON_MenuType(vRST, psFilePath & "\" & "MenuType.json", psJPConv)
+        If Not vRST Is Nothing Then Call Menu2JSON_MenuType(vRST, psFilePath & "\" & "MenuType.json", psJPConv)
 
         vSQL = "select TypeNo, ItemNo, ItemName, ItemType, Price1, Price2, Price3, "
         vSQL = vSQL & "KPtype, CtrlFlag, ItemCode, ImgFile, Remark, AvailTime, OpenCode "
         vSQL = vSQL & " FROM MENUITEM "
         vSQL = vSQL & "where itemno < 900 "
         vSQL = vSQL & "order by typeno, itemno "
+        vRST = Nothing
         vRST = goFC.Execute(vSQL, 0)
-        Call Menu2JSON_MenuItem(vRST, psFilePath & "\" & "MenuItem.json", psJPConv)
+        If Not vRST Is Nothing Then Call Menu2JSON_MenuItem(vRST, psFilePath & "\" & "MenuItem.json", psJPConv)
 
         vSQL = "select Typeno, ListNo, ItemNote, Remark, "
         ' This constant empty column adds a "value" key with an empty string to every note object.
@@ -44,9 +45,10 @@ Module FitsDB
         ' Notes with empty text are skipped.
         vSQL = vSQL & "where itemnote <> '' "
         vSQL = vSQL & "Order By  typeno, listno "
+        vRST = Nothing
         vRST = goFC.Execute(vSQL, 0)
 
-        Call Menu2JSON_MenuNote(vRST, psFilePath & "\" & "MenuNote.json", psJPConv)
+        If Not vRST Is Nothing Then Call Menu2JSON_MenuNote(vRST, psFilePath & "\" & "MenuNote.json", psJPConv)
 
 
 ExitHand:
@@ -561,8 +563,8 @@ ErrHand:
             Exit Function
         End If
         ' The value is trimmed. Embedded double quotes become single quotes instead of being
-        ' escaped, so a"b is written as "a'b".
-        Dim vX As String = Trim(pvStr)
+        ' escaped, so a"b is written as "a'b". Backslashes, line breaks and tabs are escaped.
+        Dim vX As String = Replace(Replace(Replace(Replace(Trim(pvStr), "\", "\\"), vbCr, "\r"), vbLf, "\n"), vbTab, "\t")
 
         If InStr(1, vX, """") > 0 Then
             vX = """" & Replace(vX, """", "'") & """"

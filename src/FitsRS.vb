@@ -31,12 +31,12 @@ Public Class FitsRS
         _tableName = psTableName
         mbClient = pbClient
         If IsNull() = False Then
-            ' Names are stored lower-cased, so lookup by name ignores case. Two fields whose names
-            ' match ignoring case make Add throw, and construction then fails.
+            ' Names are stored lower-cased, so lookup by name ignores case. Of two fields whose
+            ' names match ignoring case, lookup by name finds the first.
             For i As Integer = 0 To pRS.Fields.Count - 1
                 '因為可能有重複的field name出現, ex. lot_rno 會出現兩次,
                 '導致無法正常run  update sql,所以改用dictionary
-                _dict.Add(_recordSet.Fields(i).Name.ToLower(), i)
+                If Not _dict.ContainsKey(_recordSet.Fields(i).Name.ToLower()) Then _dict.Add(_recordSet.Fields(i).Name.ToLower(), i)
             Next
         End If
     End Sub
@@ -135,7 +135,7 @@ Public Class FitsRS
                 , DataTypeEnum.adUnsignedTinyInt, DataTypeEnum.adVarNumeric
                 Return FitsDataType.Numeric
             Case DataTypeEnum.adChar, DataTypeEnum.adVarChar, DataTypeEnum.adLongVarChar _
-                , DataTypeEnum.adWChar, DataTypeEnum.adVarWChar
+                , DataTypeEnum.adWChar, DataTypeEnum.adVarWChar, DataTypeEnum.adLongVarWChar
                 Return FitsDataType.Text
             ' Types not listed, such as boolean or binary, are Unknown and get no date or number
             ' formatting.
@@ -214,7 +214,7 @@ Public Class FitsRS
             Else
                 _recordSet.MoveLast()
             End If
-            Return _recordSet.EOF
+            Return Not _recordSet.EOF
         Else
             Return False
         End If
@@ -227,7 +227,7 @@ Public Class FitsRS
             Else
                 _recordSet.MoveFirst()
             End If
-            Return _recordSet.BOF
+            Return Not _recordSet.BOF
         Else
             Return False
         End If
@@ -337,6 +337,7 @@ Public Class FitsRS
 
 
         Dim lStreamWriter As System.IO.StreamWriter = Nothing
+        Dim lbOK As Boolean = True
 
         Try
             ' A Nothing encoding falls back to the system default code page, the same as the
@@ -368,13 +369,14 @@ Public Class FitsRS
             Loop
         Catch ex As Exception
             Call ErrorProc("FitsRS.WriteToFile")
+            lbOK = False
         End Try
         ' The writer is closed after the Try, so it runs both after success and after ErrorProc
         ' handles an exception.
         If lStreamWriter Is Nothing = False Then
             lStreamWriter.Close()
         End If
-        Return True
+        Return lbOK
     End Function
 
 #End Region

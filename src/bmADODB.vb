@@ -87,6 +87,7 @@ L1:
             mrs = gCnt.Execute(vSQL)
         Catch ex As Exception
             WriteErr(ex, "ADODB.ChkRight")
+            Return False
         End Try
 
         If mrs.EOF Then
@@ -122,6 +123,7 @@ L1:
             End If
         Catch ex As Exception
             WriteErr(ex, "ADODB.getCodeDscp")
+            Return False
         End Try
 
         If rs.EOF Then
@@ -167,7 +169,9 @@ L1:
                     piNoNext = Val(rs.Fields("pnonext").Value & "")
                     psNoStr = rs.Fields("pnonextstr").Value & ""
                 End If
-            Case "MS_SQL"
+            Case "SQLITE"
+                If Not New FitsConnection(pCnt).GetNextXXNo(psNoCode, psNoBy, piNoNext, psNoStr) Then Return False
+            Case "MS_SQL", "SQL_DB"
                 If getNoNext(psNoCode, psNoBy, piNoNext, psNoStr, pCnt) = False Then
                     sErrMsg = _T("編號程序錯誤") & "-NoCode:" & psNoCode & "/NoBy:" & psNoBy
                     WriteAPLog(My.Application.Info.AssemblyName, "getNo_MSSQL", sErrMsg)
@@ -326,6 +330,7 @@ L1:
             End If
         Catch ex As Exception
             WriteErr(ex, "bmADODB.GetParamValue")
+            Return False
         End Try
 
         If rs.EOF Then
@@ -714,7 +719,7 @@ L1:
                 gQuotDateChar = "'"
                 gGetNEWRNO = " SELECT last_insert_rowid() AS NewRNo "
                 gDBDscp = "SQLITE"
-            Case "SQLOLEDB"
+            Case "SQLOLEDB", "SQLOLED"
                 'sql server
                 gGetDate = "getDate()"
                 gWildCard = "%"
@@ -1226,7 +1231,7 @@ L1:
             Do While Not fs.EndOfStream
                 pvRecCount += 1
                 line = fs.ReadLine
-                aArray = Split(line, ",")
+                aArray = System.Text.RegularExpressions.Regex.Split(line, ",(?=(?:[^']*'[^']*')*[^']*$)")
                 If UBound(aArray) <> UBound(loadArray) Then
                     WriteLog(_T("行號:") & pvRecCount & _T("欄位數不符,") & line)
                     pvErrCount += 1

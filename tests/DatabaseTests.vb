@@ -45,6 +45,10 @@ Public Class DatabaseTests
         Dim lFC As New FitsConnection
         Assert.False(lFC.Open("Provider=MSDASQL;Driver={SQLite3 ODBC Driver};Database=" & Path.Combine(mFiles.Folder, "none", "pos.db")))
         Assert.False(lFC.IsOpen)
+
+        Assert.Equal("'2024/01/31'", mFC.QuotDate("2024/01/31"))
+        Assert.Equal("TO_DATE('2024/01/31 08:05:00','yyyy/mm/dd hh24:mi:ss')",
+                     New FitsConnection(Nothing, "Provider=MSDAORA;Data Source=pos").QuotDate("2024/01/31 08:05"))
     End Sub
 
     <Fact>
@@ -70,6 +74,29 @@ Public Class DatabaseTests
         Assert.True(lRS.WriteToFile(lsFile, "", True, False, ";"))
         Assert.Equal("O'Neil;0;0;NULL", File.ReadAllLines(lsFile).Last())
         Assert.Throws(Of Exception)(Sub() mFC.Execute("select * from menuitem").MoveFirst())
+
+        Dim lJoin As FitsRS = mFC.ExecuteSet("select a.ItemName, b.ItemName, b.ItemNo from menuitem a join menuitem b on b.ItemNo = a.ItemNo + 1")
+        Assert.Equal("Tea|3", lJoin("ItemName") & "|" & lJoin("ItemNo"))
+        UiDriver.Answer(Of Windows.Forms.Form)(Sub(f) f.Close())
+        Assert.False(lJoin.WriteToFile(Path.Combine(mFiles.Folder, "none", "join.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub MenuIsExportedAsJson()
+        mFC.ExecuteCMD("insert into menutype (TypeNo, TypeName, Remark) values (1, 'Tea', 'hot' || char(13, 10) || 'cold')")
+        mFC.ExecuteCMD("insert into menuitem (TypeNo, ItemNo, ItemName, ImgFile) values (1, 2, 'Milk tea', 'C:\img\tea.jpg')")
+        FitsDB.goFC = mFC
+        FitsDB.Menu2JSON(mFiles.Folder, "N")
+        Dim lType = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(mFiles.Folder, "MenuType.json")))
+        Assert.Equal("hot" & vbCrLf & "cold", lType(0)("Remark").ToString())
+        Dim lItem = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(mFiles.Folder, "MenuItem.json")))
+        Assert.Equal("C:\img\tea.jpg", lItem(0)("ImgFile").ToString())
+        ' pos.db has no menunote table.
+        Assert.False(File.Exists(Path.Combine(mFiles.Folder, "MenuNote.json")))
+
+        ' A failed first query leaves no recordset to write.
+        mFC.ExecuteCMD("drop table menutype")
+        Assert.True(Threading.Tasks.Task.Run(Sub() FitsDB.Menu2JSON(mFiles.Folder, "N")).Wait(20000))
     End Sub
 
     <Fact>
@@ -83,6 +110,11 @@ Public Class DatabaseTests
         Assert.True(mFC.GetParamValue("CustItemRemark", lsValue))
         Assert.Equal("Z", lsValue)
         Assert.Equal("1", Scalar("select count(*) from xxparam where upddate is not null"))
+
+        Dim lCnt As ADODB.Connection = Nothing
+        Assert.True(ConnectADO(mFiles.PosConnectionString("ado.db"), lCnt))
+        lCnt.Close()
+        Assert.False(bmADODB.GetParamValue("CustItemRemark", lsValue, lCnt))
     End Sub
 
     <Fact>
@@ -100,6 +132,17 @@ Public Class DatabaseTests
         Assert.Equal("", mFC.Code("TAKEOUT_NOTE", "hot"))
         Assert.Equal("cold", mFC("TAKEOUT_NOTE", "N1"))
         Assert.Equal("", mFC.CodeRemark("TAKEOUT_NOTE", "N2"))
+        mFC.CodeDscp("Takeout_Note", "N3") = "Less Ice"
+        Assert.Equal("N3", mFC.Code("Takeout_Note", "Less Ice"))
+
+        ' pos.db has no ID_Right table; a closed connection fails every query.
+        Dim lCnt As ADODB.Connection = Nothing, lOld As ADODB.Connection = gCnt
+        Assert.True(ConnectADO(mFiles.PosConnectionString("ado.db"), lCnt))
+        gCnt = lCnt
+        Assert.False(bmADODB.ChkRight("G1", "AutoWB"))
+        gCnt = lOld
+        lCnt.Close()
+        Assert.False(bmADODB.GetCodeDscp("TAKEOUT_NOTE", "N1", lsDscp, , lCnt))
     End Sub
 
     <Fact>
@@ -162,6 +205,20 @@ Public Class DatabaseTests
         Next
         Assert.Equal("1|3", lJet.Execute("select count(*) || '|' || max(NoNext) from xxno where upddate >= filedate")(0))
         lJet.Close()
+
+        Dim lsCnt As String = mFiles.PosConnectionString("ado.db")
+        Dim lCnt As ADODB.Connection = Nothing
+        Assert.True(ConnectADO(lsCnt, lCnt))
+        bmADODB.SetDBType(lsCnt)
+        Assert.True(bmADODB.GetNextXXNo("PO", "2024", liNo, lsNo, lCnt))
+        Assert.Equal("1 2024-001", liNo & " " & lsNo)
+        lCnt.Close()
+
+        ' A number table that can be read but not updated.
+        mFC.ExecuteCMD("alter table xxno rename to xxno0")
+        mFC.ExecuteCMD("create view xxno as select * from xxno0")
+        UiDriver.Answer(Of Windows.Forms.Form)(Sub(f) f.Close())
+        Assert.False(mFC.GetNextXXNo("PO", "2024", liNo, lsNo))
     End Sub
 
     <Fact>
@@ -182,6 +239,11 @@ Public Class DatabaseTests
         lRS.MoveNext()
         Assert.Equal("2|Tea|", lRS("TypeNo") & "|" & lRS("TypeName") & "|" & lRS("filedate"))
         Assert.False(lTarget.LoadText(Path.Combine(mFiles.Folder, "none.txt"), "menutype", liRecs, liErrs))
+
+        File.WriteAllLines(lsFile, {"TypeNo,TypeName", "7,'Rice, fried'"})
+        Assert.True(bmADODB.LoadText2DB(lsFile, "menutype", lTarget.Connection, liRecs, liErrs))
+        Assert.Equal("1 0", liRecs & " " & liErrs)
+        Assert.Equal("Rice, fried", lTarget.Execute("select TypeName from menutype where TypeNo = 7")(0))
         lTarget.Close()
     End Sub
 
@@ -208,6 +270,12 @@ Public Class DatabaseTests
         Assert.Equal(0, lRead.RNo)
         Assert.False(New FitsData("po_x", mFC).Save(mFC))
         Assert.False(New FitsData("", mFC).AddNew(mFC))
+
+        mFC.ExecuteCMD("create table memo (rno integer primary key, Note ntext, filedate datetime)")
+        Dim lMemo As New FitsData("memo", mFC)
+        lMemo.Item("Note") = "a long note"
+        Assert.True(lMemo.Save(mFC))
+        Assert.Equal("'a long note'", mFC.ExecuteSet("select Note from memo").WriteToLine())
     End Sub
 
     <Fact>
@@ -233,6 +301,12 @@ Public Class DatabaseTests
         lRead.GetData(lCnt.Execute("select * from po_i where rno = 1"))
         Assert.Equal("2||", lRead.Item("Qty") & "|" & lRead.UpdDate & "|" & lRead.Item("Remark"))
         Assert.False(New FitsData("po_x").Update(lCnt))
+
+        lCnt.Execute("create table memo (rno integer primary key, Note ntext, filedate datetime, upddate datetime)")
+        Dim lMemo As New FitsData("memo")
+        lMemo.Item("Note") = "a long note"
+        Assert.True(lMemo.AddNew(lCnt))
+        Assert.Equal("a long note", lCnt.Execute("select Note from memo").Fields(0).Value)
         lCnt.Close()
     End Sub
 End Class

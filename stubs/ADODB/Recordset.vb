@@ -61,13 +61,15 @@ Public Class Recordset
     End Function
 
     ''' <summary>
-    ''' The ADO type of an SQLite declared type, by SQLite's affinity rules; Nothing for a column
-    ''' without one (an expression), whose type then follows its values.
+    ''' The ADO type of an SQLite declared type, by SQLite's affinity rules (NTEXT, SQL Server's long
+    ''' national text, as ADO reports it); Nothing for a column without one (an expression), whose
+    ''' type then follows its values.
     ''' </summary>
     Private Shared Function TypeOfDeclared(ByVal psDeclared As String) As DataTypeEnum?
         Dim s As String = psDeclared.ToUpperInvariant()
         If s = "" Then Return Nothing
         If s.Contains("INT") Then Return DataTypeEnum.adInteger
+        If s = "NTEXT" Then Return DataTypeEnum.adLongVarWChar
         If s.Contains("CHAR") OrElse s.Contains("CLOB") OrElse s.Contains("TEXT") Then Return DataTypeEnum.adVarWChar
         If s.Contains("DATE") OrElse s.Contains("TIME") Then Return DataTypeEnum.adDBTimeStamp
         If s.Contains("REAL") OrElse s.Contains("FLOA") OrElse s.Contains("DOUB") Then Return DataTypeEnum.adDouble
