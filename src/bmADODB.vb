@@ -585,6 +585,8 @@ L1:
 
         Catch ex As Exception
             WriteErr(ex, "WriteToText", _T("寫入檔案錯誤") & ":" & psFile)
+            fs.Close()
+            Return False
         End Try
 
         fs.Close()
@@ -677,6 +679,8 @@ L1:
 
         Catch ex As Exception
             WriteErr(ex, "WriteToCSV", _T("寫入檔案錯誤") & ":" & psFileName)
+            fs.Close()
+            Return False
         End Try
 
         WriteToCSV = True

@@ -79,6 +79,8 @@ Public Class DatabaseTests
         Assert.Equal("Tea|3", lJoin("ItemName") & "|" & lJoin("ItemNo"))
         UiDriver.Answer(Of Windows.Forms.Form)(Sub(f) f.Close())
         Assert.False(lJoin.WriteToFile(Path.Combine(mFiles.Folder, "none", "join.csv")))
+        ' A NULL text value fails the ADO export.
+        Assert.False(bmADODB.WriteToCSV(Path.Combine(mFiles.Folder, "ado.csv"), "menuitem", mFC.Connection.Execute("select ItemName, Remark from menuitem")))
     End Sub
 
     <Fact>
