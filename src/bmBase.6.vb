@@ -729,7 +729,8 @@ ErrProc:
 
     Public Function QuotDStr(ByVal pvStr As String) As String
         If pvStr = "" Then Return Chr(34) & Chr(34)
-        Dim tmp As String = Trim(pvStr)
+        ' Backslashes, line breaks and tabs are escaped for JSON.
+        Dim tmp As String = Replace(Replace(Replace(Replace(Trim(pvStr), "\", "\\"), vbCr, "\r"), vbLf, "\n"), vbTab, "\t")
         If InStr(1, tmp, Chr(34)) > 0 Then
             ' Embedded double quotes are turned into single quotes here rather than doubled.
             Return Chr(34) & Replace(tmp, Chr(34), Chr(39)) & Chr(34)

@@ -93,6 +93,8 @@ Public Class DatabaseTests
         Assert.Equal("hot" & vbCrLf & "cold", lType(0)("Remark").ToString())
         Dim lItem = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(mFiles.Folder, "MenuItem.json")))
         Assert.Equal("C:\img\tea.jpg", lItem(0)("ImgFile").ToString())
+        Dim lRows = Newtonsoft.Json.Linq.JArray.Parse(FitsDB.Rst2JsonStr(mFC.ExecuteSet("select ItemName, ImgFile from menuitem")))
+        Assert.Equal("C:\img\tea.jpg", lRows(0)("ImgFile").ToString())
         ' pos.db has no menunote table.
         Assert.False(File.Exists(Path.Combine(mFiles.Folder, "MenuNote.json")))
 
