@@ -65,11 +65,11 @@ Public Class FitsData
     ''' Copies the table name and the field values, not the schema. The target keeps its own schema
     ''' or reads it on its next write.
     ''' </summary>
-    Public Sub CopyItem(pTaget As FitsData)
-        pTaget._tableName = _tableName
-        pTaget._data.Clear()
+    Public Sub CopyItem(pTarget As FitsData)
+        pTarget._tableName = _tableName
+        pTarget._data.Clear()
         For Each lskey As String In _data.Keys
-            pTaget._data.Add(lskey, _data.Item(lskey))
+            pTarget._data.Add(lskey, _data.Item(lskey))
         Next
 
     End Sub
