@@ -147,7 +147,7 @@ Public Class RMRST
                 DataByKey = ""
                 Exit Property
             Else
-                idx = CType(_dict(psFieldName.ToLower()), Int32)
+                idx = _dict(psFieldName.ToLower())
             End If
             '判断key是否存在
             '大小写无所谓
@@ -177,7 +177,7 @@ Public Class RMRST
         Get
             ' Unlike IndexOf, the name is not trimmed here.
             If Not _dict.ContainsKey(FieldName.ToLower()) Then Item = "" : Exit Property
-            Item = Me.Item(CType(_dict(FieldName.ToLower()), Int32))
+            Item = Me.Item(_dict(FieldName.ToLower()))
 
         End Get
     End Property
@@ -209,7 +209,7 @@ Public Class RMRST
             If Not _dict.ContainsKey(key) Then
                 IndexOf = -1 '没有找到
             Else
-                IndexOf = CType(_dict(key), Int32)
+                IndexOf = _dict(key)
             End If
         End Get
     End Property
@@ -380,7 +380,7 @@ Public Class RMRST
         If Not _dict.ContainsKey(_keyField.ToLower()) Then Exit Sub
 
         ' For duplicate key values the first row wins.
-        Dim idx As Int32 = CType(_dict(_keyField.ToLower()), Int32)
+        Dim idx As Int32 = _dict(_keyField.ToLower())
         For i As Int32 = 0 To _recordSet.Count - 1
             Dim key As String = _recordSet(i)(idx)
             If Not _dataMap.ContainsKey(key.ToLower()) Then
