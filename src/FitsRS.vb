@@ -80,9 +80,8 @@ Public Class FitsRS
                 Return ""
 
             Else
-                ' Appending "" turns a DBNull value into an empty string instead of failing in
-                ' CStr.
-                Dim lsValue As String = CStr(_recordSet.Fields(piIndex).Value & "")
+                ' Appending "" turns a DBNull value into an empty string instead of failing.
+                Dim lsValue As String = _recordSet.Fields(piIndex).Value & ""
                 If Me.GetFieldType(piIndex) = FitsDataType.DateTime Then
                     ' Longer than 10 characters means the text includes a time, so the time is
                     ' kept. Text of 8 to 10 characters is shown as a date only. Shorter text is
