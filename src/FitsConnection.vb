@@ -186,10 +186,10 @@ Public Class FitsConnection
             If mCnt Is Nothing Then
                 Return False
             End If
-            If mCnt.State <> 1 Then
-                Return 0
+            If mCnt.State <> ObjectStateEnum.adStateOpen Then
+                Return False
             End If
-            Return 1
+            Return True
         End Get
     End Property
     Public ReadOnly Property GetDateString As String
