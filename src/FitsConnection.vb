@@ -89,33 +89,33 @@ Public Class FitsConnection
     Public Sub SetDBType(Optional ByVal psCntStr As String = "")
         Dim vrProv, vrCntStr
 
-        Dim vsColName As String = ""
+        Dim vsDBTypeStr As String = ""
         If psCntStr = "" Then
             vrProv = mCnt.Provider
             vrCntStr = mCnt.ConnectionString
             If InStr(1, vrCntStr, "PostgreSQL", CompareMethod.Text) > 1 Then
-                vsColName = "POSTGRE"
+                vsDBTypeStr = "POSTGRE"
             ElseIf InStr(1, vrCntStr, "SQLite3", CompareMethod.Text) > 1 Then
-                vsColName = "SQLITE3"
+                vsDBTypeStr = "SQLITE3"
             Else
-                vsColName = UCase(Left(vrProv, 7))
+                vsDBTypeStr = UCase(Left(vrProv, 7))
 
             End If
         Else
             If InStr(1, psCntStr, "PostgreSQL", CompareMethod.Text) > 1 Then
-                vsColName = "POSTGRE"
+                vsDBTypeStr = "POSTGRE"
             ElseIf InStr(1, psCntStr, "SQLite3", CompareMethod.Text) > 1 Then
-                vsColName = "SQLITE3"
+                vsDBTypeStr = "SQLITE3"
             ElseIf InStr(1, psCntStr, "SQLOLEDB", CompareMethod.Text) > 1 Then
-                vsColName = "SQLOLEDB"
+                vsDBTypeStr = "SQLOLEDB"
             ElseIf InStr(1, psCntStr, "Microsoft.Jet", CompareMethod.Text) > 1 Then
-                vsColName = "MICROSO"
+                vsDBTypeStr = "MICROSO"
             ElseIf InStr(1, psCntStr, "MSDAORA", CompareMethod.Text) > 1 Then
-                vsColName = "MSDAORA"
+                vsDBTypeStr = "MSDAORA"
             End If
 
         End If
-        Select Case vsColName
+        Select Case vsDBTypeStr
             Case "SQLOLED"
                 Me.msGetDateString = "getDate()"
                 Me.msQuotChar = "'"
