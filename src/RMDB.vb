@@ -162,18 +162,18 @@ Public Class RMDB
         Else
             _UTF8Mode = False
         End If
-        Dim lsVer As String
+        Dim lsDBType As String
         RMCommand.APID = Mid(lCommand.ResponseData, 6, 4)
-        lsVer = Mid(lCommand.ResponseData, 10)
+        lsDBType = Mid(lCommand.ResponseData, 10)
 
         ' Option Compare Text makes these comparisons case-insensitive, so "mssql" matches too.
-        If lsVer = "MSSQL" Then
+        If lsDBType = "MSSQL" Then
             mType = DBType.MSSQL
-        ElseIf lsVer = "MDB" Then
+        ElseIf lsDBType = "MDB" Then
             mType = DBType.Access
-        ElseIf lsVer = "PGSQL" Then
+        ElseIf lsDBType = "PGSQL" Then
             mType = DBType.Postgres
-        ElseIf lsVer = "SQLITE" Then
+        ElseIf lsDBType = "SQLITE" Then
             mType = DBType.SQLite
         Else
             mType = DBType.Unknow
