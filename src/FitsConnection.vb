@@ -455,7 +455,7 @@ L1:
                 vsSQL &= "      and code = " & bmBase.QuotStr(psCode)
             End If
             pR = mCnt.Execute(vsSQL)
-            Dim vl As Integer
+            Dim viRNo As Integer
 
             If pR.EOF Then
                 vsSQL = " insert into xxcode ( codetype , code ,dscp ,filedate ) values ("
@@ -466,9 +466,9 @@ L1:
                 mCnt.Execute(vsSQL)
                 Exit Property
             End If
-            vl = Val(pR.Fields(0).Value & "")
+            viRNo = Val(pR.Fields(0).Value & "")
 
-            vsSQL = "update xxcode set dscp = " & bmBase.QuotStr(value) & " where rno = " & vl
+            vsSQL = "update xxcode set dscp = " & bmBase.QuotStr(value) & " where rno = " & viRNo
             mCnt.Execute(vsSQL)
         End Set
     End Property
