@@ -290,7 +290,7 @@ ErrHand:
         lSR = New IO.StreamReader(psFile)
         Dim vRead As String
         Dim vArr As String()
-        Dim vEx As System.Text.UnicodeEncoding = New System.Text.UnicodeEncoding
+        Dim vEncoding As System.Text.UnicodeEncoding = New System.Text.UnicodeEncoding
         While Not lSR.EndOfStream
             vRead = lSR.ReadLine()
             If vRead = "" Then Continue While
@@ -309,7 +309,7 @@ ErrHand:
             abyChars(1) = ValFS("&H" + RightFS(vArr(2), 2))
 
 
-            Dim utf16Str As String = vEx.GetString(abyChars)
+            Dim utf16Str As String = vEncoding.GetString(abyChars)
             ' A duplicate key makes Add throw. The handler logs it and resumes after Add, so the
             ' first mapping is kept and reading continues.
             mUnicodeMap.Add(vArr(1), utf16Str)
