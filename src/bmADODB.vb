@@ -960,9 +960,7 @@ L1:
         End If
         WriteLog(_T("訊息檔:") & sMsgDB)
         Dim cnt As New ADODB.Connection
-        Dim ss As String
-        ss = "Provider=Microsoft.Jet.OLEDB.4.0;data source=" & sMsgDB & ";"
-        sCntStr = ss
+        sCntStr = "Provider=Microsoft.Jet.OLEDB.4.0;data source=" & sMsgDB & ";"
         cnt.Open(sCntStr)
         spGetMsg = New ADODB.Command
         With spGetMsg
