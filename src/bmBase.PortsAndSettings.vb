@@ -60,17 +60,17 @@ ErrProc:
                 vdcb.ByteSize = piDataBits
                 Select Case piParity
                     Case MADWinParity.PARITY_NONE
-                        vdcb.Parity = 0
+                        vdcb.Parity = NOPARITY
                     Case MADWinParity.PARITY_EVEN
-                        vdcb.Parity = 2
+                        vdcb.Parity = EVENPARITY
                     Case MADWinParity.PARITY_ODD
-                        vdcb.Parity = 1
+                        vdcb.Parity = ODDPARITY
                     Case Else
-                        vdcb.Parity = 0
+                        vdcb.Parity = NOPARITY
                 End Select
                 ' 0 in the DCB StopBits field means one stop bit. Parity codes 0, 1 and 2 are the
                 ' Win32 values for none, odd and even, which is why EVEN maps to 2 and ODD to 1.
-                vdcb.StopBits = 0 ' 0,1,2 = 1, 1.5, 2
+                vdcb.StopBits = ONESTOPBIT ' 0,1,2 = 1, 1.5, 2
 
                 ' set the new DCB
                 If Not SetCommState(vHandler, vdcb) Then
