@@ -56,7 +56,7 @@ Partial Module bmBase
         File.Delete(strFTP_LocalFileName)
 
         '啟動FTP
-        lngSessionHandle = InternetOpen(Nothing, 0, Nothing, Nothing, 0)
+        lngSessionHandle = InternetOpen(Nothing, INTERNET_OPEN_TYPE_PRECONFIG, Nothing, Nothing, 0)
         If lngSessionHandle <= 0 Then
             strMsg = _T("無法開啟連線", "")
             MsgBox(strMsg)
@@ -67,10 +67,10 @@ Partial Module bmBase
         strUser = getIniDef("UpdateAP7User", "<FTP_USER>")
         strPW = getIniDef("UpdateAP7Password", "<FTP_PASSWORD>")
         '建立連線
-        lngConnectionHandle = InternetConnect(lngSessionHandle, strServer1, lngPort, strUser, strPW, 1, INTERNET_FLAG_PASSIVE, 0)
+        lngConnectionHandle = InternetConnect(lngSessionHandle, strServer1, lngPort, strUser, strPW, INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
         If lngConnectionHandle <= 0 Then
             '使用第二組主機
-            lngConnectionHandle = InternetConnect(lngSessionHandle, strServer2, lngPort, strUser, strPW, 1, INTERNET_FLAG_PASSIVE, 0)
+            lngConnectionHandle = InternetConnect(lngSessionHandle, strServer2, lngPort, strUser, strPW, INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
             If lngConnectionHandle <= 0 Then
                 strMsg = _T("無法登入FTP:" & strServer1 & "/" & strServer2, "")
                 MsgBox(strMsg)
@@ -94,7 +94,7 @@ Partial Module bmBase
             End If
         End If
         blnRetVal = FtpGetFile(lngConnectionHandle, psProgName,
-                               strFTP_LocalFileName, False, FILE_ATTRIBUTE_NORMAL, &H80000002, 0) <> 0
+                               strFTP_LocalFileName, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0) <> 0
         If blnRetVal = False Then
             strMsg = _T("無法下載檔案", "")
             MsgBox(strMsg)

@@ -264,7 +264,7 @@ ErrorConvUTF8Html:
         Dim vlLastError As String
         Dim vlLastErrorLen As Int32
 
-        vlhOpen = InternetOpen("WININET", 1, vbNullString, vbNullString, 0)
+        vlhOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, vbNullString, vbNullString, 0)
         If vlhOpen = 0 Then
             vlErrMsg = _T("無法開啟連線")
             GoTo SendFTP_exit
@@ -290,7 +290,7 @@ ErrorConvUTF8Html:
         Else
             vlRemoteFileName = psRemoteFile
         End If
-        vlPutRet = FtpPutFile(vlhConn, psFile, vlRemoteFileName, &H80000002, 0)
+        vlPutRet = FtpPutFile(vlhConn, psFile, vlRemoteFileName, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
         vlLastErrorCode = 0
         vlLastError = ""
         vlLastErrorLen = 0
