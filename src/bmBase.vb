@@ -321,12 +321,12 @@ ErrHand:
         On Error GoTo ErrHand
         getIP = ""
         Dim ipHostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName)
-        Dim arAry As System.Net.IPAddress
+        Dim ipAddr As System.Net.IPAddress
 
         Dim sTmp As String
-        For Each arAry In ipHostEntry.AddressList
-            If arAry.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
-                sTmp = arAry.ToString()
+        For Each ipAddr In ipHostEntry.AddressList
+            If ipAddr.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
+                sTmp = ipAddr.ToString()
                 If Mid(sTmp, 1, 7) = "192.168" Then
                     getIP = sTmp
 
@@ -351,12 +351,12 @@ ErrHand:
         On Error GoTo ErrHand
         getIPHead = ""
         Dim ipHostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName)
-        Dim arAry As System.Net.IPAddress
+        Dim ipAddr As System.Net.IPAddress
 
         Dim sTmp As String
-        For Each arAry In ipHostEntry.AddressList
-            If arAry.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
-                sTmp = arAry.ToString()
+        For Each ipAddr In ipHostEntry.AddressList
+            If ipAddr.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
+                sTmp = ipAddr.ToString()
                 If Mid(sTmp, 1, 7) = "192.168" Then
                     Dim sTmp2 As String
                     ' Position 9 is just past "192.168.", so sTmp2 starts at the third octet.
