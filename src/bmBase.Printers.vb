@@ -271,12 +271,12 @@ PROC_ERR:
             Case Else
                 If InStr(psPrinter, ".") > 0 Then
                     '=== Network Printer
-                    Const lp As String = "9100"
+                    Const strPort As String = "9100"
                     Dim strErrMsg As String = ""
                     Dim mobjTCB As Net.Sockets.TcpClient
                     Dim ns As Net.Sockets.NetworkStream
                     mobjTCB = New Net.Sockets.TcpClient
-                    If SockConnect(mobjTCB, psPrinter, lp, strErrMsg, 5) = False Then
+                    If SockConnect(mobjTCB, psPrinter, strPort, strErrMsg, 5) = False Then
                         WriteLog("EP_Put Error. IP_" & psPrinter & ":" & strErrMsg)
                         Exit Function
                     End If
@@ -308,14 +308,14 @@ PROC_ERR:
        "SYSTEM\CurrentControlSet\Control\Print\Printers\")
         Dim s As String()
         Dim subkey As Microsoft.Win32.RegistryKey
-        Dim strESC As String = ""
+        Dim strList As String = ""
         Dim strPort As String
         Dim strStat As String
         s = reg.GetSubKeyNames()
         For Each item As String In s
             subkey = reg.OpenSubKey(item)
             strPort = subkey.GetValue("Port")
-            If strESC <> "" Then strESC = strESC & vbNewLine
+            If strList <> "" Then strList = strList & vbNewLine
             strStat = ""
             Dim strErrMsg As String = ""
             Select Case UCase(Mid(strPort, 1, 3))
@@ -336,11 +336,11 @@ PROC_ERR:
                     End If
             End Select
 
-            strESC = strESC & item & " [" & strPort & "] " & strStat
+            strList = strList & item & " [" & strPort & "] " & strStat
         Next
-        psProcMsg = strESC
+        psProcMsg = strList
         If psErrFileName <> "" Then
-            WriteText(strESC, psErrFileName, Nothing)
+            WriteText(strList, psErrFileName, Nothing)
         End If
 
         If blnError Then
@@ -389,20 +389,20 @@ PROC_ERR:
        "SYSTEM\CurrentControlSet\Control\Print\Printers\")
         Dim s As String()
         Dim subkey As Microsoft.Win32.RegistryKey
-        Dim strESC As String = ""
+        Dim strList As String = ""
         s = reg.GetSubKeyNames()
         For Each item As String In s
             '=== 排除Microsoft XPS Document Writer
             If Mid(item, 1, 13) = "Microsoft XPS" Then Continue For
             subkey = reg.OpenSubKey(item)
             Dim strPort As String = subkey.GetValue("Port")
-            If strESC <> "" Then strESC = strESC & vbNewLine
+            If strList <> "" Then strList = strList & vbNewLine
 
-            strESC = strESC & item & " =[" & subkey.GetValue("Printer Driver") & _T("] =>", "") & "" & strPort & ""
+            strList = strList & item & " =[" & subkey.GetValue("Printer Driver") & _T("] =>", "") & "" & strPort & ""
 
         Next
 
-        strRet = strESC
+        strRet = strList
 PROC_EXIT:
         On Error Resume Next
         GetLocalPrinters = strRet
@@ -538,13 +538,13 @@ PROC_ERR:
     Public Function CheckNetPrinter(psIP As String, ByRef psErrMsg As String) As Boolean
         On Error GoTo PROC_ERR
         '=== Network Printer
-        Const lp As String = "9100"
+        Const strPort As String = "9100"
 
         Dim mobjTCB As Net.Sockets.TcpClient
         Dim ns As Net.Sockets.NetworkStream
         Dim blnRet As Boolean = False
         mobjTCB = New Net.Sockets.TcpClient
-        If SockConnect(mobjTCB, psIP, lp, psErrMsg, 5) = False Then
+        If SockConnect(mobjTCB, psIP, strPort, psErrMsg, 5) = False Then
             psErrMsg = "連線失敗"
             Exit Function
         End If
