@@ -76,10 +76,10 @@ ErrorEpsonPrinterStatus:
         '  pbtInput:    需取值的向量
         '  piPos:       顯示piPos位
         '----------------------------------------------------------------------------
-        Const pi As Int32 = 7
+        Const liMaxPos As Int32 = 7
         On Error GoTo ErrorGetBit
         GetBit = -1
-        If piPos < 0 Or piPos > pi Then
+        If piPos < 0 Or piPos > liMaxPos Then
         Else
             Dim vlBits As BitArray = New BitArray(New Byte() {pbtInput})
             If vlBits.Get(piPos) Then
@@ -256,7 +256,7 @@ ErrorConvUTF8Html:
         Dim vlErrMsg As String = ""
         Dim vlRet As Boolean = False
         Dim vlhOpen, vlhConn As Long
-        Dim vlhPort As Integer
+        Dim vlPort As Integer
         Dim vlSetPath, vlRC As Boolean
         Dim vlPutRet As Integer
         Dim vlRemoteFileName As String
@@ -269,8 +269,8 @@ ErrorConvUTF8Html:
             vlErrMsg = _T("無法開啟連線")
             GoTo SendFTP_exit
         End If
-        vlhPort = INTERNET_DEFAULT_FTP_PORT
-        vlhConn = InternetConnect(vlhOpen, psHost, vlhPort, psUser, psPWD, INTERNET_SERVICE_FTP, 0, 0)
+        vlPort = INTERNET_DEFAULT_FTP_PORT
+        vlhConn = InternetConnect(vlhOpen, psHost, vlPort, psUser, psPWD, INTERNET_SERVICE_FTP, 0, 0)
         If vlhConn = 0 Then
             vlErrMsg = _T("無法登入FTP") & ":" & psHost & "/" & psUser
             GoTo SendFTP_exit
