@@ -64,8 +64,8 @@ Partial Module bmBase
   Public Function KillProcessFS(ByVal psFileName As String) As Boolean
     On Error GoTo L1
 
-    Dim tempPath As String
-    Dim kn As String
+    Dim lsArg As String
+    Dim lsCmd As String
     Dim FileName As String
     Dim FileName2 As String
     KillProcessFS = False
@@ -78,10 +78,10 @@ Partial Module bmBase
       FileName2 = FileName2 & ".EXE"
     End If
     FileName2 = Replace(FileName2, """", "")
-    kn = "taskkill"
-    tempPath = " /F /IM """ & FileName2 & """"
-    WriteLog("Kill CMD:" & kn)
-    StartProg(kn, tempPath, 0)
+    lsCmd = "taskkill"
+    lsArg = " /F /IM """ & FileName2 & """"
+    WriteLog("Kill CMD:" & lsCmd)
+    StartProg(lsCmd, lsArg, 0)
     ' True only means StartProg returned without raising an error.
     KillProcessFS = True
 
