@@ -563,15 +563,15 @@ ErrProc:
     End Function
 
     Public Function FileSize(ByVal pFile As System.IO.FileInfo) As Long
-        Dim v1 As Long
+        Dim lngSize As Long
         If pFile.Exists = False Then
-            v1 = 0
+            lngSize = 0
         Else
             ' Divides by 1000, not 1024, and Int truncates, so 2,500 bytes reports 2. A missing
             ' file reports 0.
-            v1 = Int(pFile.Length / 1000)
+            lngSize = Int(pFile.Length / 1000)
         End If
-        Return v1
+        Return lngSize
     End Function
 
     Public Function FixLenRight(ByVal psText As String, ByVal piLen As Integer) As String
