@@ -424,8 +424,6 @@ ErrHand:
     Public Function CheckCRLF(ByVal psText As String) As Boolean
         On Error GoTo ErrHand
 
-        Dim lbChk As Boolean = False
-
         Dim lnPos As Integer
 
         CheckCRLF = False
@@ -436,8 +434,7 @@ ErrHand:
         lnPos = InStr(1, psText, vbCr, CompareMethod.Text)
         If lnPos >= 1 Then Exit Function
 
-        lbChk = True
-        CheckCRLF = lbChk
+        CheckCRLF = True
 
 L_Exit:
         On Error Resume Next
@@ -456,15 +453,12 @@ ErrHand:
     Public Function CheckIntNum(ByVal psBuf As String) As Boolean
         On Error GoTo ErrHand
 
-        Dim lbChk As Boolean = False
-
         CheckIntNum = False
         If psBuf = "" Then Exit Function
         If Not IsNumeric(psBuf) Then Exit Function
         If InStr(psBuf, ".") <> 0 Then Exit Function
 
-        lbChk = True
-        CheckIntNum = lbChk
+        CheckIntNum = True
 
 L_Exit:
         On Error Resume Next
