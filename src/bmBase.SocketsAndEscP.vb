@@ -617,7 +617,7 @@ ErrorCheckIDE:
         End If
         If pFlashCount < 2 Then pFlashCount = 2
 
-        For i = 1 To CInt(pFlashCount)
+        For i = 1 To pFlashCount
             obj.BackColor = Color.White
             Pause(0.2)
             DoEvents()
@@ -667,7 +667,7 @@ ErrorDisplblMsg:
         Dim c As String          '將字串轉為ASC II編碼   
         Dim Result As String = ""
         While Data.Length > 0
-            c = Hex(Asc(Data.Substring(0, 1).ToString))
+            c = Hex(Asc(Data.Substring(0, 1)))
             Data = Data.Substring(1, Data.Length - 1)          '清除暫存
             Result &= " &H" & c
         End While
