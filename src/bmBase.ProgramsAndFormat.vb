@@ -160,9 +160,7 @@ ErrHandler:
     End Function
     Public Function TrimFS(ByVal pString As String) As String
         On Error GoTo ErrHandler
-        Dim lsString As String = ""
-        lsString = Trim(pString)
-        TrimFS = lsString.Replace(vbCr, "").Replace(vbLf, "")
+        TrimFS = Trim(pString).Replace(vbCr, "").Replace(vbLf, "")
 ExitHandler:
         On Error Resume Next
         Exit Function
