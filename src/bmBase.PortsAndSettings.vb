@@ -220,10 +220,6 @@ ErrProc:
         On Error GoTo ErrProc
         If FileExists(psFileName) = False Then
             Dim loMsg As String = _T("檔案找不到") & ":" & psFileName
-            Dim loTitle As String = ""
-            Dim loButtons As MessageBoxButtons = MessageBoxButtons.OK
-            Dim loIcon As MessageBoxIcon = MessageBoxIcon.Error
-            Dim loDefaultBtn As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1
             MessageBox.Show(loMsg)
         Else
             System.Diagnostics.Process.Start("Notepad.Exe", """" & psFileName & """")
