@@ -509,9 +509,7 @@ ErrProc:
         ' Values longer than 1023 characters come back truncated. A missing file, section or key
         ' returns the empty default.
         Dim retVal As New System.Text.StringBuilder(1024)
-        Dim ls As String
-        ls = ""
-        GetPrivateProfileString(psSection, psKey, ls, retVal, 1024, psIniFile)
+        GetPrivateProfileString(psSection, psKey, "", retVal, 1024, psIniFile)
         Return retVal.ToString()
     End Function
 
@@ -527,8 +525,7 @@ ErrProc:
             Optional ByVal DefValue As String = "") As String
         On Error Resume Next
         Dim retVal As New System.Text.StringBuilder(1024)
-        Dim ls As String = ""
-        GetPrivateProfileString(Section, Key, ls, retVal, 1024, IniFile)
+        GetPrivateProfileString(Section, Key, "", retVal, 1024, IniFile)
         ' A key that is present but blank also yields DefValue. An empty DefValue returns the raw
         ' value.
         If DefValue <> "" And retVal.ToString = "" Then Return DefValue
