@@ -534,15 +534,15 @@ ErrProc:
 
     Public Sub putIni(ByVal psSection As String, ByVal psKey As String, ByVal psValue As String)
         ' The Win32 result is ignored, so a failed write goes unnoticed.
-        Dim x As Long = WritePrivateProfileString(psSection, psKey, psValue, gINIFile)
+        WritePrivateProfileString(psSection, psKey, psValue, gINIFile)
     End Sub
 
     Public Sub putIni(ByVal psKey As String, ByVal psValue As String)
-        Dim x As Long = WritePrivateProfileString("PARAM", psKey, psValue, gINIFile)
+        WritePrivateProfileString("PARAM", psKey, psValue, gINIFile)
     End Sub
 
     Public Sub putIni(ByVal psInifile As String, ByVal psSection As String, ByVal psKey As String, ByVal psValue As String)
-        Dim x As Long = WritePrivateProfileString(psSection, psKey, psValue, psInifile)
+        WritePrivateProfileString(psSection, psKey, psValue, psInifile)
     End Sub
 
     Public Function FileSize(ByVal psFile As String) As Long
