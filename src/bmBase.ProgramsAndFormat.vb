@@ -315,7 +315,7 @@ ErrHandler:
         Dim bytLine1() As Byte                  '文字列配列1
         Dim bytLine2() As Byte                  '文字列配列2
         Dim lngAllByte As Integer               '全文字列のバイト
-        Dim strDouLen As String                 'ダブルバイト配列の合計サイズ
+        Dim lngDouLen As Integer                'ダブルバイト配列の合計サイズ
         Dim lngCount As Integer                 '文字列位置
         Dim lngCut As Integer                   'カットバイト数
         Dim bytTmp() As Byte                    '文字列変換用
@@ -347,10 +347,10 @@ ErrHandler:
             lngCut = System.Text.Encoding.Default.GetByteCount(psTest.Substring(0, lngCount))
         Next
         'キリのいいところでカット
-        strDouLen = lngAllByte - lngCut               'ダブルバイトの配列確保
+        lngDouLen = lngAllByte - lngCut               'ダブルバイトの配列確保
 
         ReDim bytLine1(lngCut - 1)    '１行目の文字列配列確保
-        ReDim bytLine2(strDouLen - 1)   '２行目の文字列配列確保
+        ReDim bytLine2(lngDouLen - 1)   '２行目の文字列配列確保
 
         '１行目
         For lngCount = 0 To lngCut - 1
