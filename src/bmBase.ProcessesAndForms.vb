@@ -103,14 +103,12 @@ L1:
 
     Dim p() As System.Diagnostics.Process
     IsProcessRunning = False
-    Dim FileName2 As String
-    FileName2 = FileName
     ' GetProcessesByName matches names without the extension, so the plain name is tried first.
-    p = System.Diagnostics.Process.GetProcessesByName(FileName2)
+    p = System.Diagnostics.Process.GetProcessesByName(FileName)
     If p.Length > 0 Then
       Return True
     End If
-    p = System.Diagnostics.Process.GetProcessesByName(FileName2 & ".exe")
+    p = System.Diagnostics.Process.GetProcessesByName(FileName & ".exe")
     If p.Length > 0 Then
       Return True
     End If
@@ -119,7 +117,7 @@ L1:
     For Each b As System.Diagnostics.Process In a
       ' Case-insensitive substring match, so "note" also matches "notepad". Any error leaves the
       ' result False.
-      If InStr(b.ProcessName, FileName2, CompareMethod.Text) > 0 Then
+      If InStr(b.ProcessName, FileName, CompareMethod.Text) > 0 Then
         Return True
       End If
 
