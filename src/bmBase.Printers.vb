@@ -110,7 +110,7 @@ Partial Module bmBase
         If UCase(LeftFS(psProgName, 3)) = "UPD" Then
             strMsg = strServer1 & _T("即將開始安裝更新檔, 程序將自動結束", "")
             MsgBox(strMsg)
-            StartDoc(strFTP_PathName, 1)
+            StartDoc(strFTP_PathName, vbNormalFocus)
             End
         Else
             strMsg = strServer1 & _T("下載OK", "") & ":" & psProgName

@@ -81,7 +81,7 @@ Partial Module bmBase
     lsCmd = "taskkill"
     lsArg = " /F /IM """ & FileName2 & """"
     WriteLog("Kill CMD:" & lsCmd)
-    StartProg(lsCmd, lsArg, 0)
+    StartProg(lsCmd, lsArg, vbHide)
     ' True only means StartProg returned without raising an error.
     KillProcessFS = True
 
