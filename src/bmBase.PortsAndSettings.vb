@@ -60,17 +60,17 @@ ErrProc:
                 vdcb.ByteSize = piDataBits
                 Select Case piParity
                     Case MADWinParity.PARITY_NONE
-                        vdcb.Parity = 0
+                        vdcb.Parity = NOPARITY
                     Case MADWinParity.PARITY_EVEN
-                        vdcb.Parity = 2
+                        vdcb.Parity = EVENPARITY
                     Case MADWinParity.PARITY_ODD
-                        vdcb.Parity = 1
+                        vdcb.Parity = ODDPARITY
                     Case Else
-                        vdcb.Parity = 0
+                        vdcb.Parity = NOPARITY
                 End Select
                 ' 0 in the DCB StopBits field means one stop bit. Parity codes 0, 1 and 2 are the
                 ' Win32 values for none, odd and even, which is why EVEN maps to 2 and ODD to 1.
-                vdcb.StopBits = 0 ' 0,1,2 = 1, 1.5, 2
+                vdcb.StopBits = ONESTOPBIT ' 0,1,2 = 1, 1.5, 2
 
                 ' set the new DCB
                 If Not SetCommState(vHandler, vdcb) Then
@@ -220,10 +220,6 @@ ErrProc:
         On Error GoTo ErrProc
         If FileExists(psFileName) = False Then
             Dim loMsg As String = _T("檔案找不到") & ":" & psFileName
-            Dim loTitle As String = ""
-            Dim loButtons As MessageBoxButtons = MessageBoxButtons.OK
-            Dim loIcon As MessageBoxIcon = MessageBoxIcon.Error
-            Dim loDefaultBtn As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1
             MessageBox.Show(loMsg)
         Else
             System.Diagnostics.Process.Start("Notepad.Exe", """" & psFileName & """")
@@ -513,9 +509,7 @@ ErrProc:
         ' Values longer than 1023 characters come back truncated. A missing file, section or key
         ' returns the empty default.
         Dim retVal As New System.Text.StringBuilder(1024)
-        Dim ls As String
-        ls = ""
-        GetPrivateProfileString(psSection, psKey, ls, retVal, 1024, psIniFile)
+        GetPrivateProfileString(psSection, psKey, "", retVal, 1024, psIniFile)
         Return retVal.ToString()
     End Function
 
@@ -531,8 +525,7 @@ ErrProc:
             Optional ByVal DefValue As String = "") As String
         On Error Resume Next
         Dim retVal As New System.Text.StringBuilder(1024)
-        Dim ls As String = ""
-        GetPrivateProfileString(Section, Key, ls, retVal, 1024, IniFile)
+        GetPrivateProfileString(Section, Key, "", retVal, 1024, IniFile)
         ' A key that is present but blank also yields DefValue. An empty DefValue returns the raw
         ' value.
         If DefValue <> "" And retVal.ToString = "" Then Return DefValue
@@ -541,15 +534,15 @@ ErrProc:
 
     Public Sub putIni(ByVal psSection As String, ByVal psKey As String, ByVal psValue As String)
         ' The Win32 result is ignored, so a failed write goes unnoticed.
-        Dim x As Long = WritePrivateProfileString(psSection, psKey, psValue, gINIFile)
+        WritePrivateProfileString(psSection, psKey, psValue, gINIFile)
     End Sub
 
     Public Sub putIni(ByVal psKey As String, ByVal psValue As String)
-        Dim x As Long = WritePrivateProfileString("PARAM", psKey, psValue, gINIFile)
+        WritePrivateProfileString("PARAM", psKey, psValue, gINIFile)
     End Sub
 
     Public Sub putIni(ByVal psInifile As String, ByVal psSection As String, ByVal psKey As String, ByVal psValue As String)
-        Dim x As Long = WritePrivateProfileString(psSection, psKey, psValue, psInifile)
+        WritePrivateProfileString(psSection, psKey, psValue, psInifile)
     End Sub
 
     Public Function FileSize(ByVal psFile As String) As Long
@@ -563,15 +556,15 @@ ErrProc:
     End Function
 
     Public Function FileSize(ByVal pFile As System.IO.FileInfo) As Long
-        Dim v1 As Long
+        Dim lngSize As Long
         If pFile.Exists = False Then
-            v1 = 0
+            lngSize = 0
         Else
             ' Divides by 1000, not 1024, and Int truncates, so 2,500 bytes reports 2. A missing
             ' file reports 0.
-            v1 = Int(pFile.Length / 1000)
+            lngSize = Int(pFile.Length / 1000)
         End If
-        Return v1
+        Return lngSize
     End Function
 
     Public Function FixLenRight(ByVal psText As String, ByVal piLen As Integer) As String

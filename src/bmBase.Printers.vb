@@ -56,7 +56,7 @@ Partial Module bmBase
         File.Delete(strFTP_LocalFileName)
 
         '啟動FTP
-        lngSessionHandle = InternetOpen(Nothing, 0, Nothing, Nothing, 0)
+        lngSessionHandle = InternetOpen(Nothing, INTERNET_OPEN_TYPE_PRECONFIG, Nothing, Nothing, 0)
         If lngSessionHandle <= 0 Then
             strMsg = _T("無法開啟連線", "")
             MsgBox(strMsg)
@@ -67,10 +67,10 @@ Partial Module bmBase
         strUser = getIniDef("UpdateAP7User", "<FTP_USER>")
         strPW = getIniDef("UpdateAP7Password", "<FTP_PASSWORD>")
         '建立連線
-        lngConnectionHandle = InternetConnect(lngSessionHandle, strServer1, lngPort, strUser, strPW, 1, INTERNET_FLAG_PASSIVE, 0)
+        lngConnectionHandle = InternetConnect(lngSessionHandle, strServer1, lngPort, strUser, strPW, INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
         If lngConnectionHandle <= 0 Then
             '使用第二組主機
-            lngConnectionHandle = InternetConnect(lngSessionHandle, strServer2, lngPort, strUser, strPW, 1, INTERNET_FLAG_PASSIVE, 0)
+            lngConnectionHandle = InternetConnect(lngSessionHandle, strServer2, lngPort, strUser, strPW, INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
             If lngConnectionHandle <= 0 Then
                 strMsg = _T("無法登入FTP:" & strServer1 & "/" & strServer2, "")
                 MsgBox(strMsg)
@@ -94,7 +94,7 @@ Partial Module bmBase
             End If
         End If
         blnRetVal = FtpGetFile(lngConnectionHandle, psProgName,
-                               strFTP_LocalFileName, False, FILE_ATTRIBUTE_NORMAL, &H80000002, 0) <> 0
+                               strFTP_LocalFileName, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0) <> 0
         If blnRetVal = False Then
             strMsg = _T("無法下載檔案", "")
             MsgBox(strMsg)
@@ -110,7 +110,7 @@ Partial Module bmBase
         If UCase(LeftFS(psProgName, 3)) = "UPD" Then
             strMsg = strServer1 & _T("即將開始安裝更新檔, 程序將自動結束", "")
             MsgBox(strMsg)
-            StartDoc(strFTP_PathName, 1)
+            StartDoc(strFTP_PathName, vbNormalFocus)
             End
         Else
             strMsg = strServer1 & _T("下載OK", "") & ":" & psProgName
@@ -271,12 +271,12 @@ PROC_ERR:
             Case Else
                 If InStr(psPrinter, ".") > 0 Then
                     '=== Network Printer
-                    Const lp As String = "9100"
+                    Const strPort As String = "9100"
                     Dim strErrMsg As String = ""
                     Dim mobjTCB As Net.Sockets.TcpClient
                     Dim ns As Net.Sockets.NetworkStream
                     mobjTCB = New Net.Sockets.TcpClient
-                    If SockConnect(mobjTCB, psPrinter, lp, strErrMsg, 5) = False Then
+                    If SockConnect(mobjTCB, psPrinter, strPort, strErrMsg, 5) = False Then
                         WriteLog("EP_Put Error. IP_" & psPrinter & ":" & strErrMsg)
                         Exit Function
                     End If
@@ -308,14 +308,14 @@ PROC_ERR:
        "SYSTEM\CurrentControlSet\Control\Print\Printers\")
         Dim s As String()
         Dim subkey As Microsoft.Win32.RegistryKey
-        Dim strESC As String = ""
+        Dim strList As String = ""
         Dim strPort As String
         Dim strStat As String
         s = reg.GetSubKeyNames()
         For Each item As String In s
             subkey = reg.OpenSubKey(item)
             strPort = subkey.GetValue("Port")
-            If strESC <> "" Then strESC = strESC & vbNewLine
+            If strList <> "" Then strList = strList & vbNewLine
             strStat = ""
             Dim strErrMsg As String = ""
             Select Case UCase(Mid(strPort, 1, 3))
@@ -336,11 +336,11 @@ PROC_ERR:
                     End If
             End Select
 
-            strESC = strESC & item & " [" & strPort & "] " & strStat
+            strList = strList & item & " [" & strPort & "] " & strStat
         Next
-        psProcMsg = strESC
+        psProcMsg = strList
         If psErrFileName <> "" Then
-            WriteText(strESC, psErrFileName, Nothing)
+            WriteText(strList, psErrFileName, Nothing)
         End If
 
         If blnError Then
@@ -389,20 +389,20 @@ PROC_ERR:
        "SYSTEM\CurrentControlSet\Control\Print\Printers\")
         Dim s As String()
         Dim subkey As Microsoft.Win32.RegistryKey
-        Dim strESC As String = ""
+        Dim strList As String = ""
         s = reg.GetSubKeyNames()
         For Each item As String In s
             '=== 排除Microsoft XPS Document Writer
             If Mid(item, 1, 13) = "Microsoft XPS" Then Continue For
             subkey = reg.OpenSubKey(item)
             Dim strPort As String = subkey.GetValue("Port")
-            If strESC <> "" Then strESC = strESC & vbNewLine
+            If strList <> "" Then strList = strList & vbNewLine
 
-            strESC = strESC & item & " =[" & subkey.GetValue("Printer Driver") & _T("] =>", "") & "" & strPort & ""
+            strList = strList & item & " =[" & subkey.GetValue("Printer Driver") & _T("] =>", "") & "" & strPort & ""
 
         Next
 
-        strRet = strESC
+        strRet = strList
 PROC_EXIT:
         On Error Resume Next
         GetLocalPrinters = strRet
@@ -538,13 +538,13 @@ PROC_ERR:
     Public Function CheckNetPrinter(psIP As String, ByRef psErrMsg As String) As Boolean
         On Error GoTo PROC_ERR
         '=== Network Printer
-        Const lp As String = "9100"
+        Const strPort As String = "9100"
 
         Dim mobjTCB As Net.Sockets.TcpClient
         Dim ns As Net.Sockets.NetworkStream
         Dim blnRet As Boolean = False
         mobjTCB = New Net.Sockets.TcpClient
-        If SockConnect(mobjTCB, psIP, lp, psErrMsg, 5) = False Then
+        If SockConnect(mobjTCB, psIP, strPort, psErrMsg, 5) = False Then
             psErrMsg = "連線失敗"
             Exit Function
         End If

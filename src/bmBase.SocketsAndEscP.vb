@@ -76,10 +76,10 @@ ErrorEpsonPrinterStatus:
         '  pbtInput:    需取值的向量
         '  piPos:       顯示piPos位
         '----------------------------------------------------------------------------
-        Const pi As Int32 = 7
+        Const liMaxPos As Int32 = 7
         On Error GoTo ErrorGetBit
         GetBit = -1
-        If piPos < 0 Or piPos > pi Then
+        If piPos < 0 Or piPos > liMaxPos Then
         Else
             Dim vlBits As BitArray = New BitArray(New Byte() {pbtInput})
             If vlBits.Get(piPos) Then
@@ -256,7 +256,7 @@ ErrorConvUTF8Html:
         Dim vlErrMsg As String = ""
         Dim vlRet As Boolean = False
         Dim vlhOpen, vlhConn As Long
-        Dim vlhPort As Integer
+        Dim vlPort As Integer
         Dim vlSetPath, vlRC As Boolean
         Dim vlPutRet As Integer
         Dim vlRemoteFileName As String
@@ -264,13 +264,13 @@ ErrorConvUTF8Html:
         Dim vlLastError As String
         Dim vlLastErrorLen As Int32
 
-        vlhOpen = InternetOpen("WININET", 1, vbNullString, vbNullString, 0)
+        vlhOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, vbNullString, vbNullString, 0)
         If vlhOpen = 0 Then
             vlErrMsg = _T("無法開啟連線")
             GoTo SendFTP_exit
         End If
-        vlhPort = INTERNET_DEFAULT_FTP_PORT
-        vlhConn = InternetConnect(vlhOpen, psHost, vlhPort, psUser, psPWD, INTERNET_SERVICE_FTP, 0, 0)
+        vlPort = INTERNET_DEFAULT_FTP_PORT
+        vlhConn = InternetConnect(vlhOpen, psHost, vlPort, psUser, psPWD, INTERNET_SERVICE_FTP, 0, 0)
         If vlhConn = 0 Then
             vlErrMsg = _T("無法登入FTP") & ":" & psHost & "/" & psUser
             GoTo SendFTP_exit
@@ -290,7 +290,7 @@ ErrorConvUTF8Html:
         Else
             vlRemoteFileName = psRemoteFile
         End If
-        vlPutRet = FtpPutFile(vlhConn, psFile, vlRemoteFileName, &H80000002, 0)
+        vlPutRet = FtpPutFile(vlhConn, psFile, vlRemoteFileName, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
         vlLastErrorCode = 0
         vlLastError = ""
         vlLastErrorLen = 0
@@ -617,7 +617,7 @@ ErrorCheckIDE:
         End If
         If pFlashCount < 2 Then pFlashCount = 2
 
-        For i = 1 To CInt(pFlashCount)
+        For i = 1 To pFlashCount
             obj.BackColor = Color.White
             Pause(0.2)
             DoEvents()
@@ -667,7 +667,7 @@ ErrorDisplblMsg:
         Dim c As String          '將字串轉為ASC II編碼   
         Dim Result As String = ""
         While Data.Length > 0
-            c = Hex(Asc(Data.Substring(0, 1).ToString))
+            c = Hex(Asc(Data.Substring(0, 1)))
             Data = Data.Substring(1, Data.Length - 1)          '清除暫存
             Result &= " &H" & c
         End While
