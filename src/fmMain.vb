@@ -44,7 +44,7 @@ Public Class fmMain
     Dim _itemList As List(Of PO_I) = New List(Of PO_I)()
 
     Private Sub initForm()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim xType = ""
         Dim oToolTip As New ToolTip
         oToolTip.SetToolTip(lblProgID, App.UpdateDate)
@@ -138,7 +138,7 @@ Public Class fmMain
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("initForm")
         Resume Err_Exit
         Resume Next
@@ -150,7 +150,7 @@ Err_Renamed:
     ''' its header row.
     ''' </summary>
     Private Sub writeFG(ByVal psType As String, ByVal psMessage As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         If psType = "-" And psMessage = "-" Then
             fgList.Rows = 1
             Exit Sub
@@ -164,7 +164,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("writeFG")
         Resume Err_Exit
         Resume Next
@@ -175,7 +175,7 @@ Err_Renamed:
     End Sub
 
     Private Sub cmdExec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExec.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         cmdExec.Visible = False
         cmdStop.Visible = True
         DoEvents()
@@ -205,7 +205,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("cmdExec_Click")
         Resume Err_Exit
         Resume
@@ -213,7 +213,7 @@ Err_Renamed:
 
 
     Private Sub cmdStop_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdStop.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         cmdStop.Visible = False
         cmdExec.Visible = True
 
@@ -225,7 +225,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("cmdStop_Click")
         Resume Err_Exit
         Resume Next
@@ -237,7 +237,7 @@ Err_Renamed:
     ''' after an error.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Timer1.Enabled = False
         Dim xM = Format(Now(), "HH:mm:ss")
         lblMode.Text = xM
@@ -262,7 +262,7 @@ Err_Exit:
         Timer1.Enabled = True
         DoEvents()
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("Timer1_Tick")
         Resume Err_Exit
         Resume Next
@@ -279,7 +279,7 @@ Err_Renamed:
     End Sub
 
     Private Sub cmdViewLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdViewLog.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim mvProgPath As String = Application.StartupPath
         OpenFileDialog1.InitialDirectory = mvProgPath
         OpenFileDialog1.Filter = "Log/Err files |log_*.log|All files (*.*)|*.*"
@@ -292,7 +292,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("cmdViewLog_Click")
         Resume Err_Exit
         Resume Next
@@ -300,7 +300,7 @@ Err_Renamed:
     End Sub
 
     Private Sub lblProgID_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblProgID.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim mvProgPath As String = Application.StartupPath
         Dim xProgName As String
         Dim xProgId As String = System.Reflection.Assembly.GetExecutingAssembly.Location
@@ -316,7 +316,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("ProcessName")
         Resume Err_Exit
         Resume Next
@@ -332,7 +332,7 @@ Err_Renamed:
     End Sub
 
     Private Sub lblMode_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblMode.DoubleClick
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iErrMsg As String = ""
         If FileExists(gERRFile) = True Then
             OpenTxtFile(gERRFile)
@@ -343,7 +343,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("lblMode_DoubleClick")
         Resume Err_Exit
         Resume Next
@@ -359,7 +359,7 @@ Err_Renamed:
     ''' The button is hidden while updating and shown again in Err_Exit, even after an error.
     ''' </summary>
     Private Sub cmdUpdateProg_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdUpdateProg.Click
-        On Error GoTo ERR_Renamed
+        On Error GoTo Err_Handler
         cmdUpdateProg.Visible = False
         DoEvents()
         Dim sProgName As String = App.EXEName & ".EXE"
@@ -368,7 +368,7 @@ Err_Exit:
         On Error Resume Next
         cmdUpdateProg.Visible = True
         Exit Sub
-ERR_Renamed:
+Err_Handler:
         ErrorProc("cmdUpdateProg_Click")
         Resume Err_Exit
         Resume Next
@@ -393,7 +393,7 @@ ERR_Renamed:
     End Function
 
     Private Sub GetOrderList(ByVal psStoreID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iURL As String = ""
         If psStoreID = "" Then
             GoTo Err_Exit
@@ -483,14 +483,14 @@ ERR_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
     End Sub
 
     Private Sub GetOrder(ByVal psOrderID As String, ByVal psStoreType As String, ByVal psStoreID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         WriteLog("訂單:下載訂單" & psOrderID, My.Application.LogFile)
 
         Dim iURL As String = msWebURL
@@ -542,7 +542,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrder")
         Resume Err_Exit
         Resume Next
@@ -555,7 +555,7 @@ Err_Renamed:
     ''' query fails the function returns False, and the order is treated as new.
     ''' </summary>
     Private Function CheckOrderExists(ByVal OrderID As String, ByVal StoreType As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iOrderType = "U"
         If StoreType = "foodpanda" Then
             iOrderType = "F"
@@ -579,7 +579,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
@@ -590,7 +590,7 @@ Err_Renamed:
     ''' same id with a different ship date counts as a new order.
     ''' </summary>
     Private Function CheckNidinOrderExists(ByVal OrderID As String, ByVal ShipDate As String, ByVal StoreType As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iOrderType = "ND"
 
         Dim iDateBegin As String = FormatFS(Now.AddDays(-5), "yyyy/MM/dd")    '統計的開始日期
@@ -609,7 +609,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
@@ -620,7 +620,7 @@ Err_Renamed:
     ''' writes happen at the end.
     ''' </summary>
     Public Sub FoodPandaParsing(ByVal pData As String, ByVal pOrderID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
 
         Dim iObj As JObject = JsonConvert.DeserializeObject(Of JObject)(pData)
         Dim iOrder As New PO_H
@@ -838,14 +838,14 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("FoodPandaParsing")
         Resume Err_Exit
         Resume Next
     End Sub
 
     Public Sub UberEatsParsing(ByVal pData As String, ByVal pOrderID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iObj As JObject = JsonConvert.DeserializeObject(Of JObject)(pData)
         Dim iOrder As New PO_H
         ' The platform order id is stored in INVCustName, the field CheckOrderExists matches on.
@@ -1118,7 +1118,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("UberEatsParsing")
         Resume Err_Exit
         Resume Next
@@ -1131,7 +1131,7 @@ Err_Renamed:
     ''' With no match, the row keeps its incoming values.
     ''' </summary>
     Private Sub GetItemData(ByRef pItem As PO_I, ByVal psChannelType As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iRs As FitsRS = Nothing
         If pItem.ItemCode <> "" Then
             goFC.SQL = "select * from menuitem " _
@@ -1189,7 +1189,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetItemData")
         Resume Err_Exit
         Resume Next
@@ -1200,7 +1200,7 @@ Err_Renamed:
     ''' returned unchanged; a failed query returns Nothing.
     ''' </summary>
     Private Function ChangeNote(ByVal pNoteName As String) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         If pNoteName = "" Then
             Return pNoteName
         End If
@@ -1216,7 +1216,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("ChangeNote")
         Resume Err_Exit
         Resume Next
@@ -1270,7 +1270,7 @@ Err_Renamed:
     ''' two matches gives 4 and 5, and 5 is returned.
     ''' </summary>
     Private Function AddS2Item(ByRef pS1Item As PO_I, Optional ByVal AddList As Boolean = False) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         AddS2Item = pS1Item.ListNo
         Dim pS2Item As New PO_I
         With pS2Item
@@ -1334,7 +1334,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("AddS2Item")
         Resume Err_Exit
         Resume Next
@@ -1345,7 +1345,7 @@ Err_Renamed:
     ''' saved with the order. Callers ignore the return value.
     ''' </summary>
     Private Function AddS2ItemNew(ByRef pS1Item As PO_I, ByRef Order As PO_H) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         AddS2ItemNew = pS1Item.ListNo
 
 
@@ -1403,7 +1403,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("AddS2Item")
         Resume Err_Exit
         Resume Next
@@ -1416,7 +1416,7 @@ Err_Renamed:
     ''' Supported.
     ''' </summary>
     Private Sub GetNidinOrder()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
 
         ' An order number is a random take number plus this minute stamp. The set of used take
         ' numbers is cleared whenever the minute changes, so numbers are unique only within one
@@ -1660,7 +1660,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetNidinOrder")
         Resume Err_Exit
         Resume Next
@@ -1671,7 +1671,7 @@ Err_Renamed:
     ''' IsSubItem True, only items without nested items produce rows.
     ''' </summary>
     Private Sub NidinItemParsing(ByVal Item As Nidin_Item, ByVal IsSubItem As Boolean)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim hasNestItems As Boolean = False
 
         '解析 SubItem 與加總
@@ -1788,7 +1788,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("NidinItemParsing")
         Resume Err_Exit
         Resume Next
