@@ -27,7 +27,7 @@ Public Class fmMain
     Dim mLoadBuildOrder As String = ""
 
     '記錄 Nidin 的訂單號
-    Dim mRandam As Random = New Random()
+    Dim mRandom As Random = New Random()
     ''' <summary>
     ''' Take numbers already given out under the current minute stamp in mTimeStamp.
     ''' </summary>
@@ -1473,10 +1473,10 @@ Err_Handler:
             ' The take number is drawn before the duplicate check, so an order skipped as already
             ' imported still uses up a number for this minute. Take number 42 gives order number
             ' "0042_N" followed by the stamp.
-            Dim iTookIndex As Int32 = mRandam.Next(10000)
+            Dim iTookIndex As Int32 = mRandom.Next(10000)
             'Take No. 保證不會重複,所以要在這邊跑一下程式作判斷,這個list只是將畫面上有的資料檢查
             While (mTakeNoList.ContainsKey(iTookIndex))
-                iTookIndex = mRandam.Next(10000)
+                iTookIndex = mRandom.Next(10000)
             End While
 
             mTakeNoList.Add(iTookIndex, "")
