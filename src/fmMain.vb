@@ -648,12 +648,12 @@ Err_Handler:
         End If
 
         '攔截需要準備餐具的方式
-        Dim bPackging As Boolean = True
+        Dim bPackaging As Boolean = True
         ' The remark begins with the short code, so the phrase is found at position 2 or later. A
         ' match at position 1 would only occur with an empty short code, and it would keep the
         ' cutlery row.
         If InStr(iOrder.Remark, "不需要提供免洗餐具") > 1 Then
-            bPackging = False
+            bPackaging = False
         End If
 
         iOrder.OrderDate = Format(Now(), "yyyy/MM/dd")
@@ -809,7 +809,7 @@ Err_Handler:
         End If
 
         '新增一筆餐具
-        If bPackging = True Then
+        If bPackaging = True Then
             Dim pI2 = iOrder.NewItem()
             pI2.ItemCode = ""
             pI2.ItemName = "需準備餐具、吸管"
@@ -890,10 +890,10 @@ Err_Handler:
         iOrder.ShipTime = Format(CVDate(sPickupTime), "HH:mm:ss")
 
         '攔截需要準備餐具的方式
-        Dim bPackging As Boolean = False
+        Dim bPackaging As Boolean = False
         'packaging 有可能不會出現,所以要先計算一下是否會有這個東西存在
         If iObj("packaging") IsNot Nothing Then
-            bPackging = iObj("packaging")("disposable_items").Value(Of Boolean)("should_include")
+            bPackaging = iObj("packaging")("disposable_items").Value(Of Boolean)("should_include")
         End If
 
         Dim iProductsObj As JArray = DirectCast(iObj("cart")("items"), JArray)
@@ -1071,7 +1071,7 @@ Err_Handler:
         Next
 
 
-        If bPackging = True Then
+        If bPackaging = True Then
             Dim pI2 = iOrder.NewItem()
             pI2.ItemCode = ""
             pI2.ItemName = "需準備餐具"
