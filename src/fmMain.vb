@@ -1473,13 +1473,13 @@ Err_Handler:
             ' The take number is drawn before the duplicate check, so an order skipped as already
             ' imported still uses up a number for this minute. Take number 42 gives order number
             ' "0042_N" followed by the stamp.
-            Dim iTookIndex As Int32 = mRandom.Next(10000)
+            Dim iTakeNo As Int32 = mRandom.Next(10000)
             'Take No. 保證不會重複,所以要在這邊跑一下程式作判斷,這個list只是將畫面上有的資料檢查
-            While (mTakeNoList.ContainsKey(iTookIndex))
-                iTookIndex = mRandom.Next(10000)
+            While (mTakeNoList.ContainsKey(iTakeNo))
+                iTakeNo = mRandom.Next(10000)
             End While
 
-            mTakeNoList.Add(iTookIndex, "")
+            mTakeNoList.Add(iTakeNo, "")
 
             Dim iOrder As New PO_H With {
                 .INVCustName = iOrderResponse.Order.Order_Info.Order_ID,
@@ -1493,7 +1493,7 @@ Err_Handler:
                 .Discount = 0,
                 .MiscAmt = 0,
                 .OrderDate = iOrderResponse.Order.Order_Info.Order_Date,
-                .OrderNo = Format(iTookIndex, "0000") & "_N" & mTimeStamp,
+                .OrderNo = Format(iTakeNo, "0000") & "_N" & mTimeStamp,
                 .OrderType = "ND",
                 .PayedAmt = 0,
                 .POSID = "",
