@@ -383,7 +383,7 @@ Err_Handler:
     End Sub
 
     'windows Security root.crx 的憑證問題，必須在major.crx安裝憑證
-    Function AcceptAllCertifications(ByVal sender As Object, _
+    Function ValidateServerCertificate(ByVal sender As Object, _
                                      ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, _
                                      ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, _
                                      ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
@@ -415,7 +415,7 @@ Err_Handler:
         ' Both settings are process-wide on ServicePointManager and apply to every later request
         ' in the process.
         ServicePointManager.ServerCertificateValidationCallback = _
-            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
@@ -499,7 +499,7 @@ Err_Handler:
         WriteLog("訂單:送出的網址:" & vbNewLine & iURL, My.Application.LogFile)
 
         ServicePointManager.ServerCertificateValidationCallback = _
-            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
