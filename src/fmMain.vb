@@ -1524,7 +1524,7 @@ Err_Handler:
             ' Only Pay_Place_Type "10" sets a pay type. It is "N" by default, and N1, N2 or N3
             ' when a single payment uses method 707, 708 or 710. Other methods, and any payment
             ' count other than one, are only logged and keep "N".
-            If iOrderResponse.Order.Order_Info.Pay_Place_Type = "10" Then
+            If iOrderResponse.Order.Order_Info.Pay_Place_Type = Nidin.PayByNidin Then
                 iOrder.PayType = "N"
                 If iOrderResponse.Order.Order_Payments.Count = 1 Then
                     Select Case iOrderResponse.Order.Order_Payments(0).Method
