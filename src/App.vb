@@ -39,13 +39,13 @@ Friend Class App
 			Return False
 		End Get
 	End Property
-	Public Shared Function ReplaceString(Taget As String, LeftTag As String, RightTag As String, Optional NewTag As String = "") As String
-		Dim ltp = Taget.IndexOf(LeftTag)
-		If ltp < 0 Then Return Taget
-		Dim l = Left(Taget, ltp)
-		Dim r = Right(Taget, Taget.Length - ltp)
+	Public Shared Function ReplaceString(Target As String, LeftTag As String, RightTag As String, Optional NewTag As String = "") As String
+		Dim ltp = Target.IndexOf(LeftTag)
+		If ltp < 0 Then Return Target
+		Dim l = Left(Target, ltp)
+		Dim r = Right(Target, Target.Length - ltp)
 		Dim rtp = r.IndexOf(RightTag)
-		If rtp < 0 Then Return Taget
+		If rtp < 0 Then Return Target
 		' Drops everything through the right tag, e.g. "a<x>b</x>c" with tags "<x>" and "</x>"
 		' gives "ac".
 		r = Right(r, r.Length - rtp - RightTag.Length)
