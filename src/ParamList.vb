@@ -1,5 +1,5 @@
 Public Class ParamList
-    Private _paramStrig As String = ""
+    Private _paramString As String = ""
     Private _paramList As List(Of String) = Nothing
     ''' <summary>
     ''' Maps lower-cased names to values. SortedDictionary keeps the keys in order.
