@@ -319,10 +319,10 @@ err_GetOrderList:
 
         Dim result As Nidin_OrderDetailResponse = Nothing
 
-        Dim endpoint As String = "order/" & CInt(OrderID) & "/detail"
+        Dim endpoint As String = "order/" & OrderID & "/detail"
 
         ' The order ID goes both in the path and in the query string.
-        Dim message As String = "order_id=" & CInt(OrderID)
+        Dim message As String = "order_id=" & OrderID
 
         Dim rec As String = GetMessage(endpoint, message)
 
@@ -626,7 +626,7 @@ err_ExchangePoint:
 
         Dim result As Object = False
 
-        Dim endpoint As String = "offlineOrder/pointDiscount/" & CInt(Point_Apply_ID) & "/void"
+        Dim endpoint As String = "offlineOrder/pointDiscount/" & Point_Apply_ID & "/void"
 
         Dim message As String = "{"
         If Remark <> "" Then
