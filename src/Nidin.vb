@@ -1177,8 +1177,6 @@ err_Notify:
     Private Function SHA256(ByVal str As String) As String
         On Error GoTo err_SHA256
 
-        Dim result As String
-
         Dim sha = System.Security.Cryptography.SHA256.Create()
         Dim str_o() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
         Dim str_a() As Byte = sha.ComputeHash(str_o)
@@ -1192,8 +1190,7 @@ err_Notify:
 Exit_Function:
         On Error Resume Next
 
-        result = str_sha256
-        Return result
+        Return str_sha256
 
         Exit Function
 
