@@ -1128,7 +1128,6 @@ err_Notify:
         System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-        Dim uri As New System.Uri(url)
         Dim request As System.Net.HttpWebRequest = TryCast(System.Net.WebRequest.Create(url), System.Net.HttpWebRequest)
         request.KeepAlive = True
         ' A 30-second timeout applies here. PostMessage keeps the request default.

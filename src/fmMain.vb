@@ -285,7 +285,6 @@ Err_Handler:
         OpenFileDialog1.Filter = "Log/Err files |log_*.log|All files (*.*)|*.*"
         OpenFileDialog1.FilterIndex = 1
         OpenFileDialog1.FileName = ""
-        Dim proc As New ProcessStartInfo
         If OpenFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
             OpenTxtFile(OpenFileDialog1.FileName)
         End If
@@ -419,7 +418,6 @@ Err_Handler:
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
-        Dim iUri As New Uri(iURL)
         Dim iWebReq As Net.WebRequest = Net.WebRequest.Create(iURL)
         Dim iHWebReq As Net.HttpWebRequest = TryCast(iWebReq, Net.HttpWebRequest)
         iHWebReq.KeepAlive = True
@@ -503,7 +501,6 @@ Err_Handler:
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
-        Dim iUri As New Uri(iURL)
         Dim iWebReq As Net.WebRequest = Net.WebRequest.Create(iURL)
         Dim iHWebReq As Net.HttpWebRequest = TryCast(iWebReq, Net.HttpWebRequest)
         iHWebReq.KeepAlive = True
