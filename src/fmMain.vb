@@ -306,11 +306,10 @@ Err_Handler:
         xProgName = System.IO.Path.GetFileName(xProgId)
 
         Dim xProgInfo = My.Computer.FileSystem.GetFileInfo(mvProgPath & "\" & xProgName)
-        Dim vUpdDate As Object = xProgInfo.CreationTime
 
 
         Dim oToolTip As New ToolTip
-        oToolTip.SetToolTip(lblProgID, vUpdDate)
+        oToolTip.SetToolTip(lblProgID, xProgInfo.CreationTime)
 
 Err_Exit:
         On Error Resume Next
