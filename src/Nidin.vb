@@ -319,10 +319,10 @@ err_GetOrderList:
 
         Dim result As Nidin_OrderDetailResponse = Nothing
 
-        Dim endpoint As String = "order/" & CInt(OrderID) & "/detail"
+        Dim endpoint As String = "order/" & OrderID & "/detail"
 
         ' The order ID goes both in the path and in the query string.
-        Dim message As String = "order_id=" & CInt(OrderID)
+        Dim message As String = "order_id=" & OrderID
 
         Dim rec As String = GetMessage(endpoint, message)
 
@@ -626,7 +626,7 @@ err_ExchangePoint:
 
         Dim result As Object = False
 
-        Dim endpoint As String = "offlineOrder/pointDiscount/" & CInt(Point_Apply_ID) & "/void"
+        Dim endpoint As String = "offlineOrder/pointDiscount/" & Point_Apply_ID & "/void"
 
         Dim message As String = "{"
         If Remark <> "" Then
@@ -1128,7 +1128,6 @@ err_Notify:
         System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-        Dim uri As New System.Uri(url)
         Dim request As System.Net.HttpWebRequest = TryCast(System.Net.WebRequest.Create(url), System.Net.HttpWebRequest)
         request.KeepAlive = True
         ' A 30-second timeout applies here. PostMessage keeps the request default.
@@ -1177,8 +1176,6 @@ err_Notify:
     Private Function SHA256(ByVal str As String) As String
         On Error GoTo err_SHA256
 
-        Dim result As String
-
         Dim sha = System.Security.Cryptography.SHA256.Create()
         Dim str_o() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
         Dim str_a() As Byte = sha.ComputeHash(str_o)
@@ -1192,8 +1189,7 @@ err_Notify:
 Exit_Function:
         On Error Resume Next
 
-        result = str_sha256
-        Return result
+        Return str_sha256
 
         Exit Function
 

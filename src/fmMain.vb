@@ -27,7 +27,7 @@ Public Class fmMain
     Dim mLoadBuildOrder As String = ""
 
     '記錄 Nidin 的訂單號
-    Dim mRandam As Random = New Random()
+    Dim mRandom As Random = New Random()
     ''' <summary>
     ''' Take numbers already given out under the current minute stamp in mTimeStamp.
     ''' </summary>
@@ -44,7 +44,7 @@ Public Class fmMain
     Dim _itemList As List(Of PO_I) = New List(Of PO_I)()
 
     Private Sub initForm()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim xType = ""
         Dim oToolTip As New ToolTip
         oToolTip.SetToolTip(lblProgID, App.UpdateDate)
@@ -138,7 +138,7 @@ Public Class fmMain
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("initForm")
         Resume Err_Exit
         Resume Next
@@ -150,7 +150,7 @@ Err_Renamed:
     ''' its header row.
     ''' </summary>
     Private Sub writeFG(ByVal psType As String, ByVal psMessage As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         If psType = "-" And psMessage = "-" Then
             fgList.Rows = 1
             Exit Sub
@@ -164,7 +164,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("writeFG")
         Resume Err_Exit
         Resume Next
@@ -175,7 +175,7 @@ Err_Renamed:
     End Sub
 
     Private Sub cmdExec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExec.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         cmdExec.Visible = False
         cmdStop.Visible = True
         DoEvents()
@@ -205,7 +205,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("cmdExec_Click")
         Resume Err_Exit
         Resume
@@ -213,7 +213,7 @@ Err_Renamed:
 
 
     Private Sub cmdStop_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdStop.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         cmdStop.Visible = False
         cmdExec.Visible = True
 
@@ -225,7 +225,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("cmdStop_Click")
         Resume Err_Exit
         Resume Next
@@ -237,7 +237,7 @@ Err_Renamed:
     ''' after an error.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Timer1.Enabled = False
         Dim xM = Format(Now(), "HH:mm:ss")
         lblMode.Text = xM
@@ -262,7 +262,7 @@ Err_Exit:
         Timer1.Enabled = True
         DoEvents()
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("Timer1_Tick")
         Resume Err_Exit
         Resume Next
@@ -279,20 +279,19 @@ Err_Renamed:
     End Sub
 
     Private Sub cmdViewLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdViewLog.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim mvProgPath As String = Application.StartupPath
         OpenFileDialog1.InitialDirectory = mvProgPath
         OpenFileDialog1.Filter = "Log/Err files |log_*.log|All files (*.*)|*.*"
         OpenFileDialog1.FilterIndex = 1
         OpenFileDialog1.FileName = ""
-        Dim proc As New ProcessStartInfo
         If OpenFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
             OpenTxtFile(OpenFileDialog1.FileName)
         End If
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("cmdViewLog_Click")
         Resume Err_Exit
         Resume Next
@@ -300,23 +299,22 @@ Err_Renamed:
     End Sub
 
     Private Sub lblProgID_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblProgID.Click
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim mvProgPath As String = Application.StartupPath
         Dim xProgName As String
         Dim xProgId As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         xProgName = System.IO.Path.GetFileName(xProgId)
 
         Dim xProgInfo = My.Computer.FileSystem.GetFileInfo(mvProgPath & "\" & xProgName)
-        Dim vUpdDate As Object = xProgInfo.CreationTime
 
 
         Dim oToolTip As New ToolTip
-        oToolTip.SetToolTip(lblProgID, vUpdDate)
+        oToolTip.SetToolTip(lblProgID, xProgInfo.CreationTime)
 
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("ProcessName")
         Resume Err_Exit
         Resume Next
@@ -332,7 +330,7 @@ Err_Renamed:
     End Sub
 
     Private Sub lblMode_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles lblMode.DoubleClick
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iErrMsg As String = ""
         If FileExists(gERRFile) = True Then
             OpenTxtFile(gERRFile)
@@ -343,7 +341,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorProc("lblMode_DoubleClick")
         Resume Err_Exit
         Resume Next
@@ -359,7 +357,7 @@ Err_Renamed:
     ''' The button is hidden while updating and shown again in Err_Exit, even after an error.
     ''' </summary>
     Private Sub cmdUpdateProg_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdUpdateProg.Click
-        On Error GoTo ERR_Renamed
+        On Error GoTo Err_Handler
         cmdUpdateProg.Visible = False
         DoEvents()
         Dim sProgName As String = App.EXEName & ".EXE"
@@ -368,7 +366,7 @@ Err_Exit:
         On Error Resume Next
         cmdUpdateProg.Visible = True
         Exit Sub
-ERR_Renamed:
+Err_Handler:
         ErrorProc("cmdUpdateProg_Click")
         Resume Err_Exit
         Resume Next
@@ -383,7 +381,7 @@ ERR_Renamed:
     End Sub
 
     'windows Security root.crx 的憑證問題，必須在major.crx安裝憑證
-    Function AcceptAllCertifications(ByVal sender As Object, _
+    Function ValidateServerCertificate(ByVal sender As Object, _
                                      ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, _
                                      ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, _
                                      ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
@@ -393,7 +391,7 @@ ERR_Renamed:
     End Function
 
     Private Sub GetOrderList(ByVal psStoreID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iURL As String = ""
         If psStoreID = "" Then
             GoTo Err_Exit
@@ -415,11 +413,10 @@ ERR_Renamed:
         ' Both settings are process-wide on ServicePointManager and apply to every later request
         ' in the process.
         ServicePointManager.ServerCertificateValidationCallback = _
-            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
-        Dim iUri As New Uri(iURL)
         Dim iWebReq As Net.WebRequest = Net.WebRequest.Create(iURL)
         Dim iHWebReq As Net.HttpWebRequest = TryCast(iWebReq, Net.HttpWebRequest)
         iHWebReq.KeepAlive = True
@@ -483,14 +480,14 @@ ERR_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
     End Sub
 
     Private Sub GetOrder(ByVal psOrderID As String, ByVal psStoreType As String, ByVal psStoreID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         WriteLog("訂單:下載訂單" & psOrderID, My.Application.LogFile)
 
         Dim iURL As String = msWebURL
@@ -499,11 +496,10 @@ Err_Renamed:
         WriteLog("訂單:送出的網址:" & vbNewLine & iURL, My.Application.LogFile)
 
         ServicePointManager.ServerCertificateValidationCallback = _
-            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
+            New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Dim sResponse As String = ""
 
-        Dim iUri As New Uri(iURL)
         Dim iWebReq As Net.WebRequest = Net.WebRequest.Create(iURL)
         Dim iHWebReq As Net.HttpWebRequest = TryCast(iWebReq, Net.HttpWebRequest)
         iHWebReq.KeepAlive = True
@@ -542,7 +538,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrder")
         Resume Err_Exit
         Resume Next
@@ -555,7 +551,7 @@ Err_Renamed:
     ''' query fails the function returns False, and the order is treated as new.
     ''' </summary>
     Private Function CheckOrderExists(ByVal OrderID As String, ByVal StoreType As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iOrderType = "U"
         If StoreType = "foodpanda" Then
             iOrderType = "F"
@@ -579,7 +575,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
@@ -590,7 +586,7 @@ Err_Renamed:
     ''' same id with a different ship date counts as a new order.
     ''' </summary>
     Private Function CheckNidinOrderExists(ByVal OrderID As String, ByVal ShipDate As String, ByVal StoreType As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iOrderType = "ND"
 
         Dim iDateBegin As String = FormatFS(Now.AddDays(-5), "yyyy/MM/dd")    '統計的開始日期
@@ -609,7 +605,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetOrderList")
         Resume Err_Exit
         Resume Next
@@ -620,7 +616,7 @@ Err_Renamed:
     ''' writes happen at the end.
     ''' </summary>
     Public Sub FoodPandaParsing(ByVal pData As String, ByVal pOrderID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
 
         Dim iObj As JObject = JsonConvert.DeserializeObject(Of JObject)(pData)
         Dim iOrder As New PO_H
@@ -648,12 +644,12 @@ Err_Renamed:
         End If
 
         '攔截需要準備餐具的方式
-        Dim bPackging As Boolean = True
+        Dim bPackaging As Boolean = True
         ' The remark begins with the short code, so the phrase is found at position 2 or later. A
         ' match at position 1 would only occur with an empty short code, and it would keep the
         ' cutlery row.
         If InStr(iOrder.Remark, "不需要提供免洗餐具") > 1 Then
-            bPackging = False
+            bPackaging = False
         End If
 
         iOrder.OrderDate = Format(Now(), "yyyy/MM/dd")
@@ -809,7 +805,7 @@ Err_Renamed:
         End If
 
         '新增一筆餐具
-        If bPackging = True Then
+        If bPackaging = True Then
             Dim pI2 = iOrder.NewItem()
             pI2.ItemCode = ""
             pI2.ItemName = "需準備餐具、吸管"
@@ -838,14 +834,14 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("FoodPandaParsing")
         Resume Err_Exit
         Resume Next
     End Sub
 
     Public Sub UberEatsParsing(ByVal pData As String, ByVal pOrderID As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iObj As JObject = JsonConvert.DeserializeObject(Of JObject)(pData)
         Dim iOrder As New PO_H
         ' The platform order id is stored in INVCustName, the field CheckOrderExists matches on.
@@ -890,10 +886,10 @@ Err_Renamed:
         iOrder.ShipTime = Format(CVDate(sPickupTime), "HH:mm:ss")
 
         '攔截需要準備餐具的方式
-        Dim bPackging As Boolean = False
+        Dim bPackaging As Boolean = False
         'packaging 有可能不會出現,所以要先計算一下是否會有這個東西存在
         If iObj("packaging") IsNot Nothing Then
-            bPackging = iObj("packaging")("disposable_items").Value(Of Boolean)("should_include")
+            bPackaging = iObj("packaging")("disposable_items").Value(Of Boolean)("should_include")
         End If
 
         Dim iProductsObj As JArray = DirectCast(iObj("cart")("items"), JArray)
@@ -1071,7 +1067,7 @@ Err_Renamed:
         Next
 
 
-        If bPackging = True Then
+        If bPackaging = True Then
             Dim pI2 = iOrder.NewItem()
             pI2.ItemCode = ""
             pI2.ItemName = "需準備餐具"
@@ -1118,7 +1114,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("UberEatsParsing")
         Resume Err_Exit
         Resume Next
@@ -1131,7 +1127,7 @@ Err_Renamed:
     ''' With no match, the row keeps its incoming values.
     ''' </summary>
     Private Sub GetItemData(ByRef pItem As PO_I, ByVal psChannelType As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim iRs As FitsRS = Nothing
         If pItem.ItemCode <> "" Then
             goFC.SQL = "select * from menuitem " _
@@ -1189,7 +1185,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetItemData")
         Resume Err_Exit
         Resume Next
@@ -1200,7 +1196,7 @@ Err_Renamed:
     ''' returned unchanged; a failed query returns Nothing.
     ''' </summary>
     Private Function ChangeNote(ByVal pNoteName As String) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         If pNoteName = "" Then
             Return pNoteName
         End If
@@ -1216,7 +1212,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("ChangeNote")
         Resume Err_Exit
         Resume Next
@@ -1270,7 +1266,7 @@ Err_Renamed:
     ''' two matches gives 4 and 5, and 5 is returned.
     ''' </summary>
     Private Function AddS2Item(ByRef pS1Item As PO_I, Optional ByVal AddList As Boolean = False) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         AddS2Item = pS1Item.ListNo
         Dim pS2Item As New PO_I
         With pS2Item
@@ -1334,7 +1330,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("AddS2Item")
         Resume Err_Exit
         Resume Next
@@ -1345,7 +1341,7 @@ Err_Renamed:
     ''' saved with the order. Callers ignore the return value.
     ''' </summary>
     Private Function AddS2ItemNew(ByRef pS1Item As PO_I, ByRef Order As PO_H) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         AddS2ItemNew = pS1Item.ListNo
 
 
@@ -1403,7 +1399,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Function
-Err_Renamed:
+Err_Handler:
         ErrorSave("AddS2Item")
         Resume Err_Exit
         Resume Next
@@ -1416,7 +1412,7 @@ Err_Renamed:
     ''' Supported.
     ''' </summary>
     Private Sub GetNidinOrder()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
 
         ' An order number is a random take number plus this minute stamp. The set of used take
         ' numbers is cleared whenever the minute changes, so numbers are unique only within one
@@ -1473,13 +1469,13 @@ Err_Renamed:
             ' The take number is drawn before the duplicate check, so an order skipped as already
             ' imported still uses up a number for this minute. Take number 42 gives order number
             ' "0042_N" followed by the stamp.
-            Dim iTookIndex As Int32 = mRandam.Next(10000)
+            Dim iTakeNo As Int32 = mRandom.Next(10000)
             'Take No. 保證不會重複,所以要在這邊跑一下程式作判斷,這個list只是將畫面上有的資料檢查
-            While (mTakeNoList.ContainsKey(iTookIndex))
-                iTookIndex = mRandam.Next(10000)
+            While (mTakeNoList.ContainsKey(iTakeNo))
+                iTakeNo = mRandom.Next(10000)
             End While
 
-            mTakeNoList.Add(iTookIndex, "")
+            mTakeNoList.Add(iTakeNo, "")
 
             Dim iOrder As New PO_H With {
                 .INVCustName = iOrderResponse.Order.Order_Info.Order_ID,
@@ -1493,7 +1489,7 @@ Err_Renamed:
                 .Discount = 0,
                 .MiscAmt = 0,
                 .OrderDate = iOrderResponse.Order.Order_Info.Order_Date,
-                .OrderNo = Format(iTookIndex, "0000") & "_N" & mTimeStamp,
+                .OrderNo = Format(iTakeNo, "0000") & "_N" & mTimeStamp,
                 .OrderType = "ND",
                 .PayedAmt = 0,
                 .POSID = "",
@@ -1524,7 +1520,7 @@ Err_Renamed:
             ' Only Pay_Place_Type "10" sets a pay type. It is "N" by default, and N1, N2 or N3
             ' when a single payment uses method 707, 708 or 710. Other methods, and any payment
             ' count other than one, are only logged and keep "N".
-            If iOrderResponse.Order.Order_Info.Pay_Place_Type = "10" Then
+            If iOrderResponse.Order.Order_Info.Pay_Place_Type = Nidin.PayByNidin Then
                 iOrder.PayType = "N"
                 If iOrderResponse.Order.Order_Payments.Count = 1 Then
                     Select Case iOrderResponse.Order.Order_Payments(0).Method
@@ -1660,7 +1656,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("GetNidinOrder")
         Resume Err_Exit
         Resume Next
@@ -1671,7 +1667,7 @@ Err_Renamed:
     ''' IsSubItem True, only items without nested items produce rows.
     ''' </summary>
     Private Sub NidinItemParsing(ByVal Item As Nidin_Item, ByVal IsSubItem As Boolean)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Handler
         Dim hasNestItems As Boolean = False
 
         '解析 SubItem 與加總
@@ -1788,7 +1784,7 @@ Err_Renamed:
 Err_Exit:
         On Error Resume Next
         Exit Sub
-Err_Renamed:
+Err_Handler:
         ErrorSave("NidinItemParsing")
         Resume Err_Exit
         Resume Next
