@@ -3,7 +3,7 @@ Option Compare Text
 ''' <summary>
 ''' FTP client over WinINet. It holds a single connection handle in mhConnection (its session in
 ''' mhInternet), and every transfer method uses it, so Open must succeed first. Failures set
-''' ErrorMesssage and are written to the log.
+''' ErrorMessage and are written to the log.
 ''' </summary>
 Public Class FitsFTP
     Public Property RemoteHost As String = ""
@@ -11,7 +11,7 @@ Public Class FitsFTP
     Public Property RemotePwd As String = ""
     Public Property PassiveMode As Boolean = False
     Public Property RemotePort As Integer = 0
-    Public Property ErrorMesssage As String = ""
+    Public Property ErrorMessage As String = ""
     Public Property SendDir As String = ""
     Public Property GetDir As String = ""
 
@@ -87,14 +87,14 @@ Public Class FitsFTP
         lhInternet = InternetOpen("WININET", 1, "", "", 0)
         mhInternet = lhInternet
         If lhInternet = 0 Then
-            ErrorMesssage = _T("無法開啟連線", "")
-            WriteLog(ErrorMesssage)
+            ErrorMessage = _T("無法開啟連線", "")
+            WriteLog(ErrorMessage)
         ElseIf RemoteHost = "" Then
-            ErrorMesssage = _T("沒有設定FTP主機", "")
-            WriteLog(ErrorMesssage)
+            ErrorMessage = _T("沒有設定FTP主機", "")
+            WriteLog(ErrorMessage)
         ElseIf RemoteUser = "" Then
-            ErrorMesssage = _T("沒有設定FTP登入帳號", "")
-            WriteLog(ErrorMesssage)
+            ErrorMessage = _T("沒有設定FTP登入帳號", "")
+            WriteLog(ErrorMessage)
         Else
             ' A port of 0 means unset, so the standard FTP control port 21 is used.
             If RemotePort = 0 Then
@@ -112,8 +112,8 @@ Public Class FitsFTP
             End If
 
             If mhConnection = 0 Then
-                ErrorMesssage = _T("無法登入FTP", "") & ":" & RemoteHost & "/" & RemoteUser
-                WriteLog(ErrorMesssage)
+                ErrorMessage = _T("無法登入FTP", "") & ":" & RemoteHost & "/" & RemoteUser
+                WriteLog(ErrorMessage)
             Else
                 Open = True
             End If
@@ -152,8 +152,8 @@ ErrorHandler:
 
         lhResult = FtpSetCurrentDirectory(mhConnection, psDir)
         If lhResult = False Then
-            ErrorMesssage = _T("無法CD到下載目錄", "") & ":" & psDir
-            WriteLog(ErrorMesssage)
+            ErrorMessage = _T("無法CD到下載目錄", "") & ":" & psDir
+            WriteLog(ErrorMessage)
         Else
             ChDir = True
         End If
@@ -169,15 +169,15 @@ ErrorHandler:
 
     ''' <summary>
     ''' Success needs both a nonzero FtpPutFile result and a "226" (transfer complete) in the
-    ''' server's last reply. Either failure fills psErrMsg as well as ErrorMesssage.
+    ''' server's last reply. Either failure fills psErrMsg as well as ErrorMessage.
     ''' </summary>
     Public Function PutFile(ByVal psLocalFile As String, ByVal psRemoteFile As String, _
                                 Optional ByRef psErrMsg As String = "") As Boolean
         On Error GoTo ErrorHandler
         If Not FileExists(psLocalFile) Then
-            ErrorMesssage = _T("檔案找不到", "") & ":" & psLocalFile
-            psErrMsg = ErrorMesssage
-            WriteLog(ErrorMesssage)
+            ErrorMessage = _T("檔案找不到", "") & ":" & psLocalFile
+            psErrMsg = ErrorMessage
+            WriteLog(ErrorMessage)
         Else
             Dim lhResult As Integer = FtpPutFile(mhConnection, psLocalFile, psRemoteFile, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
             '取得FTP結果訊息
@@ -199,9 +199,9 @@ ErrorHandler:
             End If
 
             If lhResult = 0 Then
-                ErrorMesssage = _T("上傳失敗", "") & ":" & lsInfo
-                psErrMsg = ErrorMesssage
-                WriteLog(ErrorMesssage)
+                ErrorMessage = _T("上傳失敗", "") & ":" & lsInfo
+                psErrMsg = ErrorMessage
+                WriteLog(ErrorMessage)
             Else
                 PutFile = True
             End If
@@ -213,7 +213,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.PutFile", "")
-        ErrorMesssage = Err.Description
+        ErrorMessage = Err.Description
         Resume Next
     End Function
 
@@ -320,9 +320,9 @@ ErrorHandler:
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             ' Unlike ListFile, no match here returns False and sets psErrMsg.
             If lhSession = 0 Then
-                ErrorMesssage = _T("沒有下載檔案", "") & ".."
-                psErrMsg = ErrorMesssage
-                WriteLog(ErrorMesssage)
+                ErrorMessage = _T("沒有下載檔案", "") & ".."
+                psErrMsg = ErrorMessage
+                WriteLog(ErrorMessage)
             Else
                 lsRemoteFile = lvData.cFileName
                 Dim lbAllGot As Boolean = True
@@ -331,9 +331,9 @@ ErrorHandler:
                     lhRc = FtpGetFile(mhConnection, lsRemoteFile, lsLocalFile, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
                     ' A file that fails to download is logged, is not listed, and makes the result False.
                     If lhRc = 0 Then
-                        ErrorMesssage = _T("無法下載檔案", "") & lsRemoteFile
-                        psErrMsg = ErrorMesssage
-                        WriteLog(ErrorMesssage)
+                        ErrorMessage = _T("無法下載檔案", "") & lsRemoteFile
+                        psErrMsg = ErrorMessage
+                        WriteLog(ErrorMessage)
                         lbAllGot = False
                     ElseIf pFileList IsNot Nothing Then
                         pFileList.Add(lsLocalFile)
@@ -357,7 +357,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.GetFile:" & psPattern, "")
-        ErrorMesssage = Err.Description
+        ErrorMessage = Err.Description
         Resume Next
     End Function
 
@@ -390,9 +390,9 @@ ErrorHandler:
 
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             If lhSession = 0 Then
-                ErrorMesssage = _T("沒有下載檔案", "") & ".."
-                psErrMsg = ErrorMesssage
-                WriteLog(ErrorMesssage)
+                ErrorMessage = _T("沒有下載檔案", "") & ".."
+                psErrMsg = ErrorMessage
+                WriteLog(ErrorMessage)
             Else
                 lsRemoteFile = lvData.cFileName
                 Do Until lsRemoteFile = ""
@@ -405,8 +405,8 @@ ErrorHandler:
                     ' A file that fails to download is logged, is not listed, and keeps its remote
                     ' name.
                     If lbResult = False Then
-                        ErrorMesssage = _T("無法下載檔案", "") & lsRemoteFile
-                        WriteLog(ErrorMesssage)
+                        ErrorMessage = _T("無法下載檔案", "") & lsRemoteFile
+                        WriteLog(ErrorMessage)
                     Else
                         '檔案成功Rename至.OK
                         If pFileList Is Nothing Then
@@ -421,8 +421,8 @@ ErrorHandler:
                         If lbResult = False Then
                             ' One retry is made after deleting any remote file already holding the
                             ' .OK name. The retry's result is not checked.
-                            ErrorMesssage = _T("檔案Rename失敗重試:", "") & lsOption
-                            WriteLog(ErrorMesssage)
+                            ErrorMessage = _T("檔案Rename失敗重試:", "") & lsOption
+                            WriteLog(ErrorMessage)
                             lsNewFileName = GetFileNameNoExt(lsOption) & ".OK"
                             FtpDeleteFile(mhConnection, lsNewFileName)
                             lsNewFileName = GetFileNameNoExt(lsOption) & ".OK"
@@ -447,7 +447,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.GetRenameFile:" & psPattern, "")
-        ErrorMesssage = Err.Description
+        ErrorMessage = Err.Description
         Resume Next
     End Function
 End Class
