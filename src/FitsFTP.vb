@@ -84,7 +84,7 @@ Public Class FitsFTP
         Dim lhInternet As Long
         Dim liPort As Integer
         '開啟連線
-        lhInternet = InternetOpen("WININET", 1, "", "", 0)
+        lhInternet = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, "", "", 0)
         mhInternet = lhInternet
         If lhInternet = 0 Then
             ErrorMessage = _T("無法開啟連線", "")
@@ -98,17 +98,16 @@ Public Class FitsFTP
         Else
             ' A port of 0 means unset, so the standard FTP control port 21 is used.
             If RemotePort = 0 Then
-                liPort = 21
+                liPort = INTERNET_DEFAULT_FTP_PORT
             Else
                 liPort = RemotePort
             End If
 
             '連線至FTP
             If PassiveMode = True Then
-                ' Service 1 is the FTP service.
-                mhConnection = InternetConnect(lhInternet, RemoteHost, liPort, RemoteUser, RemotePwd, 1, INTERNET_FLAG_PASSIVE, 0)
+                mhConnection = InternetConnect(lhInternet, RemoteHost, liPort, RemoteUser, RemotePwd, INTERNET_SERVICE_FTP, INTERNET_FLAG_PASSIVE, 0)
             Else
-                mhConnection = InternetConnect(lhInternet, RemoteHost, liPort, RemoteUser, RemotePwd, 1, 0, 0)
+                mhConnection = InternetConnect(lhInternet, RemoteHost, liPort, RemoteUser, RemotePwd, INTERNET_SERVICE_FTP, 0, 0)
             End If
 
             If mhConnection = 0 Then
@@ -228,7 +227,7 @@ ErrorHandler:
         Dim lvData As WIN32_FIND_DATA
         lvData = New WIN32_FIND_DATA
         ' 260 characters is the MAX_PATH size of cFileName.
-        lvData.cFileName = New String(New Char(), 260)
+        lvData.cFileName = New String(New Char(), MAX_PATH)
 
         lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
         If lhSession = 0 Then
@@ -240,7 +239,7 @@ ErrorHandler:
             ' returned, the name reads empty and the loop ends.
             Do Until lsFileName = ""
                 pFileList.Add(lsFileName)
-                lvData.cFileName = New String(New Char(), 260)
+                lvData.cFileName = New String(New Char(), MAX_PATH)
                 InternetFindNextFile(lhSession, lvData)
                 lsFileName = lvData.cFileName
             Loop
@@ -315,7 +314,7 @@ ErrorHandler:
             '用Pattern, Loop依檔名
             Dim lvData As WIN32_FIND_DATA
             lvData = New WIN32_FIND_DATA
-            lvData.cFileName = New String(New Char(), 260)
+            lvData.cFileName = New String(New Char(), MAX_PATH)
 
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             ' Unlike ListFile, no match here returns False and sets psErrMsg.
@@ -339,7 +338,7 @@ ErrorHandler:
                         pFileList.Add(lsLocalFile)
                     End If
 
-                    lvData.cFileName = New String(New Char(), 260)
+                    lvData.cFileName = New String(New Char(), MAX_PATH)
                     InternetFindNextFile(lhSession, lvData)
                     lsRemoteFile = lvData.cFileName
                 Loop
@@ -386,7 +385,7 @@ ErrorHandler:
             '用Pattern, Loop依檔名
             Dim lvData As WIN32_FIND_DATA
             lvData = New WIN32_FIND_DATA
-            lvData.cFileName = New String(New Char(), 260)
+            lvData.cFileName = New String(New Char(), MAX_PATH)
 
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             If lhSession = 0 Then
@@ -430,7 +429,7 @@ ErrorHandler:
                         End If
                     End If
 
-                    lvData.cFileName = New String(New Char(), 260)
+                    lvData.cFileName = New String(New Char(), MAX_PATH)
                     InternetFindNextFile(lhSession, lvData)
                     lsRemoteFile = lvData.cFileName
                 Loop
