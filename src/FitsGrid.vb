@@ -5,7 +5,7 @@ Imports C1.Win.C1FlexGrid.Classic
 
 Public Class FitsGrid
     Private _Grid As C1FlexGridClassic
-    Private mMutliSelectMode As Boolean = False
+    Private mMultiSelectMode As Boolean = False
     ''' <summary>
     ''' Both constructors set the outline column to 0.
     ''' </summary>
@@ -1048,7 +1048,7 @@ Public Class FitsGrid
 
     Public Property MultiSelectMode As Boolean
         Get
-            Return Me.mMutliSelectMode
+            Return Me.mMultiSelectMode
         End Get
         Set(value As Boolean)
             ' Turning the mode on saves these four grid settings and turning it off puts them
@@ -1056,7 +1056,7 @@ Public Class FitsGrid
             ' settings over the originals and adds the click handler a second time, so each click
             ' toggles a row twice. Setting False first restores whatever these fields held, the
             ' type defaults if never saved.
-            Me.mMutliSelectMode = value
+            Me.mMultiSelectMode = value
             Me._Grid.Row = -1
             Me.selectedRowDict.Clear()
             If value = True Then
