@@ -164,15 +164,15 @@ Public Class FitsGrid
                 Select Case Mid(ary(i), 1, 1)
                     Case "<"
                         ary(i) = Mid(ary(i), 2)
-                        CType(Me._Grid.ColumnCollection(i), RowCol).TextAlign = TextAlignEnum.LeftCenter
+                        Me._Grid.ColumnCollection(i).TextAlign = TextAlignEnum.LeftCenter
                     Case ">"
                         ary(i) = Mid(ary(i), 2)
-                        CType(Me._Grid.ColumnCollection(i), RowCol).TextAlign = TextAlignEnum.RightCenter
+                        Me._Grid.ColumnCollection(i).TextAlign = TextAlignEnum.RightCenter
                     Case "^"
                         ary(i) = Mid(ary(i), 2)
-                        CType(Me._Grid.ColumnCollection(i), RowCol).TextAlign = TextAlignEnum.CenterCenter
+                        Me._Grid.ColumnCollection(i).TextAlign = TextAlignEnum.CenterCenter
                     Case Else
-                        CType(Me._Grid.ColumnCollection(i), RowCol).TextAlign = TextAlignEnum.LeftCenter
+                        Me._Grid.ColumnCollection(i).TextAlign = TextAlignEnum.LeftCenter
 
                 End Select
                 Me._Grid.ColumnCollection(i).Caption = ary(i)
@@ -187,11 +187,11 @@ Public Class FitsGrid
     Public Property FixedColAlign(ByVal piCol As Integer) As TextAlignEnum
         Get
             If piCol < 0 OrElse piCol > Me.LastCol Then Return TextAlignEnum.CenterCenter
-            Return CType(Me._Grid.ColumnCollection(piCol), RowCol).TextAlignFixed
+            Return Me._Grid.ColumnCollection(piCol).TextAlignFixed
         End Get
         Set(value As TextAlignEnum)
             If piCol < 0 OrElse piCol > Me.LastCol Then Exit Property
-            CType(Me._Grid.ColumnCollection(piCol), RowCol).TextAlignFixed = value
+            Me._Grid.ColumnCollection(piCol).TextAlignFixed = value
         End Set
     End Property
     Public Property FixedColAlign(ByVal psColName As String) As TextAlignEnum
@@ -205,11 +205,11 @@ Public Class FitsGrid
     Public Property ColAlign(ByVal piCol As Integer) As TextAlignEnum
         Get
             If piCol >= Me._Grid.Cols OrElse piCol < 0 Then Return TextAlignEnum.GeneralCenter
-            Return CType(Me._Grid.ColumnCollection(piCol), RowCol).TextAlign
+            Return Me._Grid.ColumnCollection(piCol).TextAlign
         End Get
         Set(ByVal value As TextAlignEnum)
             If piCol < 0 OrElse piCol >= Me._Grid.Cols Then Exit Property
-            CType(Me._Grid.ColumnCollection(piCol), RowCol).TextAlign = value
+            Me._Grid.ColumnCollection(piCol).TextAlign = value
         End Set
     End Property
     Public Property ColAlign(ByVal psColName As String) As TextAlignEnum
