@@ -111,13 +111,13 @@ L1:
 
     Private Function GetDBFile() As String
         On Error GoTo L1
-        Dim sormalFile As String = "JKOS_Empty.mdb"
+        Dim EmptyDbFile As String = "JKOS_Empty.mdb"
         Dim DbFile As String = "JKOS.mdb"
         If FileExists(DbFile) = False Then
-            If FileExists(sormalFile) = False Then
+            If FileExists(EmptyDbFile) = False Then
                 Return ""
             Else
-                File.Copy(sormalFile, DbFile)
+                File.Copy(EmptyDbFile, DbFile)
             End If
         End If
         Return DbFile
