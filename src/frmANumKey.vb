@@ -99,8 +99,8 @@ L1:
     End Sub
 
     Private Sub cmdBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdBack.Click
-        Dim lsTemp As Object = txtKey.Text
-        Dim lnLen As Object = txtKey.TextLength
+        Dim lsTemp As String = txtKey.Text
+        Dim lnLen As Integer = txtKey.TextLength
         If lnLen > 0 Then
             ' Drops the last character, so "AB12" becomes "AB1". When the text is empty, nothing
             ' changes.
