@@ -79,7 +79,7 @@ L1:
         End If
     End Sub
 
-    Private Sub fmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmANumKey_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
     End Sub
 
