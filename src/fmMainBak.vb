@@ -88,10 +88,10 @@ L1:
 
         ' miHour starts at -1, so the first tick writes a heartbeat line. After that, one is
         ' written each hour.
-        Dim sHour As Int32 = ValFS(Format(Now, "HH"))
-        If sHour <> miHour Then
+        Dim iHour As Int32 = ValFS(Format(Now, "HH"))
+        If iHour <> miHour Then
             bmBase.WriteLog("程式運作中...")
-            miHour = sHour
+            miHour = iHour
         End If
 
         bmBase.DoEvents()
