@@ -167,14 +167,14 @@ L1:     Call ErrorProc("fmCombo_PickSQL") : GoTo L0
 
     End Function
 
-    Private Sub fmPickF1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmCombo_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         On Error Resume Next
         Select Case e.KeyCode
             Case Keys.Escape : Me.Hide()
         End Select
     End Sub
 
-    Private Sub fmPickF1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmCombo_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error GoTo L0
         RBottomForm(Me)
         Exit Sub
