@@ -301,8 +301,7 @@ L1:
 
         GenTxnFile(bmBase.CVDate("2000/01/01"))
         SendFile()
-        Dim sMsg As String = "補傳工作完成"
-        frmMsg.ShowMsg(sMsg, 10, False)
+        frmMsg.ShowMsg("補傳工作完成", 10, False)
 L0:
         On Error GoTo 0
         Exit Sub
