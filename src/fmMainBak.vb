@@ -88,10 +88,10 @@ L1:
 
         ' miHour starts at -1, so the first tick writes a heartbeat line. After that, one is
         ' written each hour.
-        Dim sHour As Int32 = ValFS(Format(Now, "HH"))
-        If sHour <> miHour Then
+        Dim iHour As Int32 = ValFS(Format(Now, "HH"))
+        If iHour <> miHour Then
             bmBase.WriteLog("程式運作中...")
-            miHour = sHour
+            miHour = iHour
         End If
 
         bmBase.DoEvents()
@@ -301,8 +301,7 @@ L1:
 
         GenTxnFile(bmBase.CVDate("2000/01/01"))
         SendFile()
-        Dim sMsg As String = "補傳工作完成"
-        frmMsg.ShowMsg(sMsg, 10, False)
+        frmMsg.ShowMsg("補傳工作完成", 10, False)
 L0:
         On Error GoTo 0
         Exit Sub
