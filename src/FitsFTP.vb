@@ -3,7 +3,7 @@ Option Compare Text
 ''' <summary>
 ''' FTP client over WinINet. It holds a single connection handle in mhConnection (its session in
 ''' mhInternet), and every transfer method uses it, so Open must succeed first. Failures set
-''' ErrorMessage and are written to the log.
+''' ErrorMesssage and are written to the log.
 ''' </summary>
 Public Class FitsFTP
     Public Property RemoteHost As String = ""
@@ -11,7 +11,7 @@ Public Class FitsFTP
     Public Property RemotePwd As String = ""
     Public Property PassiveMode As Boolean = False
     Public Property RemotePort As Integer = 0
-    Public Property ErrorMessage As String = ""
+    Public Property ErrorMesssage As String = ""
     Public Property SendDir As String = ""
     Public Property GetDir As String = ""
 
@@ -87,14 +87,14 @@ Public Class FitsFTP
         lhInternet = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, "", "", 0)
         mhInternet = lhInternet
         If lhInternet = 0 Then
-            ErrorMessage = _T("無法開啟連線", "")
-            WriteLog(ErrorMessage)
+            ErrorMesssage = _T("無法開啟連線", "")
+            WriteLog(ErrorMesssage)
         ElseIf RemoteHost = "" Then
-            ErrorMessage = _T("沒有設定FTP主機", "")
-            WriteLog(ErrorMessage)
+            ErrorMesssage = _T("沒有設定FTP主機", "")
+            WriteLog(ErrorMesssage)
         ElseIf RemoteUser = "" Then
-            ErrorMessage = _T("沒有設定FTP登入帳號", "")
-            WriteLog(ErrorMessage)
+            ErrorMesssage = _T("沒有設定FTP登入帳號", "")
+            WriteLog(ErrorMesssage)
         Else
             ' A port of 0 means unset, so the standard FTP control port 21 is used.
             If RemotePort = 0 Then
@@ -111,8 +111,8 @@ Public Class FitsFTP
             End If
 
             If mhConnection = 0 Then
-                ErrorMessage = _T("無法登入FTP", "") & ":" & RemoteHost & "/" & RemoteUser
-                WriteLog(ErrorMessage)
+                ErrorMesssage = _T("無法登入FTP", "") & ":" & RemoteHost & "/" & RemoteUser
+                WriteLog(ErrorMesssage)
             Else
                 Open = True
             End If
@@ -151,8 +151,8 @@ ErrorHandler:
 
         lhResult = FtpSetCurrentDirectory(mhConnection, psDir)
         If lhResult = False Then
-            ErrorMessage = _T("無法CD到下載目錄", "") & ":" & psDir
-            WriteLog(ErrorMessage)
+            ErrorMesssage = _T("無法CD到下載目錄", "") & ":" & psDir
+            WriteLog(ErrorMesssage)
         Else
             ChDir = True
         End If
@@ -168,15 +168,15 @@ ErrorHandler:
 
     ''' <summary>
     ''' Success needs both a nonzero FtpPutFile result and a "226" (transfer complete) in the
-    ''' server's last reply. Either failure fills psErrMsg as well as ErrorMessage.
+    ''' server's last reply. Either failure fills psErrMsg as well as ErrorMesssage.
     ''' </summary>
     Public Function PutFile(ByVal psLocalFile As String, ByVal psRemoteFile As String, _
                                 Optional ByRef psErrMsg As String = "") As Boolean
         On Error GoTo ErrorHandler
         If Not FileExists(psLocalFile) Then
-            ErrorMessage = _T("檔案找不到", "") & ":" & psLocalFile
-            psErrMsg = ErrorMessage
-            WriteLog(ErrorMessage)
+            ErrorMesssage = _T("檔案找不到", "") & ":" & psLocalFile
+            psErrMsg = ErrorMesssage
+            WriteLog(ErrorMesssage)
         Else
             Dim lhResult As Integer = FtpPutFile(mhConnection, psLocalFile, psRemoteFile, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
             '取得FTP結果訊息
@@ -198,9 +198,9 @@ ErrorHandler:
             End If
 
             If lhResult = 0 Then
-                ErrorMessage = _T("上傳失敗", "") & ":" & lsInfo
-                psErrMsg = ErrorMessage
-                WriteLog(ErrorMessage)
+                ErrorMesssage = _T("上傳失敗", "") & ":" & lsInfo
+                psErrMsg = ErrorMesssage
+                WriteLog(ErrorMesssage)
             Else
                 PutFile = True
             End If
@@ -212,7 +212,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.PutFile", "")
-        ErrorMessage = Err.Description
+        ErrorMesssage = Err.Description
         Resume Next
     End Function
 
@@ -319,9 +319,9 @@ ErrorHandler:
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             ' Unlike ListFile, no match here returns False and sets psErrMsg.
             If lhSession = 0 Then
-                ErrorMessage = _T("沒有下載檔案", "") & ".."
-                psErrMsg = ErrorMessage
-                WriteLog(ErrorMessage)
+                ErrorMesssage = _T("沒有下載檔案", "") & ".."
+                psErrMsg = ErrorMesssage
+                WriteLog(ErrorMesssage)
             Else
                 lsRemoteFile = lvData.cFileName
                 Dim lbAllGot As Boolean = True
@@ -330,9 +330,9 @@ ErrorHandler:
                     lhRc = FtpGetFile(mhConnection, lsRemoteFile, lsLocalFile, False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY Or INTERNET_FLAG_RELOAD, 0)
                     ' A file that fails to download is logged, is not listed, and makes the result False.
                     If lhRc = 0 Then
-                        ErrorMessage = _T("無法下載檔案", "") & lsRemoteFile
-                        psErrMsg = ErrorMessage
-                        WriteLog(ErrorMessage)
+                        ErrorMesssage = _T("無法下載檔案", "") & lsRemoteFile
+                        psErrMsg = ErrorMesssage
+                        WriteLog(ErrorMesssage)
                         lbAllGot = False
                     ElseIf pFileList IsNot Nothing Then
                         pFileList.Add(lsLocalFile)
@@ -356,7 +356,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.GetFile:" & psPattern, "")
-        ErrorMessage = Err.Description
+        ErrorMesssage = Err.Description
         Resume Next
     End Function
 
@@ -389,9 +389,9 @@ ErrorHandler:
 
             lhSession = FtpFindFirstFile(mhConnection, psPattern, lvData, 0, 0)
             If lhSession = 0 Then
-                ErrorMessage = _T("沒有下載檔案", "") & ".."
-                psErrMsg = ErrorMessage
-                WriteLog(ErrorMessage)
+                ErrorMesssage = _T("沒有下載檔案", "") & ".."
+                psErrMsg = ErrorMesssage
+                WriteLog(ErrorMesssage)
             Else
                 lsRemoteFile = lvData.cFileName
                 Do Until lsRemoteFile = ""
@@ -404,8 +404,8 @@ ErrorHandler:
                     ' A file that fails to download is logged, is not listed, and keeps its remote
                     ' name.
                     If lbResult = False Then
-                        ErrorMessage = _T("無法下載檔案", "") & lsRemoteFile
-                        WriteLog(ErrorMessage)
+                        ErrorMesssage = _T("無法下載檔案", "") & lsRemoteFile
+                        WriteLog(ErrorMesssage)
                     Else
                         '檔案成功Rename至.OK
                         If pFileList Is Nothing Then
@@ -420,8 +420,8 @@ ErrorHandler:
                         If lbResult = False Then
                             ' One retry is made after deleting any remote file already holding the
                             ' .OK name. The retry's result is not checked.
-                            ErrorMessage = _T("檔案Rename失敗重試:", "") & lsOption
-                            WriteLog(ErrorMessage)
+                            ErrorMesssage = _T("檔案Rename失敗重試:", "") & lsOption
+                            WriteLog(ErrorMesssage)
                             lsNewFileName = GetFileNameNoExt(lsOption) & ".OK"
                             FtpDeleteFile(mhConnection, lsNewFileName)
                             lsNewFileName = GetFileNameNoExt(lsOption) & ".OK"
@@ -446,7 +446,7 @@ ExitHandler:
 
 ErrorHandler:
         ErrorSave("FitsFTP.GetRenameFile:" & psPattern, "")
-        ErrorMessage = Err.Description
+        ErrorMesssage = Err.Description
         Resume Next
     End Function
 End Class

@@ -63,7 +63,7 @@ Public Class FtpTests
         Dim ftp = Connect()
         Assert.True(ftp.Open())
         Assert.False(ftp.ChDir("missing"))
-        Assert.Contains("missing", ftp.ErrorMessage)
+        Assert.Contains("missing", ftp.ErrorMesssage)
         Dim msg = ""
         ' The server refuses the upload: no 226 reply.
         Assert.False(ftp.PutFile(Local("x.txt", "x"), "missing/x.txt", msg))
